@@ -1,0 +1,254 @@
+Option Explicit On
+
+Namespace xapmcs1Wire
+''' <summary>
+''' Settings dialog for one device. The twelve settings are kept in one INI entry keyed by
+''' MissionAddress, in the same field order on load and save.
+''' </summary>
+Friend Class MissionControl
+	Inherits System.Windows.Forms.Form
+	
+    Private Structure SYSTEMTIME
+        Dim wYear As Short
+        Dim wMonth As Short
+        Dim wDayOfWeek As Short
+        Dim wDay As Short
+        Dim wHour As Short
+        Dim wMinute As Short
+        Dim wSecond As Short
+        Dim wMilliseconds As Short
+    End Structure
+    Private Structure TIME_ZONE_INFORMATION
+        Dim bias As Integer
+        <VBFixedArray(63)> Dim StandardName() As Byte
+        Dim StandardDate As SYSTEMTIME
+        Dim StandardBias As Integer
+        <VBFixedArray(63)> Dim DaylightName() As Byte
+        Dim DaylightDate As SYSTEMTIME
+        Dim DaylightBias As Integer
+
+        ''' <summary>
+        ''' VBFixedArray(63) means bounds 0 to 63, so 64 bytes each. The arrays stay Nothing until
+        ''' this runs.
+        ''' </summary>
+        Public Sub Initialize()
+            ReDim StandardName(63)
+            ReDim DaylightName(63)
+        End Sub
+    End Structure
+
+	Dim ControlIndex As Short
+	
+	Private Sub DumpMission_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles DumpMission.Click
+		' Close raises FormClosed, so the settings are written to the INI file whichever button is
+		' pressed.
+		ThermocronDump = True
+		Me.Close()
+	End Sub
+	
+	Private Sub InitMission_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles InitMission.Click
+
+		ThermocronInit = True
+		Me.Close()
+	End Sub
+
+	Public Sub MissionControl_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
+		
+		Dim Splitter As Object
+        Dim SplitMission() As String, SplitCSV() As String
+        Dim IniMission As String
+        Dim DelimPos As Short
+        Dim DelimPos1 As Short
+        Dim DelimPos2 As Short
+        Dim DelimPos3 As Short
+        Dim DelimPos4 As Short
+        Dim DelimPos5 As Short
+        Dim DelimPos6 As Short
+        Dim DelimPos7 As Short
+        Dim DelimPos8 As Short
+		Dim TestResult As Boolean
+        Dim WorkingSecond As Short
+        Dim AlarmMask As Short
+
+		On Error GoTo ERROR_HANDLER
+		
+		' Only addresses longer than 16 characters are shown, cut to their first 16. Shorter ones
+		' leave the label empty.
+		If Len(MissionAddress) > 16 Then
+			SensorAddress.Text = Strings.Left(MissionAddress, 16)
+		End If
+		
+		IniMission = hs.GetIniSetting("Devices", MissionAddress, "", "xapmcs1Wire.ini")
+		' Quotes are stripped because the saved record is wrapped in them. Field 1 holds the
+		' semicolon-separated settings.
+		SplitCSV = Split(Replace(IniMission, """", ""), ",")
+		
+		If UBound(SplitCSV) > 0 Then
+            SplitMission = Split(SplitCSV(1), ";")
+            ' Needs at least 12 settings (indexes 0 to 11). A shorter record keeps the designer
+            ' defaults.
+            If UBound(SplitMission) > 10 Then
+                SampleInterval.Text = SplitMission(0)
+                LowTempAlarm.Text = SplitMission(1)
+                HighTempAlarm.Text = SplitMission(2)
+                AlarmDay.Text = SplitMission(3)
+                AlarmSecond.Text = SplitMission(4)
+                AlarmMinute.Text = SplitMission(5)
+                AlarmHour.Text = SplitMission(6)
+                StartDelay.Text = SplitMission(7)
+                EnableRollover.CheckState = CShort(SplitMission(8))
+
+                Splitter = CShort(SplitMission(9))
+                SynchronizeTime.CheckState = CShort(SplitMission(10))
+                EnableClockAlarm.CheckState = CShort(SplitMission(11))
+            End If
+		End If
+		
+        ' Text that is not a number or does not fit a Short (an empty box, "abc", 40000) makes
+        ' CShort throw. That jumps to the handler and skips all clamping below.
+        WorkingSecond = CShort(SampleInterval.Text)
+		DelimPos = CShort(StartDelay.Text)
+		DelimPos1 = CShort(LowTempAlarm.Text)
+		DelimPos2 = CShort(HighTempAlarm.Text)
+		TestResult = CBool(EnableClockAlarm.CheckState)
+		If TestResult Then
+			DelimPos3 = CShort(AlarmSecond.Text)
+			If AlarmMask > 0 Then
+				DelimPos4 = CShort(AlarmMinute.Text)
+				If AlarmMask > 1 Then
+					DelimPos5 = CShort(AlarmHour.Text)
+                    If AlarmMask > 2 Then
+                        DelimPos6 = CShort(AlarmDay.Text)
+                        If AlarmMask > 3 Then
+                            AlarmMask = 16
+                        Else
+                            AlarmMask = 17
+                        End If
+                    Else
+                        AlarmMask = 19
+                    End If
+                Else
+                    AlarmMask = 23
+				End If
+			Else
+                AlarmMask = 31
+			End If
+		End If
+        If (WorkingSecond < 1) Then WorkingSecond = 1
+        If (WorkingSecond > 255) Then WorkingSecond = 255
+        SampleInterval.Text = CStr(WorkingSecond)
+
+        ' -40 is the same in both scales, and 85 °C equals 185 °F.
+        If MetricTemp Then
+            DelimPos7 = -40
+            DelimPos8 = 85
+        Else
+            DelimPos7 = -40
+            DelimPos8 = CShort(185)
+        End If
+        If (DelimPos1 < DelimPos7) Then DelimPos1 = DelimPos7
+        If (DelimPos1 > DelimPos8) Then DelimPos1 = DelimPos8
+        LowTempAlarm.Text = CStr(DelimPos1)
+
+        If (DelimPos2 < DelimPos7) Then DelimPos2 = DelimPos7
+        If (DelimPos2 > DelimPos8) Then DelimPos2 = DelimPos8
+        HighTempAlarm.Text = CStr(DelimPos2)
+
+        ' Alarm fields not parsed above stay 0, so the day shows 1 and the hour and minute show 0.
+        If (DelimPos6 < 1) Then DelimPos6 = 1
+        If (DelimPos6 > 7) Then DelimPos6 = 7
+        AlarmDay.Text = CStr(DelimPos6)
+
+        ' Wraps into range, e.g. 75 becomes 15. VB Mod keeps the sign, so -5 stays -5.
+        DelimPos3 = CShort(DelimPos3 Mod 60)
+        AlarmSecond.Text = CStr(DelimPos3)
+
+        DelimPos4 = CShort(DelimPos4 Mod 60)
+        AlarmMinute.Text = CStr(DelimPos4)
+
+        DelimPos5 = CShort(DelimPos5 Mod 24)
+        AlarmHour.Text = CStr(DelimPos5)
+
+EXIT_POINT:
+		Exit Sub
+		
+ERROR_HANDLER: 
+		
+		hsWritelog("xapmcs1Wire", "Mission Load: ")
+		Resume EXIT_POINT
+		
+	End Sub
+
+    Private Sub MissionControl_FormClosed(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+
+        Dim SelectedIndex As Short
+        Dim ChildIndex As Short
+        Dim TestResult As FastString
+        Dim Splitter As Object
+
+        ' Errors are ignored here, so a failed INI write is not reported.
+        On Error Resume Next
+
+        ' If no button is checked, SelectedIndex stays 0.
+        For ChildIndex = 0 To Option1.Count() - 1
+            If Option1.Item(ChildIndex).Checked Then
+                ' find the radio button that is checked
+                SelectedIndex = ChildIndex
+                Exit For
+            End If
+        Next ChildIndex
+
+        TestResult = New FastString
+        TestResult.Add("""")
+
+        TestResult.Add(MissionDevice)
+        TestResult.Add(",")
+        TestResult.Add(SampleInterval.Text)
+        TestResult.Add(";")
+        TestResult.Add(LowTempAlarm.Text)
+        TestResult.Add(";")
+        TestResult.Add(HighTempAlarm.Text)
+        TestResult.Add(";")
+        TestResult.Add(AlarmDay.Text)
+        TestResult.Add(";")
+        TestResult.Add(AlarmSecond.Text)
+        TestResult.Add(";")
+        TestResult.Add(AlarmMinute.Text)
+        TestResult.Add(";")
+        TestResult.Add(AlarmHour.Text)
+        TestResult.Add(";")
+        TestResult.Add(StartDelay.Text)
+        TestResult.Add(";")
+
+        ' CStr of a CheckState gives its number (0, 1 or 2), which the load reads back with
+        ' CShort.
+        TestResult.Add(CStr(EnableRollover.CheckState))
+        TestResult.Add(";")
+
+        TestResult.Add(CStr(SelectedIndex))
+        TestResult.Add(";")
+
+        TestResult.Add(CStr(SynchronizeTime.CheckState))
+        TestResult.Add(";")
+
+        TestResult.Add(CStr(EnableClockAlarm.CheckState))
+        ' Two commas and the closing quote end the record. Loading reads only fields 0 and 1.
+        TestResult.Add(",")
+        TestResult.Add(",")
+        TestResult.Add("""")
+
+        hs.SaveINISetting("Devices", MissionAddress, TestResult.Value, "xapmcs1Wire.ini")
+        Splitter = Split(TestResult.Value, ",")
+
+        TestResult = Nothing
+EXIT_POINT:
+        Exit Sub
+
+ERROR_HANDLER:
+
+        hsWritelog("xapmcs1Wire", "Mission Load: ")
+        Resume EXIT_POINT
+
+    End Sub
+End Class
+End Namespace
