@@ -1,8 +1,7 @@
 Imports com.dalsemi.onewire
 
-Namespace syneTec
+Namespace xapmcs1Wire
 Partial Module CommPort
-    Private WithEvents SwitchTimer As System.Timers.Timer
 
     ''' <summary>
     ''' Runs the family handler up to twice for one device. A handler that returns False ends the
@@ -104,7 +103,7 @@ Partial Module CommPort
                     valid = DS2409(adapter, address, sPort)
 
                 Case "DS2890" 'potentiometer
-                    valid = DS2890(adapter, address, sPort)
+                    valid = CommPort.DS2890(adapter, address, sPort)
 
                 Case "DS2438" 'Combination of change counters and voltage input
                     valid = DS2438(adapter, address, sPort)

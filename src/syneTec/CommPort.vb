@@ -1,4 +1,4 @@
-Namespace syneTec
+Namespace xapmcs1Wire
 Partial Module CommPort
 
     ''' <summary>

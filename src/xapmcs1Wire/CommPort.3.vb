@@ -25,12 +25,12 @@ Partial Module CommPort
         If Not SensorDictionary.ContainsKey(address) Then
             AddSensor(Adapter.getDeviceContainer(address), address, 2, sPort)
             With SensorDictionary(address)
-                .set_FunctionType(1, 3)
-                .set_FunctionType(2, 29)
-                .set_FunctionType(3, 30)
-                .set_FunctionType(4, 10)
-                .set_FunctionType(5, 31)
-                .set_FunctionType(6, 29)
+                .FunctionType(1) = 3
+                .FunctionType(2) = 29
+                .FunctionType(3) = 30
+                .FunctionType(4) = 10
+                .FunctionType(5) = 31
+                .FunctionType(6) = 29
             End With
         End If
         oSensor = SensorDictionary.Item(address)
@@ -83,7 +83,7 @@ Partial Module CommPort
             ' Count and Poll are in milliseconds. Count grows by 15000 per call, so a full report
             ' comes once every Poll of calls spaced 15 seconds apart.
             .Count = .Count + 15000
-            If .get_FunctionType(0) <> 2 Then
+            If .FunctionType(0) <> 2 Then
                 .Count = 0
                 ReportWind = False
                 ccCounters = New Short() {0, 2, 5, 6}
@@ -94,7 +94,7 @@ Partial Module CommPort
                     ccCounters = New Short() {0, 5, 6}
                 Else
                     ReportWind = True
-                    If .get_FunctionType(1) = 3 Then
+                    If .FunctionType(1) = 3 Then
                         ccCounters = New Short() {0}
                     Else
                         ccCounters = New Short() {0, 5, 6}
@@ -104,26 +104,26 @@ Partial Module CommPort
             End If
             For ccPrior = 0 To UBound(ccCounters)
                 ccIndex = ccCounters(ccPrior)
-                StatusASP.ShowTime(" DS2423 " & .serialNumber & " " & ccIndex & ", Type=" & .get_FunctionType(ccIndex))
-                If .get_FunctionType(ccIndex) = 2 Then ' wind speed or gustmax
+                StatusASP.ShowTime(" DS2423 " & .serialNumber & " " & ccIndex & ", Type=" & .FunctionType(ccIndex))
+                If .FunctionType(ccIndex) = 2 Then ' wind speed or gustmax
                     gWindSensorPresent = True
                     ' Gust and speed keep separate baselines. Gust uses LastChange(1) and
                     ' Value(3); speed uses LastChange(0) and Value(2). The gust covers one call
                     ' and the speed covers the whole poll period.
-                    nInterval = DateDiff(Microsoft.VisualBasic.DateInterval.Second, .get_LastChange(1), Now)
-                    .set_LastChange(1, Now)
-                    StatusASP.ShowTime("Wind Gust Counter=" & Counters(0) & ", Prior Counter=" & .get_Value(3) & ", Interval=" & nInterval & " seconds, " & "Calibration=" & nWindCalibration & ", Gust Max=" & .get_Value(1))
+                    nInterval = DateDiff(Microsoft.VisualBasic.DateInterval.Second, .LastChange(1), Now)
+                    .LastChange(1) = Now
+                    StatusASP.ShowTime("Wind Gust Counter=" & Counters(0) & ", Prior Counter=" & .Value(3) & ", Interval=" & nInterval & " seconds, " & "Calibration=" & nWindCalibration & ", Gust Max=" & .Value(1))
                     ' With no usable prior time (first pass, clock going back, or a gap of a day
                     ' or more), the baseline is reset to the current count. That makes this pass
                     ' yield 0.
-                    If nInterval <= 0 Or nInterval >= OndDayOfSeconds Then nInterval = 15 : .set_Value(3, Counters(0))
+                    If nInterval <= 0 Or nInterval >= OndDayOfSeconds Then nInterval = 15 : .Value(3) = Counters(0)
                     ' The count rate times 1.2265 gives mph. For example, 100 counts in 15 s with
                     ' calibration 1 gives 8.18 mph, which rounds to 8. With MetricWind=1 it is
                     ' 3.66 m/s, which rounds to 4.
-                    nItem = (Counters(0) - Val(.get_Value(3))) * 1.2265 / nInterval * nWindCalibration
+                    nItem = (Counters(0) - Val(.Value(3))) * 1.2265 / nInterval * nWindCalibration
                     ' A counter that went backwards gives a negative rate, which is reported as 0.
                     If nItem < 0 Then nItem = 0
-                    .set_Value(3, Counters(0) & "")
+                    .Value(3) = Counters(0) & ""
                     ' The 150 limit is checked before unit conversion, so it is always in mph.
                     If nItem > 150 Or nItem < 0 Then nItem = 0
                     If MetricWind = 1 Then
@@ -134,17 +134,17 @@ Partial Module CommPort
                     nItem = Math.Round(nItem)
                     ' Value(1) keeps the highest gust since the last speed report and is cleared
                     ' to 0 once that report is sent.
-                    If nItem > Val(.get_Value(1)) Then .set_Value(1, nItem & "")
+                    If nItem > Val(.Value(1)) Then .Value(1) = nItem & ""
                     If Not ReportWind Then
-                        nInterval = DateDiff(Microsoft.VisualBasic.DateInterval.Second, .get_LastChange(0), Now)
-                        .set_LastChange(0, Now)
-                        StatusASP.ShowTime("Wind Speed Counter=" & Counters(0) & ", Prior Counter=" & .get_Value(2) & ", Interval=" & nInterval & " seconds, " & "Calibration=" & nWindCalibration & ", Gust Max=" & .get_Value(1))
+                        nInterval = DateDiff(Microsoft.VisualBasic.DateInterval.Second, .LastChange(0), Now)
+                        .LastChange(0) = Now
+                        StatusASP.ShowTime("Wind Speed Counter=" & Counters(0) & ", Prior Counter=" & .Value(2) & ", Interval=" & nInterval & " seconds, " & "Calibration=" & nWindCalibration & ", Gust Max=" & .Value(1))
                         ' Without a valid prior time, the fallback interval is the poll period in
                         ' seconds.
-                        If nInterval <= 0 Or nInterval >= OndDayOfSeconds Then nInterval = CInt(.Poll / 1000) : .set_Value(2, Counters(0))
-                        nItem = (Counters(0) - Val(.get_Value(2))) * 1.2265 / nInterval * nWindCalibration
+                        If nInterval <= 0 Or nInterval >= OndDayOfSeconds Then nInterval = CInt(.Poll / 1000) : .Value(2) = Counters(0)
+                        nItem = (Counters(0) - Val(.Value(2))) * 1.2265 / nInterval * nWindCalibration
                         If nItem < 0 Then nItem = 0
-                        .set_Value(2, Counters(0) & "")
+                        .Value(2) = Counters(0) & ""
                         If nItem > 150 Or nItem < 0 Then nItem = 0
                         If MetricWind = 1 Then
                             nItem = nItem * 0.44704 ' convert from mph to mps
@@ -152,53 +152,53 @@ Partial Module CommPort
                             nItem = nItem / 1.152 ' convert from mph to knots
                         End If
                         nItem = Math.Round(nItem)
-                        If .get_Value(0) <> nItem & "" Then
-                            .set_Value(0, nItem & "")
+                        If .Value(0) <> nItem & "" Then
+                            .Value(0) = nItem & ""
                             ' Each sensor owns 8 output slots starting at Index*8. The slot number
                             ' is added to that base.
                             Call FormatAnalog(oSensor, 0, (.Index * 8), "")
                         End If
                         ' Value(7) keeps the last reported gust, so an unchanged maximum is not
                         ' sent again.
-                        If .get_Value(7) <> .get_Value(1) Then
+                        If .Value(7) <> .Value(1) Then
                             Call FormatAnalog(oSensor, 1, (.Index * 8) + 1, "1")
-                            .set_Value(7, .get_Value(1))
+                            .Value(7) = .Value(1)
                         End If
-                        .set_Value(1, 0 & "")
+                        .Value(1) = 0 & ""
                     End If
-                ElseIf .get_FunctionType(ccIndex) = 4 Then ' rain
+                ElseIf .FunctionType(ccIndex) = 4 Then ' rain
                     strValue = Counters(ccIndex)
                     Call ComputeRainCount(strValue, oSensor, .Poll / 1000, (.Index * 8) + ccIndex, sPort)
-                ElseIf .get_FunctionType(ccIndex) = 29 Then ' gallon
+                ElseIf .FunctionType(ccIndex) = 29 Then ' gallon
                     strValue = Counters(ccIndex)
                     Call ComputeGallonCount(strValue, oSensor, .Poll / 1000, (.Index * 8) + ccIndex, sPort)
-                ElseIf .get_FunctionType(ccIndex) = 31 Then ' watts
+                ElseIf .FunctionType(ccIndex) = 31 Then ' watts
                     strValue = Counters(ccIndex)
                     Call ComputeWattCount(strValue, oSensor, .Poll / 1000, (.Index * 8) + ccIndex, sPort)
-                ElseIf .get_FunctionType(ccIndex) = 10 Then ' Lightning Count
+                ElseIf .FunctionType(ccIndex) = 10 Then ' Lightning Count
                     strValue = Counters(ccIndex)
                     Call ComputeLightningCount(strValue, oSensor, .Poll / 1000, (.Index * 8) + ccIndex, sPort)
-                ElseIf .get_FunctionType(ccIndex) = 15 Then ' Generic Counter
+                ElseIf .FunctionType(ccIndex) = 15 Then ' Generic Counter
                     strValue = Counters(ccIndex)
                     Call ComputeUser0Count(strValue, oSensor, .Poll / 1000, (.Index * 8) + ccIndex, sPort)
-                ElseIf .get_FunctionType(ccIndex) = 17 Then ' Generic Counter 17 Not Zapped
+                ElseIf .FunctionType(ccIndex) = 17 Then ' Generic Counter 17 Not Zapped
                     strValue = Counters(ccIndex)
                     Call ComputeUser2Count(strValue, oSensor, .Poll / 1000, (.Index * 8) + ccIndex, sPort)
                 End If
             Next ccPrior
             ' When counters 0 and 2 share a type, their sum is also reported on slot 4. For
             ' example, 120 and 30 give "150".
-            If .get_FunctionType(0) = .get_FunctionType(2) Then
-                If .get_FunctionType(0) = 4 Then 'Rain
+            If .FunctionType(0) = .FunctionType(2) Then
+                If .FunctionType(0) = 4 Then 'Rain
                     strValue = CStr(Val(Counters(0)) + Val(Counters(2)))
                     Call ComputeRainCount(strValue, oSensor, .Poll / 1000, (.Index * 8) + 4, sPort)
-                ElseIf .get_FunctionType(0) = 29 Then 'Gallon
+                ElseIf .FunctionType(0) = 29 Then 'Gallon
                     strValue = CStr(Val(Counters(0)) + Val(Counters(2)))
                     Call ComputeGallonCount(strValue, oSensor, .Poll / 1000, (.Index * 8) + 4, sPort)
-                ElseIf .get_FunctionType(0) = 31 Then 'Watt
+                ElseIf .FunctionType(0) = 31 Then 'Watt
                     strValue = CStr(Val(Counters(0)) + Val(Counters(2)))
                     Call ComputeWattCount(strValue, oSensor, .Poll / 1000, (.Index * 8) + 4, sPort)
-                ElseIf .get_FunctionType(0) = 10 Then 'Lightning
+                ElseIf .FunctionType(0) = 10 Then 'Lightning
                     strValue = CStr(Val(Counters(0)) + Val(Counters(2)))
                     Call ComputeLightningCount(strValue, oSensor, .Poll / 1000, (.Index * 8) + 4, sPort)
                 End If
@@ -237,7 +237,7 @@ DS2423Error:
 
         If Not SensorDictionary.ContainsKey(address) Then
             AddSensor(Adapter.getDeviceContainer(address), address, 0, sPort)
-            SensorDictionary.Item(address).set_FunctionType(1, 11)
+            SensorDictionary.Item(address).FunctionType(1) = 11
         End If
         oSensor = SensorDictionary.Item(address)
 
@@ -265,8 +265,8 @@ DS2423Error:
         End If
 
 
-        If oSensor.get_FunctionType(0) = 0 Or oSensor.get_FunctionType(1) = 11 Then
-            If oSensor.get_LowResolution(0) Then
+        If oSensor.FunctionType(0) = 0 Or oSensor.FunctionType(1) = 11 Then
+            If oSensor.LowResolution(0) Then
                 ' The resolution is written to the device only when it differs, so there is no
                 ' write on every pass. 0.5 converts faster than 0.0625.
                 If oDS18B20.getTemperatureResolution(state) <> 0.5 Then
@@ -313,23 +313,23 @@ DS2423Error:
 
                 With oSensor
                     Alarm = (setting_Renamed > setting)
-                    If .get_ReversePolarity(1) Then Alarm = Not Alarm
+                    If .ReversePolarity(1) Then Alarm = Not Alarm
                     ' The switch is reported on a change of state, or on the first reading after
                     ' the device was added.
-                    If Alarm <> .get_IsOn(1) Or .get_NewDevice(1) Then
-                        .set_NewDevice(1, False)
-                        .set_IsOn(1, Alarm)
+                    If Alarm <> .IsOn(1) Or .NewDevice(1) Then
+                        .NewDevice(1) = False
+                        .IsOn(1) = Alarm
                         If Alarm Then
-                            .set_Value(1, "1")
+                            .Value(1) = "1"
                         Else
-                            .set_Value(1, "0")
+                            .Value(1) = "0"
                         End If
                         Call FormatDiscrete(oSensor, 1, .Index * 8 + 1, "1")
                     End If
                     .Port = sPort
                     ' The value is compared as text and reported only when it changes.
-                    If .get_Value(0) <> setting_Renamed & "" Then
-                        .set_Value(0, setting_Renamed & "")
+                    If .Value(0) <> setting_Renamed & "" Then
+                        .Value(0) = setting_Renamed & ""
                         Call FormatAnalog(oSensor, 0, (.Index * 8), "")
                     End If
                 End With
@@ -360,19 +360,19 @@ DS18B20Error:
         With oSensor
             ' A high setting of 9999 selects a ±10% band around Calibration(1,0). With a set point
             ' of 70, the switch turns on above 77 and turns off at or below 63.
-            If .get_Calibration(1, 1) = 9999 Then
-                If .get_IsOn(1) Then
-                    nSwitchLimit = CSng(0.9 * .get_Calibration(1, 0))
+            If .Calibration(1, 1) = 9999 Then
+                If .IsOn(1) Then
+                    nSwitchLimit = CSng(0.9 * .Calibration(1, 0))
                 Else
-                    nSwitchLimit = CSng(1.1 * .get_Calibration(1, 0))
+                    nSwitchLimit = CSng(1.1 * .Calibration(1, 0))
                 End If
             Else
                 ' Otherwise Calibration(1,1) is the on threshold and Calibration(1,0) is the off
                 ' threshold. With 68 and 72, the switch turns on above 72 and off at or below 68.
-                If .get_IsOn(1) Then
-                    nSwitchLimit = .get_Calibration(1, 0)
+                If .IsOn(1) Then
+                    nSwitchLimit = .Calibration(1, 0)
                 Else
-                    nSwitchLimit = .get_Calibration(1, 1)
+                    nSwitchLimit = .Calibration(1, 1)
                 End If
             End If
         End With
@@ -404,7 +404,7 @@ TempSwitchError:
 
         If Not SensorDictionary.ContainsKey(address) Then
             AddSensor(Adapter.getDeviceContainer(address), address, 0, sPort)
-            SensorDictionary.Item(address).set_FunctionType(1, 11)
+            SensorDictionary.Item(address).FunctionType(1) = 11
         End If
         oSensor = SensorDictionary.Item(address)
 
@@ -431,8 +431,8 @@ TempSwitchError:
 
 
         ' Unlike the DS18B20 path, the resolution is set in state only, with no writeDevice call.
-        If oSensor.get_FunctionType(0) = 0 Or oSensor.get_FunctionType(1) = 11 Then
-            If oSensor.get_LowResolution(0) Then
+        If oSensor.FunctionType(0) = 0 Or oSensor.FunctionType(1) = 11 Then
+            If oSensor.LowResolution(0) Then
                 oDS1920.setTemperatureResolution(0.5, state)
             Else
                 oDS1920.setTemperatureResolution(0.1, state)
@@ -460,20 +460,20 @@ TempSwitchError:
 
                 With oSensor
                     Alarm = (setting_Renamed > setting)
-                    If .get_ReversePolarity(1) Then Alarm = Not Alarm
-                    If Alarm <> .get_IsOn(1) Or .get_NewDevice(1) Then
-                        .set_NewDevice(1, False)
-                        .set_IsOn(1, Alarm)
+                    If .ReversePolarity(1) Then Alarm = Not Alarm
+                    If Alarm <> .IsOn(1) Or .NewDevice(1) Then
+                        .NewDevice(1) = False
+                        .IsOn(1) = Alarm
                         If Alarm Then
-                            .set_Value(1, "1")
+                            .Value(1) = "1"
                         Else
-                            .set_Value(1, "0")
+                            .Value(1) = "0"
                         End If
                         Call FormatDiscrete(oSensor, 1, .Index * 8 + 1, "1")
                     End If
                     .Port = sPort
-                    If .get_Value(0) <> setting_Renamed & "" Then
-                        .set_Value(0, setting_Renamed & "")
+                    If .Value(0) <> setting_Renamed & "" Then
+                        .Value(0) = setting_Renamed & ""
                         Call FormatAnalog(oSensor, 0, (.Index * 8), "")
                     End If
                 End With

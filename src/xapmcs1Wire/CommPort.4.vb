@@ -477,6 +477,54 @@ DS2413err:
         ShowTime(" DS2413(2): ")
         Resume JustLeave
     End Function
+    ''' <summary>
+    ''' Polls a DS2408. A new device is registered with its eight channels as inputs; the state
+    ''' read here is handed to DS2408OWC. Returns True when the read failed.
+    ''' </summary>
+    Public Function DS2408(ByRef Adapter As DSPortAdapter, ByRef address As String, ByRef sPort As String) As Boolean
+        On Error GoTo DS2408err
+        Dim bFeedbackError As Boolean = False
+        Dim iChannel As Short
+        Dim oSensor As Sensor
+        Dim oOWC As OneWireContainer
+        Dim oTMEX As OneWireContainer29
+        Dim sError As String
+        Dim state() As SByte
+        'If the unit doesn't exist, add it
+        If Not SensorDictionary.ContainsKey(address) Then
+            oOWC = Adapter.getDeviceContainer(address)
+            AddSensor(oOWC, address, 11, sPort)
+            For iChannel = 1 To 7
+                SensorDictionary(address).FunctionType(iChannel) = 11
+            Next
+        End If
+        oSensor = SensorDictionary(address)
+        With oSensor
+            If .HubChannel < 0 Then .HubChannel = gHubChannel
+            .HubDevice = gHubDevice
+            oOWC = Adapter.getDeviceContainer(address)
+            oTMEX = oOWC
+            .OWC = oOWC
+            .Present = oTMEX.isPresent
+            If .Present Then
+                state = oTMEX.readDevice()
+                bFeedbackError = DS2408OWC(oSensor, state)
+            End If
+        End With
+JustLeave:
+        oSensor = Nothing
+        oOWC = Nothing
+        oTMEX = Nothing
+        DS2408 = bFeedbackError
+        Exit Function
+DS2408err:
+        sError = Err.Description & " at " & Erl()
+        FormatError(address, sError)
+        ShowTime(" DS2408: ")
+        bFeedbackError = True
+        Resume JustLeave
+    End Function
+
     ' Support Components - IO Extender 8 Lines
     Public Function DS2408OWC(ByRef oSensor As Sensor, ByRef state() As SByte) As Boolean
         ' DS2408 OWC(OneWireContainer)

@@ -19,7 +19,7 @@ Partial Module CommPort
     ''' carrying iRetry + 1. Nothing is sent for serial numbers ending in "01" or "81", or when the
     ''' adapter cannot be resolved.
     ''' </summary>
-    Public Sub OneWireOutput(ByRef oSensor As xapmcs1Wire.Sensor, ByRef Value As Object, ByRef iChannel As Short, ByRef iRetry As Short)
+    Public Sub OneWireOutput(ByRef oSensor As Sensor, ByRef Value As Object, ByRef iChannel As Short, ByRef iRetry As Short)
         Dim thisAdapter As DSPortAdapter
         Dim DeviceID As String
         Dim pChanged As Boolean

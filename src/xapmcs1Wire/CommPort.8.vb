@@ -47,13 +47,6 @@ Partial Module CommPort
         Public wMilliseconds As Short
     End Structure
 
-    Private Structure RECT
-
-        Public Left_Renamed As Integer
-        Public Top As Integer
-        Public Right_Renamed As Integer
-        Public Bottom As Integer
-    End Structure
 
 
     '********************************************************************************************
@@ -609,7 +602,7 @@ PROC_ERR:
 1130:
             If SensorDictionary.ContainsKey(gHubDevice) Then
 1140:
-                sChannelText = SensorDictionary.Item(gHubDevice).Item(lCurrentChannel)
+                sChannelText = SensorDictionary.Item(gHubDevice).Name(lCurrentChannel)
 1150:
             Else
 1160:
@@ -654,7 +647,7 @@ PROC_ERR:
                     Dim sqTemp1 As SensorQueue
                     Try
                         For Each sqTemp1 In OutputQueue
-                            bTempString &= sqTemp1.Sensor.Item(sqTemp1.Channel) & ", "
+                            bTempString &= sqTemp1.Sensor.Name(sqTemp1.Channel) & ", "
                         Next
                     Catch ex As Exception
 

@@ -102,9 +102,16 @@ ErrHandler:
         RightPart = Right(s, 25000)
     End Function
 
+    ''' <summary>
+    ''' Adds one line to the communication echo shown on the /comm page, keeping its last part.
+    ''' </summary>
+    Public Sub Echo(ByVal sPrefix As String, ByVal sTime As String, ByVal sText As String, ByVal sSuffix As String)
+        gEchoText = RightPart(gEchoText & sPrefix & sTime & " " & sText & sSuffix & vbCrLf)
+    End Sub
+
 #Region "Barometer Computation"
 
-    Public Sub ComputeBarometer(ByRef oSensor As HAWindow.Sensor, ByRef xvalue As Single, ByRef iChannel As Short, ByRef iIndex As Short)
+    Public Sub ComputeBarometer(ByRef oSensor As Sensor, ByRef xvalue As Single, ByRef iChannel As Short, ByRef iIndex As Short)
         On Error GoTo ErrHandler
         Dim strVal As String
         Dim newValue As Single = xvalue
@@ -116,7 +123,7 @@ ErrHandler:
         End If
 
         With oSensor
-            If .Calibration(iChannel) <> 0 Then
+            If .Calibration(iChannel, 0) <> 0 Then
                 strVal = Calibrate(.serialNumber, CStr(newValue), 0)
             Else
                 strVal = newValue
@@ -176,7 +183,7 @@ ErrHandler:
 
                     If .FunctionType(iChannel) = HubDS2438FunctionType.eTemperature Or .FunctionType(iChannel) = HubDS18B20FunctionType.eTemperature Then
                         ' Temperature calibration is an additive offset.
-                        retVal = CStr(CSng(strValue) + .Calibration(iChannel))
+                        retVal = CStr(CSng(strValue) + .Calibration(iChannel, 0))
 
                     ElseIf .FunctionType(iChannel) = HubDS2423FunctionType.eRain Or .FunctionType(iChannel) = HubDS2423FunctionType.eWind Then
 
@@ -184,9 +191,9 @@ ErrHandler:
                         ' returned only after that many calls return the old value. With
                         ' Calibration 2, two calls keep the old value and the third passes the new
                         ' one. The countdown restarts whenever the reading matches again.
-                        If .Calibration(iChannel) = 0 Or strValue = .Value(iChannel) Then
+                        If .Calibration(iChannel, 0) = 0 Or strValue = .Value(iChannel) Then
                             retVal = strValue
-                            .History(iChannel) = .Calibration(iChannel)
+                            .History(iChannel) = .Calibration(iChannel, 0)
                         Else
                             xhistory = .History(iChannel)
                             If xhistory <= 0 Then
@@ -211,7 +218,7 @@ ErrHandler:
                                 fDirection = fDirection + 360
                             End If
 
-                            .History(iChannel) = (.History(iChannel) * .Calibration(iChannel)) + ((1 - .Calibration(iChannel)) * fDirection)
+                            .History(iChannel) = (.History(iChannel) * .Calibration(iChannel, 0)) + ((1 - .Calibration(iChannel, 0)) * fDirection)
                             ' Folds the smoothed angle back into the range 0..360.
                             If .History(iChannel) > 360 Then
                                 .History(iChannel) = .History(iChannel) - 360
@@ -221,7 +228,7 @@ ErrHandler:
 
                         Else
                             ' Apply digital smoothing
-                            .History(iChannel) = (.History(iChannel) * .Calibration(iChannel)) + ((1 - .Calibration(iChannel)) * CSng(strValue))
+                            .History(iChannel) = (.History(iChannel) * .Calibration(iChannel, 0)) + ((1 - .Calibration(iChannel, 0)) * CSng(strValue))
                         End If
 
                         ' Negative function types have no Significant_Digits entry, so their value
@@ -273,8 +280,8 @@ ErrHandler:
             End If
         Next
 
-        Dim OneSensor As HAWindow.Sensor
-        Dim TwoSensor As HAWindow.Sensor
+        Dim OneSensor As Sensor
+        Dim TwoSensor As Sensor
         If SensorDictionary.ContainsKey(OneId) And SensorDictionary.ContainsKey(TwoId) Then
 
             OneSensor = SensorDictionary.Item(OneId)
@@ -359,23 +366,23 @@ ErrHandler:
 
 #Region "Computation for GP Counters"
 
-    Sub ComputeLightningCount(ByRef AbsoluteCount As String, ByRef oSensor As HAWindow.Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
+    Sub ComputeLightningCount(ByRef AbsoluteCount As String, ByRef oSensor As Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
         ' All GP counters share ComputeWaterCount and differ only in the counter type passed.
         ComputeWaterCount(HubDS2423CounterType.eLightning, AbsoluteCount, oSensor, SampleInterval, iIndex, sPort)
     End Sub
-    Sub ComputeGallonCount(ByRef AbsoluteCount As String, ByRef oSensor As HAWindow.Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
+    Sub ComputeGallonCount(ByRef AbsoluteCount As String, ByRef oSensor As Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
         ComputeWaterCount(HubDS2423CounterType.eGallon, AbsoluteCount, oSensor, SampleInterval, iIndex, sPort)
     End Sub
-    Sub ComputeRainCount(ByRef AbsoluteCount As String, ByRef oSensor As HAWindow.Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
+    Sub ComputeRainCount(ByRef AbsoluteCount As String, ByRef oSensor As Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
         ComputeWaterCount(HubDS2423CounterType.eRain, AbsoluteCount, oSensor, SampleInterval, iIndex, sPort)
     End Sub
-    Sub ComputeWattCount(ByRef AbsoluteCount As String, ByRef oSensor As HAWindow.Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
+    Sub ComputeWattCount(ByRef AbsoluteCount As String, ByRef oSensor As Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
         ComputeWaterCount(HubDS2423CounterType.eWatt, AbsoluteCount, oSensor, SampleInterval, iIndex, sPort)
     End Sub
-    Sub ComputeUser0Count(ByRef AbsoluteCount As String, ByRef oSensor As HAWindow.Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
+    Sub ComputeUser0Count(ByRef AbsoluteCount As String, ByRef oSensor As Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
         ComputeWaterCount(HubDS2423CounterType.eUser0, AbsoluteCount, oSensor, SampleInterval, iIndex, sPort)
     End Sub
-    Sub ComputeUser2Count(ByRef AbsoluteCount As String, ByRef oSensor As HAWindow.Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
+    Sub ComputeUser2Count(ByRef AbsoluteCount As String, ByRef oSensor As Sensor, ByRef SampleInterval As Short, ByRef iIndex As Short, ByRef sPort As String)
         ComputeWaterCount(HubDS2423CounterType.eUser2, AbsoluteCount, oSensor, SampleInterval, iIndex, sPort)
     End Sub
 

@@ -223,6 +223,7 @@ Partial Module Common
     Public OutputQueue As Generic.Queue(Of SensorQueue)
     Public MessageDisplayCollection As Collection
     Public Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hwnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
+    Public Const SW_SHOWNORMAL As Integer = 1
     Public Declare Function apiURLDownloadToFile Lib "urlmon" Alias "URLDownloadToFileA" (ByVal pCaller As Integer, ByVal szURL As String, ByVal szFileName As String, ByVal dwReserved As Integer, ByVal lpfnCB As Integer) As Integer
     Public gExcludeBanner As Boolean
     Public gFooterTitle As Boolean
@@ -1121,6 +1122,95 @@ ErrorHandler:
     End Function
     Public Function InitIO(ByRef Port As Integer) As String
         Return (InitHW(Port))
+    End Function
+    ''' <summary>
+    ''' Sets up the tables and collections the rest of the program reads, loads the settings and
+    ''' starts the polling. With no adapter known the ports are searched first; the bus is then
+    ''' scanned, which gives every device its container. Returns "" or the error text.
+    ''' </summary>
+    Public Function InitHW(ByRef Port As Integer) As String
+        Dim oQueue As SensorQueue
+        On Error GoTo ErrorHandler
+        InitHW = ""
+        ' One name per j constant, indexed by it.
+        DeviceTypeName = New String() {"Temperature", "Wind Direction", "Wind Speed", "Wind Gust", "Rain Today", _
+            "Rain Rate", "Humidity", "Humidity Rate", "Barometer", "Barometer Rate", "Lightning", "Switch", "Relay", _
+            "Index", "Distance", "User0", "User1", "User2", "User3", "Thermocron", "Voltage", "pH", "Barometer AAG", _
+            "Moisture", "Minutes", "Status", "Rain Month", "Dew Point", "Text", "Gallon Today", "Gallon Rate", _
+            "Wattage Today", "Wattage Rate", "Hub Switch", "X10", "Sunlight", "Unknown", "Sum"}
+        ReDim Significant_Digits(UBound(DeviceTypeName))
+        gSensorTypeSuffix = New String() {"T", "WD", "WS", "WG", "RT", "RR", "H", "HR", "B", "BR", "L", "S", "R", _
+            "I", "D", "U0", "U1", "U2", "U3", "TC", "V", "PH", "BA", "M", "MN", "ST", "RM", "DP", "TX", "GT", "GR", _
+            "WT", "WR", "HS", "X", "SL", "UN", "SM"}
+        Degree = "&deg;"
+        gDecimalCharacter = Replace(hs.GetIniSetting("ONEWIRE", "decimalcharacter", ".", "xapmcs1Wire.ini"), """", "")
+        ' Compass points of the 22.5 degree sectors; 360 degrees is north again.
+        dirTable = New String() {"N", "NNE", "NE", "ENE", "E", "ESE", "SE", "SSE", "S", "SSW", "SW", "WSW", "W", _
+            "WNW", "NW", "NNW", "N"}
+        ' DS2450 channel A to D voltages of the 16 wind-vane positions: each of the eight reed
+        ' switches pulls one channel to 0 V (first four) or 2.5 V (last four); between two
+        ' switches both are closed. An open channel reads 4.6 V.
+        conv_table(0) = New Single() {0, 4.6, 4.6, 4.6}
+        conv_table(1) = New Single() {0, 0, 4.6, 4.6}
+        conv_table(2) = New Single() {4.6, 0, 4.6, 4.6}
+        conv_table(3) = New Single() {4.6, 0, 0, 4.6}
+        conv_table(4) = New Single() {4.6, 4.6, 0, 4.6}
+        conv_table(5) = New Single() {4.6, 4.6, 0, 0}
+        conv_table(6) = New Single() {4.6, 4.6, 4.6, 0}
+        conv_table(7) = New Single() {2.5, 4.6, 4.6, 0}
+        conv_table(8) = New Single() {2.5, 4.6, 4.6, 4.6}
+        conv_table(9) = New Single() {2.5, 2.5, 4.6, 4.6}
+        conv_table(10) = New Single() {4.6, 2.5, 4.6, 4.6}
+        conv_table(11) = New Single() {4.6, 2.5, 2.5, 4.6}
+        conv_table(12) = New Single() {4.6, 4.6, 2.5, 4.6}
+        conv_table(13) = New Single() {4.6, 4.6, 2.5, 2.5}
+        conv_table(14) = New Single() {4.6, 4.6, 4.6, 2.5}
+        conv_table(15) = New Single() {0, 4.6, 4.6, 2.5}
+        ' The ONEWIRE keys of the settings form, named as its fields.
+        xAPModule.gArrIniKey = New String() {"NorthDirection", "NorthDirection2", "ExcludeBanner", "FooterTitle", _
+            "AlarmingSwitches", "metrictemp", "metricbaro", "metricrain", "metricwind", "slowweight", "fastweight", _
+            "DSPort", "minimumhumidity", "NoSerialFilter", "limithumidity", "Background", "httpport", "AdapterType", _
+            "StyleSheet", "HeaderLinks", "ShowIcons", "HSHeader", "uid", "displaykey", "windcalibration", _
+            "waterflowcalibration", "rainfallcalibration", "wattagecalibration", "waterflowweight", "rainfallweight", _
+            "wattageweight", "barocalibrationoffset", "barocalibrationslope", "lcdtype", "LCDRows", "LCDCols", _
+            "ShowRejected", "RetainRejected", "DebugLog", "showsignificantdigits", "sendbscinfo", "user0calibration", _
+            "user2calibration", "user0weight", "user2weight", "user0label", "user1label", "user2label", "user3label", _
+            "user0units", "user1units", "user2units", "user3units"}
+        xAPModule.gArrIniDefault = New String() {"0", "0", "False", "False", "False", "False", "False", "False", "0", _
+            "10", "1", "", "20", "False", "False", "E0E0E0", "8014", "DS9097U_DS9480", "xapmcs1Wire\StyleNoBody.css", _
+            "xapmcs1Wire\Links.htm", "1", "0", "FF.0005:00", "True", "1", "1", "1", "1", "1", "1", "1", "0", "1", "0", _
+            "2", "16", "1", "0", "0", "0", "0", "1", "1", "1", "1", "", "", "", "", "", "", "", ""}
+        SensorDictionary = New Generic.Dictionary(Of String, Sensor)(StringComparer.CurrentCultureIgnoreCase)
+        BarometerDictionary = New Generic.Dictionary(Of String, OneWireContainer12)(StringComparer.CurrentCultureIgnoreCase)
+        PollDictionary = New Generic.Dictionary(Of String, PollTimer)
+        sensorQueueCollection = New Generic.Dictionary(Of String, SensorQueue)(StringComparer.CurrentCultureIgnoreCase)
+        OutputQueue = New Generic.Queue(Of SensorQueue)
+        MessageDisplayCollection = New Collection
+        ' sendbscinfo counts BSCTimer ticks of one minute.
+        xAPModule.BSCTimer = New System.Timers.Timer(60000)
+        ' Settings that the form does not post.
+        For Each s As String In New String() {"DSSampleInterval", "DS9097SwitchInterval", "ds2540voltage"}
+            SetIniValue(s, "")
+        Next
+        SetDefaultPolling()
+        InitINIVariables()
+        SetSignificantDigits()
+        ' With no adapter known the ports are searched; then every port is scanned.
+        If AdapterDictionary.Count = 0 Then
+            oQueue = New SensorQueue
+            oQueue.RequestType = RequestType.Ports
+            CommPort.GetSensorData(oQueue)
+        End If
+        oQueue = New SensorQueue
+        oQueue.RequestType = RequestType.Search
+        CommPort.GetSensorData(oQueue)
+        initializationComplete = True
+ExitHere:
+        Exit Function
+ErrorHandler:
+        InitHW = Err.Description
+        hsWritelog("xapmcs1Wire", "InitHW " & Err.Description)
+        Resume ExitHere
     End Function
     Public Sub SaveSensors()
         On Error GoTo ErrorHandler

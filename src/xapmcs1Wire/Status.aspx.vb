@@ -1612,6 +1612,70 @@ ErrorHandler:
         Next
     End Function
 
+    ''' <summary>
+    ''' The device types that channel iChannel of a device of family sFamily may take, as
+    ''' ",a,b," for ControlPulldown. "" leaves the channel out of the table. A counter channel that
+    ''' keeps the running total gets "Cum" added.
+    ''' </summary>
+    Private Function ValidTypes(ByVal sFamily As String, ByVal iChannel As Short) As String
+        Dim Counter As String = jWindSpeed & "," & jRainToday & "," & jLightning & "," & jUser0 & "," & jUser2 & "," & jGallonToday & "," & jWattToday
+        ValidTypes = ""
+        Select Case UCase(sFamily)
+            Case "10", "22", "28" ' thermometers with their alarm switch
+                If iChannel = 0 Then ValidTypes = "," & jTemperature & ","
+                If iChannel = 1 Then ValidTypes = "," & jSwitch & ","
+            Case "21"
+                If iChannel = 0 Then ValidTypes = "," & jTemperature & "," & jThermocron & ","
+            Case "41"
+                If iChannel = 0 Then ValidTypes = "," & jHumidity & ","
+                If iChannel = 1 Then ValidTypes = "," & jTemperature & ","
+            Case "26"
+                Select Case iChannel
+                    Case 0 : ValidTypes = "," & jHumidity & "," & jBarometer & "," & jWindDirection & ","
+                    Case 1 : ValidTypes = "," & jTemperature & ","
+                    Case 2, 3, 4 : ValidTypes = "," & jVoltage & ","
+                    Case 5 : ValidTypes = "," & jSunlight & ","
+                    Case 6 : ValidTypes = "," & jSwitch & ","
+                    Case 7 : ValidTypes = "," & jBarometerRate & ","
+                End Select
+            Case "30"
+                If iChannel = 0 Then ValidTypes = "," & jMoisture & ","
+                If iChannel = 1 Then ValidTypes = "," & jTemperature & ","
+                If iChannel = 2 Then ValidTypes = "," & jVoltage & ","
+            Case "1D"
+                Select Case iChannel
+                    Case 0, 2 : ValidTypes = "," & Counter & ","
+                    Case 1 : ValidTypes = "," & jWindGust & ","
+                    Case 3, 4, 7 : ValidTypes = "," & jRainRate & "," & jLightning & "," & jUser1 & "," & jUser3 & "," & jGallonRate & "," & jWattRate & ","
+                    Case 5, 6 : ValidTypes = "," & Counter & ",Cum"
+                End Select
+            Case "20"
+                If iChannel = 0 Then ValidTypes = "," & jWindDirection & "," & jDistance & ","
+                If iChannel >= 2 And iChannel <= 5 Then ValidTypes = "," & jVoltage & "," & jSwitch & ","
+            Case "05"
+                If iChannel = 0 Then ValidTypes = "," & jSwitch & "," & jRelay & ","
+            Case "12"
+                If iChannel = 0 Then ValidTypes = "," & jSwitch & "," & jRelay & "," & jBarometerAAG & ","
+                If iChannel = 1 Then ValidTypes = "," & jSwitch & "," & jRelay & "," & jTemperature & ","
+                If iChannel = 7 Then ValidTypes = "," & jBarometerRate & ","
+            Case "3A"
+                If iChannel <= 1 Then ValidTypes = "," & jSwitch & "," & jRelay & ","
+            Case "29"
+                ValidTypes = "," & jSwitch & "," & jRelay & ","
+                If iChannel = IOX8Pin.LCD Then ValidTypes = ValidTypes & jWindDirection & "," & jIndex & "," & jText & ","
+            Case "1F"
+                If iChannel <= 1 Then ValidTypes = "," & jHubSwitch & ","
+            Case "EF"
+                If iChannel <= 3 Then ValidTypes = "," & jHubSwitch & ","
+            Case "2C"
+                If iChannel = 0 Then ValidTypes = "," & jIndex & ","
+            Case "01", "81", "09"
+                If iChannel = 0 Then ValidTypes = "," & jSwitch & ","
+            Case Else
+                If iChannel = 0 Then ValidTypes = "," & jStatus & ","
+        End Select
+    End Function
+
     Private Function ControlPulldown(ByRef sName As String, ByRef iType As Short, ByRef sValidTypes As String) As String
         '10:
         On Error GoTo ErrorHandler

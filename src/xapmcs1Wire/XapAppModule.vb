@@ -21,6 +21,10 @@ Module XapAppModule
 
     Public Const PLUGIN_NAME As String = "xapmcs1Wire"
     Public Const PLUGIN_DEBUG As String = "xapmcs1Wire_Debug"
+    ''' <summary>
+    ''' When set, tsoNet logs each file it closes.
+    ''' </summary>
+    Public gDebugLogCommand As Boolean
 
 
     Public Const XAP_INI_FILE As String = "xapmcs1Wire.ini"
