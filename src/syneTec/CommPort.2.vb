@@ -162,6 +162,7 @@ CatchAll:
         gBusySearching = True
         GetDS9097DataOnce(sPortIn)
         gBusySearching = False
+        SaveSensors()
     End Sub
 
     Private Sub SwitchTimer_Tick(ByVal sender As Object, ByVal eventArgs As System.Timers.ElapsedEventArgs) Handles SwitchTimer.Elapsed
@@ -214,12 +215,13 @@ CatchAll:
         Dim iPort As Integer
 
         ShowTime("GetDS9097DataOnce Port=" & sPort & ",bStillPolling=" & CStr(bStillPolling))
-        ' A scan already in progress is not interrupted, so this call only prepares SwitchTimer.
+        ' A scan already in progress is not interrupted: SwitchTimer runs the scan again once it ends.
         If bStillPolling = True Then
             If SwitchTimer Is Nothing Then SwitchTimer = New System.Timers.Timer
             With SwitchTimer
                 .Stop()
                 .Interval = 100
+                .Start()
             End With
         Else
             adapter = SetAdapterPort(sPortIn)
@@ -424,6 +426,8 @@ CatchAll:
             hsWritelog("syneTec", "SetAdapterPort=" & sPort & ", Err#=" & CStr(Err.Number) & ",Err Desc=" & Err.Description)
             adapter = Nothing
         End Try
+        ' AAGBaro and DS2890Write work through the adapter last set up.
+        Common.adapter = adapter
         Return adapter
 
     End Function
@@ -471,7 +475,7 @@ CatchAll:
                                             ' Addresses compare case-insensitively, and only the
                                             ' matching device is read.
                                             If LCase(adapter.getAddressAsString()) = LCase(.serialNumber) Then
-                                                DS2423(adapter, adapter.getAddressAsString(), .Port)
+                                                DoSensorFamily(adapter, adapter.getAddressAsString(), .Port, GetDeviceFamily(adapter.getDeviceContainer(.serialNumber).getName))
                                             End If
                                             valid = adapter.findNextDevice()
                                         End While

@@ -95,7 +95,7 @@ ErrorHandler: hsWritelog("syneTec", "MessageASP") : Resume ExitSub
 		Dim sData As String
         Dim sMessages As FastString
 
-		Dim sFile As String = xAPModule.gHomeseerPath & "\Data\syneTec.txt"
+		Dim sFile As String = Path.Combine(xAPModule.gHomeseerPath, "Data", "syneTec.txt")
 
 		' A missing log file gives an empty cell, not an error.
 		If Not File.Exists(sFile) Then

@@ -2,6 +2,35 @@ Imports com.dalsemi.onewire.container
 
 Namespace xapmcs1Wire
 Partial Module CommPort
+    ''' <summary>
+    ''' The fast switch cycle, every DS9097SwitchInterval milliseconds when that is above 0.
+    ''' </summary>
+    Public WithEvents SwitchCycleTimer As System.Timers.Timer
+
+    ''' <summary>
+    ''' Polls the switches of every port between the normal polls: presence, DS2405 and DS2408
+    ''' through PollDS9097Switches, then the DS2406 through their alarm when AlarmingSwitches is
+    ''' set or directly when not, then the wind gust. It waits while a scan or poll holds the bus.
+    ''' </summary>
+    Private Sub SwitchCycleTimer_Tick(ByVal sender As Object, ByVal eventArgs As System.Timers.ElapsedEventArgs) Handles SwitchCycleTimer.Elapsed
+        Dim i As Short
+        On Error GoTo CatchAll
+        SwitchCycleTimer.Enabled = False
+        If Not (bStillPolling Or gBusySearching Or gGetSensorBusy) And DSPort <> "" Then
+            For i = 0 To UBound(DSPortArray)
+                PollDS9097Switches(DSPortArray(i))
+                If AlarmingSwitches Then PollAlarmingDevices(DSPortArray(i)) Else GetSwitchData(DSPortArray(i))
+                ComputeWindGust(DSPortArray(i))
+            Next i
+        End If
+CleanUp:
+        SwitchCycleTimer.Enabled = True
+        Exit Sub
+CatchAll:
+        hsWritelog("xapmcs1Wire", "SwitchCycleTimer")
+        Resume CleanUp
+    End Sub
+
     Public Sub PollDS9097Switches(ByRef sPort As String)
         ' poll DS2406  and DS2408 switches on 1-wire net
         Dim AdapterObject As com.dalsemi.onewire.adapter.DSPortAdapter

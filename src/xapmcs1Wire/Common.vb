@@ -1125,7 +1125,7 @@ ErrorHandler:
     End Function
     ''' <summary>
     ''' Sets up the tables and collections the rest of the program reads, loads the settings and
-    ''' starts the polling. With no adapter known the ports are searched first; the bus is then
+    ''' starts the polling. With no port saved the adapters are searched first; the bus is then
     ''' scanned, which gives every device its container. Returns "" or the error text.
     ''' </summary>
     Public Function InitHW(ByRef Port As Integer) As String
@@ -1195,8 +1195,10 @@ ErrorHandler:
         SetDefaultPolling()
         InitINIVariables()
         SetSignificantDigits()
-        ' With no adapter known the ports are searched; then every port is scanned.
-        If AdapterDictionary.Count = 0 Then
+        CommPort.SwitchCycleTimer = New System.Timers.Timer(Math.Max(DS9097SwitchInterval, 1))
+        CommPort.SwitchCycleTimer.Enabled = (DS9097SwitchInterval > 0)
+        ' With no port saved yet the adapters are searched; then every port is scanned.
+        If Replace(hs.GetIniSetting("ONEWIRE", "DSPort", "", "xapmcs1Wire.ini"), """", "") = "" Then
             oQueue = New SensorQueue
             oQueue.RequestType = RequestType.Ports
             CommPort.GetSensorData(oQueue)

@@ -86,7 +86,7 @@ ErrorHandler:
         fsReturn.Add(" V")
         oAssm = System.Reflection.Assembly.GetExecutingAssembly
         fsReturn.Add(oAssm.GetName.Version.ToString)
-        oVersion = System.Diagnostics.FileVersionInfo.GetVersionInfo(gHomeseerPath & "\" & "xapmcs1Wire.exe")
+        oVersion = System.Diagnostics.FileVersionInfo.GetVersionInfo(IO.Path.Combine(gHomeseerPath, "xapmcs1Wire.exe"))
         fsReturn.Add("/" & oVersion.FileMajorPart & "." & oVersion.FileMinorPart & "." & oVersion.FileBuildPart & "." & oVersion.FilePrivatePart)
         vercpyAttr = CType(oAssm.GetCustomAttributes(GetType(System.Reflection.AssemblyCopyrightAttribute), False)(0), System.Reflection.AssemblyCopyrightAttribute)
         fsReturn.Add(" ")

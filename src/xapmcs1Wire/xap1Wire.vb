@@ -35,10 +35,10 @@ Friend Class xap1Wire
 
 
         'Copy the new xapmcs1Wire.ini from the previous branelorXap1Wire.ini file, if the new one not exists.
-        If Not File.Exists(gHomeseerPath & "\Config\" & XAP_INI_FILE) Then
+        If Not File.Exists(Path.Combine(gHomeseerPath, "Config", XAP_INI_FILE)) Then
             ' The copy only fills in a missing file and never overwrites an existing one.
-            If File.Exists(gHomeseerPath & "\Config\branelorXap1Wire.ini") Then
-                File.Copy(gHomeseerPath & "\Config\branelorXap1Wire.ini", gHomeseerPath & "\Config\" & XAP_INI_FILE)
+            If File.Exists(Path.Combine(gHomeseerPath, "Config", "branelorXap1Wire.ini")) Then
+                File.Copy(Path.Combine(gHomeseerPath, "Config", "branelorXap1Wire.ini"), Path.Combine(gHomeseerPath, "Config", XAP_INI_FILE))
             End If
         End If
         'End of Copy.

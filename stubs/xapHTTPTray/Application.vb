@@ -40,10 +40,10 @@ Namespace xapHTTPTray
             End Try
         End Function
 
-        ''' <summary>The program's folder: the folder it was started in (the current directory).</summary>
+        ''' <summary>The program's folder: the folder that holds the program.</summary>
         Public Function GetAppPath() As String
             Try
-                Return Environment.CurrentDirectory
+                Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd(IO.Path.DirectorySeparatorChar)
             Catch ex As Exception
                 Return "."
             End Try

@@ -92,7 +92,7 @@ Namespace xapHTTPTray
 
         Private Function FilePath(ByVal sFile As String) As String
             Dim sName As String = CStr(sFile).Replace("\"c, IO.Path.DirectorySeparatorChar)
-            Return IO.Path.GetFullPath(IO.Path.Combine(Environment.CurrentDirectory, "Config", sName))
+            Return IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config", sName))
         End Function
 
         ''' <summary>The cached file; read again when the file on disk changed and nothing is pending.</summary>
