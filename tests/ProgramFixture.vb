@@ -16,7 +16,9 @@ Public Class ProgramFixture
     Public Const XapSendPort As Integer = 13640
     Public Const HttpPort As Integer = 18014
 
-    Public ReadOnly Form As xap1Wire
+    Friend ReadOnly Form As xap1Wire
+    ''' <summary>The log as it stood when Load returned.</summary>
+    Public ReadOnly StartLog As String
     Public ReadOnly StartedAt As Date = Now
     Private ReadOnly oListener As UdpClient
     Private ReadOnly oReceived As New List(Of String)
@@ -38,6 +40,8 @@ Public Class ProgramFixture
         t.Start()
         Form = New xap1Wire()
         Form.xap1Wire_Load(Form, EventArgs.Empty)
+        Dim sLog As String = Path.Combine(sBase, "Data", "syneTec.txt")
+        StartLog = If(File.Exists(sLog), File.ReadAllText(sLog), "")
     End Sub
 
     Private Sub Listen()
@@ -57,8 +61,8 @@ Public Class ProgramFixture
     Public Function Sent(ByVal iFrom As Integer, ParamArray sParts() As String) As List(Of String)
         Dim oFound As New List(Of String)
         SyncLock oReceived
-            For i As Integer = iFrom To oReceived.Count - 1
-                If sParts.All(Function(p) oReceived(i).IndexOf(p, StringComparison.OrdinalIgnoreCase) >= 0) Then oFound.Add(oReceived(i))
+            For Each sMessage As String In oReceived.Skip(iFrom)
+                If sParts.All(Function(p) sMessage.IndexOf(p, StringComparison.OrdinalIgnoreCase) >= 0) Then oFound.Add(sMessage)
             Next
         End SyncLock
         Return oFound

@@ -322,10 +322,12 @@ CatchAll:
                                     End If
                                     ' A device whose address or container lookup failed is still
                                     ' echoed, but it is not dispatched.
+                                    ' Trunk devices are seen from every branch too: a device already
+                                    ' found in this scan keeps the hub and channel it was found on.
                                     If Err.Number Then
                                         ShowTime("GetDS9097Data  for port " & sPort)
                                         Err.Clear()
-                                    Else
+                                    ElseIf Not (HubChannel >= 0 AndAlso SensorDictionary.ContainsKey(dvname) AndAlso SensorDictionary(dvname).Present) Then
                                         DoSensorFamily(adapter, dvname, sPort, family)
                                     End If
 

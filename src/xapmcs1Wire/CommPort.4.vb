@@ -41,11 +41,9 @@ Partial Module CommPort
             ' re-armed.
             On Error Resume Next 'Assign default values to trackers, if not already defined
 
-            'Test for Empty Values
-            'Else: The HubDevice (Device Number on Hub) and the BankNumber are already assigned from HubTrcks cache
-            If .HubChannel < 0 Then .HubChannel = gHubChannel 'Value Already in Cache
-            ' HubDevice is overwritten on every poll from the current message. HubChannel is only
-            ' filled while it is still unset (negative).
+            If Not (.HubChannel < 0) Then .HubChannel = gHubChannel
+            ' HubDevice is overwritten on every poll from the current message. HubChannel keeps a
+            ' negative (trunk) value and otherwise takes the channel being scanned.
             .HubDevice = gHubDevice 'Value from message
 
             oOWC = Adapter.getDeviceContainer(address)
@@ -158,9 +156,7 @@ DS1822err:
         With oSensor
             On Error Resume Next 'Assign default values to trackers, if not already defined
 
-            'Test for Empty Values
-            'Else: The HubDevice (Device Number on Hub) and the BankNumber are already assigned from HubTrcks cache
-            If .HubChannel < 0 Then .HubChannel = gHubChannel 'Value Already in Cache
+            If Not (.HubChannel < 0) Then .HubChannel = gHubChannel
             .HubDevice = gHubDevice 'Value from message
 
 
@@ -256,9 +252,7 @@ DS2405err:
         With oSensor
             On Error Resume Next 'Assign default values to trackers, if not already defined
 
-            'Test for Empty Values
-            'Else: The HubDevice (Device Number on Hub) and the BankNumber are already assigned from HubTrcks cache
-            If .HubChannel < 0 Then .HubChannel = gHubChannel 'Value Already in Cache
+            If Not (.HubChannel < 0) Then .HubChannel = gHubChannel
             .HubDevice = gHubDevice 'Value from message
 
             oOWC = Adapter.getDeviceContainer(address)
@@ -386,9 +380,7 @@ DS2406err:
         With oSensor
             On Error Resume Next 'Assign default values to trackers, if not already defined
 
-            'Test for Empty Values
-            'Else: The HubDevice (Device Number on Hub) and the BankNumber are already assigned from HubTrcks cache
-            If .HubChannel < 0 Then .HubChannel = gHubChannel 'Value Already in Cache
+            If Not (.HubChannel < 0) Then .HubChannel = gHubChannel
             .HubDevice = gHubDevice 'Value from message
 
             oOWC = Adapter.getDeviceContainer(address)
@@ -500,7 +492,7 @@ DS2413err:
         End If
         oSensor = SensorDictionary(address)
         With oSensor
-            If .HubChannel < 0 Then .HubChannel = gHubChannel
+            If Not (.HubChannel < 0) Then .HubChannel = gHubChannel
             .HubDevice = gHubDevice
             oOWC = Adapter.getDeviceContainer(address)
             oTMEX = oOWC

@@ -1143,6 +1143,8 @@ ErrorHandler:
             "I", "D", "U0", "U1", "U2", "U3", "TC", "V", "PH", "BA", "M", "MN", "ST", "RM", "DP", "TX", "GT", "GR", _
             "WT", "WR", "HS", "X", "SL", "UN", "SM"}
         Degree = "&deg;"
+        ' Ends the icon image that FormatHTML opens before the value.
+        iconSize = ".gif'>"
         gDecimalCharacter = Replace(hs.GetIniSetting("ONEWIRE", "decimalcharacter", ".", "xapmcs1Wire.ini"), """", "")
         ' Compass points of the 22.5 degree sectors; 360 degrees is north again.
         dirTable = New String() {"N", "NNE", "NE", "ENE", "E", "ESE", "SE", "SSE", "S", "SSW", "SW", "WSW", "W", _
