@@ -12,9 +12,11 @@ Imports System.Threading
 Public Class ProgramFixture
     Implements IDisposable
 
-    Public Const XapListenPort As Integer = 13639
-    Public Const XapSendPort As Integer = 13640
-    Public Const HttpPort As Integer = 18014
+    ''' <summary>Ports from TEST_PORT_BASE (default 13600), so that test runs side by side do not meet.</summary>
+    Public Shared ReadOnly PortBase As Integer = CInt(Val(If(Environment.GetEnvironmentVariable("TEST_PORT_BASE"), "13600")))
+    Public Shared ReadOnly XapListenPort As Integer = PortBase + 39
+    Public Shared ReadOnly XapSendPort As Integer = PortBase + 40
+    Public Shared ReadOnly HttpPort As Integer = PortBase + 14
 
     Friend ReadOnly Form As xap1Wire
     ''' <summary>The log as it stood when Load returned.</summary>
