@@ -861,8 +861,8 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
      For Each k As KeyValuePair(Of String, Sensor) In SensorDictionary
 
 430:    arrTarget(1) = LCase(k.Value.serialNumber)
-440:    s = CType(True, String)
 450:    For l = 0 To 7  ' for each function on this sensor
+455:        s = CType(True, String)
 460:        StatusASP.ShowTime("BSCCmd Search " & k.Key & ", FunctionType(" & CType(l, String) & ")=" & CType(k.Value.FunctionType(l), String) _
                 & ", Index=" & CType(k.Value.Index, String))
 470:        If k.Value.FunctionType(l) < 0 Then Exit For
