@@ -909,6 +909,8 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 820:                                End If
 830:                            End If
 840:                        End If
+                        ' The next read of the device reports its new state.
+845:                    Call Acknowledge(k.Value)
 
 850:                    If j <> -1 Then Exit For
 860:                End If
