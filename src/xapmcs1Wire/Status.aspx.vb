@@ -58,7 +58,7 @@ ErrorHandler:
             sDirection = ""
         End If
         sSort = UCase(Replace(GetIniSetting("ONEWIRE", "StatusSortKey", "Serial", "xapmcs1Wire.ini"), """", ""))
-        If Not ((sSort = "SERIAL") Or (sSort = "VALUE") Or (sSort = "HUB") Or (sSort = "CALIBRATION") Or (sSort = "NAME") Or (sSort = "CHANGED") Or (sSort = "Value") Or (sSort = "CONTROL") Or (sSort = "POLL") Or (sSort = "TYPE") Or (sSort = "ID") Or (sSort = "ACCEPT") Or (sSort = "PRESENT") Or (sSort = "RESOLUTION")) Then
+        If Not ((sSort = "SERIAL") Or (sSort = "VALUE") Or (sSort = "HUB") Or (sSort = "CALIBRATION") Or (sSort = "NAME") Or (sSort = "CHANGED") Or (sSort = "Value") Or (sSort = "CONTROL") Or (sSort = "POLL") Or (sSort = "TYPE") Or (sSort = "ID") Or (sSort = "ACCEPT") Or (sSort = "PRESENT") Or (sSort = "RESOLUTION") Or (sSort = "REVERSE")) Then
             sSort = "SERIAL"
             pSort = sSort
         End If
@@ -1085,7 +1085,7 @@ ErrorHandler:
 
             '140:
             .Add(hs.FormatCell("Background&nbsp;<input type='text'  size='8' name='Background' value='" & _
-                   EncodeHtml(GetIniSetting("ONEWIRE", "Background", "Black", "xapmcs1Wire.ini")) & "'>", _
+                   EncodeHtml(GetIniSetting("ONEWIRE", "Background", "E0E0E0", "xapmcs1Wire.ini")) & "'>", _
                    sBGColor, 1, "Center"))
 
             '71:
@@ -1633,7 +1633,7 @@ ErrorHandler:
                 Select Case iChannel
                     Case 0 : ValidTypes = "," & jHumidity & "," & jBarometer & "," & jWindDirection & ","
                     Case 1 : ValidTypes = "," & jTemperature & ","
-                    Case 2, 3, 4 : ValidTypes = "," & jVoltage & ","
+                    Case 2, 3, 4 : ValidTypes = "," & jVoltage & "," & jSwitch & ","
                     Case 5 : ValidTypes = "," & jSunlight & ","
                     Case 6 : ValidTypes = "," & jSwitch & ","
                     Case 7 : ValidTypes = "," & jBarometerRate & ","
@@ -2066,10 +2066,10 @@ ErrorHandler:
                                     '960:
                                     If Val(sTypes(x)) = 12 Then
                                         '970:
-                                        sNewTypes(iSubKey) = 12
+                                        sNewTypes(x) = 12
                                     ElseIf Val(sTypes(x)) = 11 Then
                                         '990:
-                                        sNewTypes(iSubKey) = 11
+                                        sNewTypes(x) = 11
                                     End If
                                 End If
                             End If
@@ -2173,6 +2173,8 @@ ErrorHandler:
             Next
             '1520:
             Call InitPolling()
+            '1525:
+            Call BuildMessageDisplayCollection()
             '1530:
             Call InitIniKeys()
             '- 6 - 082107
@@ -2254,7 +2256,7 @@ ErrorHandler:
         End If
 
         '1930:
-        sActor = oRequest.Form("A") & oRequest.Form("R") & oRequest.Form("P") & oRequest.Form("Status") & oRequest.Form("ID") & oRequest.Form("Serial") & oRequest.Form("HUB") & oRequest.Form("Name") & oRequest.Form("Type") & oRequest.Form("Cal") & oRequest.Form("Res") & oRequest.Form("Poll") & oRequest.Form("Changed") 'Support Mouseless (firefox)
+        sActor = oRequest.Form("A") & oRequest.Form("R") & oRequest.Form("P") & oRequest.Form("Status") & oRequest.Form("ID") & oRequest.Form("Serial") & oRequest.Form("HUB") & oRequest.Form("Name") & oRequest.Form("Type") & oRequest.Form("Cal") & oRequest.Form("Res") & oRequest.Form("Rev") & oRequest.Form("Poll") & oRequest.Form("Changed") 'Support Mouseless (firefox)
         '1940:
         If sActor <> "" Then 'got a sort order request of some column
 
