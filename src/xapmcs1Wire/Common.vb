@@ -738,6 +738,8 @@ ErrorHandler:
                 LimitHumidity = StatusASP.ToBoolean(s)
             Case LCase("Background")
                 gBackground = Replace(hs.GetIniSetting("ONEWIRE", "Background", "E0E0E0", "xapmcs1Wire.ini"), """", "")
+            Case LCase("decimalcharacter")
+                gDecimalCharacter = Replace(hs.GetIniSetting("ONEWIRE", "decimalcharacter", ".", "xapmcs1Wire.ini"), """", "")
             Case LCase("HTTPPort")
                 gHTTPPort = Replace(hs.GetIniSetting("ONEWIRE", "HTTPPort", "8014", "xapmcs1Wire.ini"), """", "")
             Case LCase("AdapterType")
@@ -1105,11 +1107,12 @@ ErrorHandler:
             foundType = 0
             If sType <> "" Then
                 j = UBound(DeviceTypeName)
-                ' Cumulative names map to their daily type: "Cum Wattage" to "Wattage Today" and
-                ' "Cum Rain" to "Rain Today". Any other "Cum " prefix is dropped, e.g. "Cum X"
-                ' matches "X".
+                ' Cumulative names map to their daily type: "Cum Wattage" to "Wattage Today",
+                ' "Cum Rain" to "Rain Today" and "Cum Gallon" to "Gallon Today". Any other "Cum "
+                ' prefix is dropped, e.g. "Cum X" matches "X".
                 If sType = "Cum Wattage" Then Dev = "Wattage Today" _
                 Else If sType = "Cum Rain" Then Dev = "Rain Today" _
+                Else If sType = "Cum Gallon" Then Dev = "Gallon Today" _
                 Else Dev = Replace(sType, "Cum ", "")
                 For i = 0 To j
                     If Dev = DeviceTypeName(i) Then
@@ -1177,11 +1180,11 @@ ErrorHandler:
             "wattageweight", "barocalibrationoffset", "barocalibrationslope", "lcdtype", "LCDRows", "LCDCols", _
             "ShowRejected", "RetainRejected", "DebugLog", "showsignificantdigits", "sendbscinfo", "user0calibration", _
             "user2calibration", "user0weight", "user2weight", "user0label", "user1label", "user2label", "user3label", _
-            "user0units", "user1units", "user2units", "user3units"}
+            "user0units", "user1units", "user2units", "user3units", "decimalcharacter"}
         xAPModule.gArrIniDefault = New String() {"0", "0", "False", "False", "False", "False", "False", "False", "0", _
             "10", "1", "", "20", "False", "False", "E0E0E0", "8014", "DS9097U_DS9480", "xapmcs1Wire\StyleNoBody.css", _
             "xapmcs1Wire\Links.htm", "1", "0", "FF.0005:00", "True", "1", "1", "1", "1", "1", "1", "1", "0", "1", "0", _
-            "2", "16", "1", "0", "0", "0", "0", "1", "1", "1", "1", "", "", "", "", "", "", "", ""}
+            "2", "16", "1", "0", "0", "0", "0", "1", "1", "1", "1", "", "", "", "", "", "", "", "", "."}
         SensorDictionary = New Generic.Dictionary(Of String, Sensor)(StringComparer.CurrentCultureIgnoreCase)
         BarometerDictionary = New Generic.Dictionary(Of String, OneWireContainer12)(StringComparer.CurrentCultureIgnoreCase)
         PollDictionary = New Generic.Dictionary(Of String, PollTimer)
