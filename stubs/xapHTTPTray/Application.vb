@@ -1,6 +1,7 @@
 ' Stand-in for the host library xapHTTPTray, written for this project (the original cannot be had).
 ' Ini files, logs, a small HTTP server on 127.0.0.1, xAP over UDP, the HTML helpers and StringItem.
-' The tray calls are plain stand-ins: there is no tray here. No member throws.
+' The tray calls are plain stand-ins: there is no tray here; a number typed on standard input
+' stands in for a click on the tray menu (ReadTray). No member throws.
 Option Strict Off
 Option Explicit On
 
@@ -23,6 +24,7 @@ Namespace xapHTTPTray
         Private oForm As Object
         Private oHttp As TcpListener
         Private oUdp As UdpClient
+        Private oTray As Thread
         ''' <summary>HTTP requests go to the form one at a time, and so do xAP messages.</summary>
         Private ReadOnly oHttpLock As New Object
         Private ReadOnly oXapLock As New Object
@@ -318,6 +320,21 @@ Namespace xapHTTPTray
 
         Public Sub HideTray()
         End Sub
+
+        ''' <summary>
+        ''' The tray menu's stand-in: each line of standard input that is a number is a click on that
+        ''' tray item and goes to the form's TraySelection (4 = Exit).
+        ''' </summary>
+        Private Sub ReadTray()
+            Try
+                Do
+                    Dim s As String = Console.In.ReadLine()
+                    If s Is Nothing Then Exit Do
+                    If IsNumeric(s) Then CallForm("TraySelection", CShort(s))
+                Loop
+            Catch ex As Exception
+            End Try
+        End Sub
 #End Region
 
 #Region "Startup and Shutdown"
@@ -329,6 +346,11 @@ Namespace xapHTTPTray
             Try
                 Shutdown()
                 oForm = oHostForm
+                If oTray Is Nothing Then
+                    oTray = New Thread(AddressOf ReadTray)
+                    oTray.IsBackground = True
+                    oTray.Start()
+                End If
 
                 Dim iHttpPort As Integer = CInt(Val(CStr(FormProperty("httpport"))))
                 If iHttpPort <= 0 Then iHttpPort = 8014
