@@ -22,6 +22,7 @@ Partial Module CommPort
 
                 Case "DS1921" 'Maxim Thermocron iButton
                     valid = DS1921(adapter, address, sPort)
+                    DS1921K(adapter, address, sPort)
 
                 Case "DS1922", "DS1923" ' Maxim HumidTemp iButton
                     DS1923(adapter, address, sPort)

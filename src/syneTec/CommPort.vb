@@ -241,8 +241,8 @@ BuggerUp:
         ' raise sample rate and alarm day to 1. With twelve or more semicolon fields they are read
         ' in order; with fewer, the fixed defaults apply.
         Dim DefaultMissionSampleRate As Short
-        ' When MetricTemp is off, 17.78 is subtracted and the result is rounded to a whole number
-        ' before clamping to -40 to 85, so 175 becomes 157 and then 85.
+        ' When MetricTemp is off, the Fahrenheit value is converted to Celsius and rounded to a whole
+        ' number before clamping to -40 to 85, so 175 becomes 79.
         Dim DefaultMissionLowThreshold As Short
         Dim DefaultMissionHighThreshold As Short
         Dim DefaultAlarmDay As Short
@@ -266,7 +266,7 @@ BuggerUp:
                 ' Quotes are removed before splitting on commas, and element 1 holds the
                 ' semicolon-separated mission fields.
                 Dim DblVal As Object
-70:             DblVal = Split(Replace(hs.GetIniSetting("Devices", address & gSensorTypeSuffix(SensorTypes.DS1921K), "", "syneTec.ini"), """", ""), ",")
+70:             DblVal = Split(Replace(hs.GetIniSetting("Devices", address & gSensorTypeSuffix(SensorTypes.DS1921K), "", "xapmcs1Wire.ini"), """", ""), ",")
 80:             Dim DblName As Short = 1
 90:             If UBound(DblVal) > 0 Then
 100:                Temp = Split(DblVal(1), ";")
@@ -304,8 +304,8 @@ BuggerUp:
 410:            If DefaultMissionSampleRate < 1 Then DefaultMissionSampleRate = 1
 420:            If DefaultMissionSampleRate > 255 Then DefaultMissionSampleRate = 255
 430:            If Not MetricTemp Then
-440:                DefaultMissionLowThreshold = DefaultMissionLowThreshold - 17.77777777777778
-450:                DefaultMissionHighThreshold = DefaultMissionHighThreshold - 17.77777777777778
+440:                DefaultMissionLowThreshold = (DefaultMissionLowThreshold - 32) / 1.8
+450:                DefaultMissionHighThreshold = (DefaultMissionHighThreshold - 32) / 1.8
 460:            End If
 470:            If DefaultMissionLowThreshold < -40 Then DefaultMissionLowThreshold = -40
 480:            If DefaultMissionLowThreshold > 85 Then DefaultMissionLowThreshold = 85
@@ -359,6 +359,7 @@ BuggerUp:
 
                     ' Enabling mission
 830:                DceVar.enableMission(DefaultMissionSampleRate)
+                End If
 
 840:            Else
 
@@ -403,7 +404,6 @@ BuggerUp:
 1140:                       End If
 1150:                   End If
 1160:               End If
-                End If
             End If
 1170:   End With
 CloseAddress:

@@ -98,7 +98,8 @@ Friend Class MissionControl
                 StartDelay.Text = SplitMission(7)
                 EnableRollover.CheckState = CShort(SplitMission(8))
 
-                Splitter = CShort(SplitMission(9))
+                AlarmMask = CShort(SplitMission(9))
+                Option1(AlarmMask).Checked = True
                 SynchronizeTime.CheckState = CShort(SplitMission(10))
                 EnableClockAlarm.CheckState = CShort(SplitMission(11))
             End If

@@ -263,7 +263,7 @@ ErrorHandler:
                                 oRow.Item("Value") = ""
                             End If
                             '1090:
-                            oRow.Item("Control") = ((oSensor.FunctionType(y) = 12) Or (oSensor.FunctionType(y) = 13) Or (oSensor.FunctionType(y) = 28))
+                            oRow.Item("Control") = ((oSensor.FunctionType(y) = 12) Or (oSensor.FunctionType(y) = 13) Or (oSensor.FunctionType(y) = 28) Or (oSensor.FunctionType(y) = jThermocron))
                             '1100:
                             oRow.Item("Changed") = oSensor.LastChange(y)
                             '1110:
@@ -598,6 +598,8 @@ ErrorHandler:
                         '1880:
                         fsg.Add(hs.FormatCell("&nbsp;&nbsp;<input type='button' onClick='ClearSubmit(this)' name='" & sName & "' value='ON'>" & _
                                              "&nbsp;&nbsp;&nbsp;<input type='button' onClick='ClearSubmit(this)' name='" & sName & "' value='OFF'>", sBGColor, 1, "Left"))
+                    ElseIf oSortedRow.Item("Type") = jThermocron Then
+                        fsg.Add(hs.FormatCell("<input type='button' onClick='ClearSubmit(this)' name='" & sName & "' value='Mission'>", sBGColor, 1, "Left"))
                     Else
                         '1900:
                         fsg.Add(hs.FormatCell("<input type='button' onClick='ClearSubmit(this)' name='" & sName & "' value='Enter'><input type='text' size='5' value='' name='Text" & sName & "' value=''>", sBGColor, 1, "Left"))
@@ -2242,6 +2244,10 @@ ErrorHandler:
                                     Call Resistor(oSortedRow.Item("serial"), x, Val(sValue))
                                     '1850:
                                     .Value(x) = Val(sValue)
+                                ElseIf oSortedRow.Item("type") = jThermocron Then
+                                    MissionAddress = oSortedRow.Item("serial") & gSensorTypeSuffix(SensorTypes.DS1921K)
+                                    MissionDevice = .Name(x)
+                                    System.Windows.Forms.Application.OpenForms(0).BeginInvoke(New System.Windows.Forms.MethodInvoker(Sub() My.Forms.MissionControl.Show()))
                                 End If
                                 '1870:
                             End With
