@@ -659,7 +659,7 @@ PROC_ERR:
                     Dim i As Integer
                     ' The restart helper is started before this process shuts down. It receives
                     ' the process name as its argument.
-                    i = Shell(My.Application.Info.DirectoryPath & "\RESTART.exe " & sProcessName, AppWinStyle.MinimizedFocus)
+                    i = Shell(IO.Path.Combine(My.Application.Info.DirectoryPath, "RESTART.exe") & " " & sProcessName, AppWinStyle.MinimizedFocus)
 930:
                     Dim ThisPort As String
                     ' Exclusive access on every configured port is released before shutdown. Each
