@@ -11,8 +11,12 @@ Partial Module CommPort
     Private Sub DoSensorFamily(ByRef adapter As com.dalsemi.onewire.adapter.DSPortAdapter, ByRef address As String, ByRef sPort As String, ByRef DeviceFamily As String)
         Dim valid As Boolean
         Dim iFunction As Short
+        Dim sOpenHub As String = gHubDevice
 
         hs.ActivateTray(DeviceFamily & ":" & address)
+        ' A device on the trunk (negative hub channel) is read through whichever branch is open,
+        ' but belongs to no hub.
+        If SensorDictionary.ContainsKey(address) AndAlso SensorDictionary(address).HubChannel < 0 Then gHubDevice = ""
 
         For iFunction = 0 To 1
 
@@ -126,6 +130,7 @@ Partial Module CommPort
 
             If Not valid Then Exit For
         Next iFunction
+        gHubDevice = sOpenHub
     End Sub
 
     ''' <summary>
