@@ -71,7 +71,7 @@ Partial Module CommPort
 310:
         End If
 320:    lInput = CStr(CDbl(AbsoluteCount) And 2147483647)
-330:    lString = Replace(hs.GetIniSetting("ONEWIRE", lProperty, "0;1/1/2000;0,1/1/2000;0;1/1/2000;0", "xapmcs1Wire.ini"), Chr(34), "")
+330:    lString = Replace(hs.GetIniSetting("ONEWIRE", lProperty, ";0;0;0;;;;0", "xapmcs1Wire.ini"), Chr(34), "")
 340:    SlotThresh = Split(lString, ";")
         ' Pads the stored record to eight fields, so a short or empty record can still be indexed
         ' and rejoined without an error.
