@@ -78,6 +78,7 @@ Partial Module CommPort
                             End If
                         Else
                             ShowTime("DS2406 Barometer(2) " & address & " Type1=" & TypeName(AAGBaro.owc1) & ", Type2=" & TypeName(AAGBaro.owc2))
+                            SetFoundDevice(address, BarometerDictionary(address))
                             ' A reading is attempted only when both slots hold a
                             ' OneWireContainer12. With one DS2406 bound, nothing is read.
                             If TypeName(AAGBaro.owc1) = "OneWireContainer12" And TypeName(AAGBaro.owc2) = "OneWireContainer12" Then
@@ -351,17 +352,17 @@ CatchAll:
                         With pSensor
                             'RJ45 contacts as discretes, use device type 13 
                             If Right(.serialNumber, 2) = "01" Or Right(.serialNumber, 2) = "81" Then
-                                ' Devices of family 01 or 81 report their presence as their state.
-                                ' The value is written only when that state changes, but
-                                ' FormatDiscrete runs on every scan.
+                                ' Devices of family 01 or 81 report their presence as their state,
+                                ' when that state changes.
                                 If .IsOn(0) And Not .Present Then
                                     .IsOn(0) = False
                                     .value(0) = "0"
+                                    FormatDiscrete(pSensor, 0, (.Index * 8), "")
                                 ElseIf Not (.IsOn(0)) And (.Present) Then
                                     .IsOn(0) = True
                                     .value(0) = "1"
+                                    FormatDiscrete(pSensor, 0, (.Index * 8), "")
                                 End If
-                                FormatDiscrete(pSensor, 0, (.Index * 8), "")
                             End If
                         End With
                     Next

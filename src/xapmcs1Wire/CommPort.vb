@@ -343,8 +343,8 @@ ErrHandler:
                 End If
 
                 strVal = Calibrate(TwoId, CStr(temperature), 1)
-                If TwoSensor.Value(2) <> strVal Then
-                    TwoSensor.Value(2) = strVal
+                If TwoSensor.Value(1) <> strVal Then
+                    TwoSensor.Value(1) = strVal
                     FormatAnalog(TwoSensor, 1, .Index * 8 + 1, "1")
                 End If
             End With
