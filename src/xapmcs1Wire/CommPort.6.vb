@@ -110,10 +110,10 @@ CatchAll:
                             ' first iteration not on hub
                             gHubDevice = ""
                             HubFound = False
+                            HubIdx = 0
                         Else
                             ' process hub branch
                             gHubDevice = arrHub(deviceidx)
-                            HubIdx = 0
                         End If
 
                         ' A nonzero Short counts as True here. With no hubs, SelectHubBranch is
@@ -186,9 +186,9 @@ CatchAll:
                                         ' current pass, so only switches recorded on the branch
                                         ' just searched are reconciled.
                                         If .HubChannel = gHubChannel And .HubDevice = gHubDevice Then
-                                            ' Each switch is reported through FormatDiscrete on
-                                            ' every poll, whether or not its state changed. Only
-                                            ' channel 0 is reconciled from presence.
+                                            ' A switch is reported through FormatDiscrete when its
+                                            ' state changes. Only channel 0 is reconciled from
+                                            ' presence.
                                             If Right(.serialNumber, 2) = "01" Or Right(.serialNumber, 2) = "81" Then
                                                 ' fully process all switches on hub branch even if not present
                                                 If (.IsOn(0) = True And .Present = False) Then
@@ -197,15 +197,13 @@ CatchAll:
                                                     ' if switch is no longer present and it is reported as On then it is now off
                                                     .IsOn(0) = False
                                                     .Value(0) = "0"
+                                                    xAPModule.FormatDiscrete(oSensor, 0, .Index * 8, "")
                                                 ElseIf (.IsOn(0) = False And .Present = True) Then
                                                     ' if switch is now present and it is reported as Off then it is now On
                                                     .IsOn(0) = True
                                                     .Value(0) = "1"
+                                                    xAPModule.FormatDiscrete(oSensor, 0, .Index * 8, "")
                                                 End If
-                                                Dim channel As Short = 0
-                                                ' The last argument is the sensor index times 8. For
-                                                ' example, Index 3 gives "24".
-                                                xAPModule.FormatDiscrete(oSensor, channel, CShort("1"), CStr(.Index * 8))
                                             End If
                                         End If
                                     End With
@@ -257,8 +255,12 @@ CatchAll:
                                     ' add each DS2408 to the list
                                     sLastKnownAddress = AdapterObject.getAddressAsString()
                                     ' force update to ensure all processed as on/off (transition)
-                                    DS2406(AdapterObject, sLastKnownAddress, sPort, 0)
-                                    DS2406(AdapterObject, sLastKnownAddress, sPort, 1)
+                                    ' The two DS2406 of an AAG barometer are read through AAGBaro on
+                                    ' the normal poll, not as switches.
+                                    If Not BarometerDictionary.ContainsKey(sLastKnownAddress) Then
+                                        DS2406(AdapterObject, sLastKnownAddress, sPort, 0)
+                                        DS2406(AdapterObject, sLastKnownAddress, sPort, 1)
+                                    End If
                                     ' try to find the next one
                                     deviceExists = AdapterObject.findNextDevice()
                                 Loop
