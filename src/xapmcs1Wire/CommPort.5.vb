@@ -136,7 +136,7 @@ Partial Module CommPort
                                 If .HubDevice = "" Then bNoHubDevice = True
 
                                 ' Check whether we have a hardcoded hub device reference
-                                If (gHubDevice = .HubDevice And gHubChannel = .HubChannel) Or .HubChannel < 0 Or bNoHubDevice Or gHubDevice = "" Then
+                                If (gHubDevice = .HubDevice And gHubChannel = .HubChannel) Or .HubChannel < 0 Or bNoHubDevice Then
                                     bDoNow = True
                                 Else
                                     bDoNow = False

@@ -293,6 +293,8 @@ PROC_ERR:
         lCurrentChannel = Channel
 30:
         sHub = HubAddress
+        ' A negative channel is the trunk, whatever hub a trunk device was last read under.
+        If lCurrentChannel < 0 Then sHub = ""
         With AdapterDictionary.Item(sPort)
 40:
             ' The cached selection lets repeated requests skip all bus traffic. It stays valid
