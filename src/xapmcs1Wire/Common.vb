@@ -739,8 +739,7 @@ ErrorHandler:
             Case LCase("Background")
                 gBackground = Replace(hs.GetIniSetting("ONEWIRE", "Background", "E0E0E0", "xapmcs1Wire.ini"), """", "")
             Case LCase("decimalcharacter")
-                gDecimalCharacter = Replace(hs.GetIniSetting("ONEWIRE", "decimalcharacter", ".", "xapmcs1Wire.ini"), """", "")
-            Case LCase("HTTPPort")
+                    Case LCase("HTTPPort")
                 gHTTPPort = Replace(hs.GetIniSetting("ONEWIRE", "HTTPPort", "8014", "xapmcs1Wire.ini"), """", "")
             Case LCase("AdapterType")
                 gAdapterType = Replace(hs.GetIniSetting("ONEWIRE", "AdapterType", "DS9097U_DS9480", "xapmcs1Wire.ini"), """", "")
@@ -1183,8 +1182,8 @@ ErrorHandler:
             "user0units", "user1units", "user2units", "user3units", "decimalcharacter"}
         xAPModule.gArrIniDefault = New String() {"0", "0", "False", "False", "False", "False", "False", "False", "0", _
             "10", "1", "", "20", "False", "False", "E0E0E0", "8014", "DS9097U_DS9480", "xapmcs1Wire\StyleNoBody.css", _
-            "xapmcs1Wire\Links.htm", "1", "0", "FF.0005:00", "True", "1", "1", "1", "1", "1", "1", "1", "0", "1", "0", _
-            "2", "16", "1", "0", "0", "0", "0", "1", "1", "1", "1", "", "", "", "", "", "", "", "", "."}
+            "xapmcs1Wire\Links.htm", "1", "0", "FF.0005:00", "True", "1", "1", "1", "1", "0.8", "0.2", "0.2", "0", "1", "0", _
+            "2", "16", "1", "0", "0", "0", "0", "1", "1", "0.5", "0.5", "", "", "", "", "", "", "", "", "."}
         SensorDictionary = New Generic.Dictionary(Of String, Sensor)(StringComparer.CurrentCultureIgnoreCase)
         BarometerDictionary = New Generic.Dictionary(Of String, OneWireContainer12)(StringComparer.CurrentCultureIgnoreCase)
         PollDictionary = New Generic.Dictionary(Of String, PollTimer)
