@@ -739,7 +739,8 @@ ErrorHandler:
             Case LCase("Background")
                 gBackground = Replace(hs.GetIniSetting("ONEWIRE", "Background", "E0E0E0", "xapmcs1Wire.ini"), """", "")
             Case LCase("decimalcharacter")
-                    Case LCase("HTTPPort")
+                gDecimalCharacter = Replace(hs.GetIniSetting("ONEWIRE", "decimalcharacter", ".", "xapmcs1Wire.ini"), """", "")
+            Case LCase("HTTPPort")
                 gHTTPPort = Replace(hs.GetIniSetting("ONEWIRE", "HTTPPort", "8014", "xapmcs1Wire.ini"), """", "")
             Case LCase("AdapterType")
                 gAdapterType = Replace(hs.GetIniSetting("ONEWIRE", "AdapterType", "DS9097U_DS9480", "xapmcs1Wire.ini"), """", "")
@@ -1147,7 +1148,6 @@ ErrorHandler:
         Degree = "&deg;"
         ' Ends the icon image that FormatHTML opens before the value.
         iconSize = ".gif'>"
-        gDecimalCharacter = Replace(hs.GetIniSetting("ONEWIRE", "decimalcharacter", ".", "xapmcs1Wire.ini"), """", "")
         ' Compass points of the 22.5 degree sectors; 360 degrees is north again.
         dirTable = New String() {"N", "NNE", "NE", "ENE", "E", "ESE", "SE", "SSE", "S", "SSW", "SW", "WSW", "W", _
             "WNW", "NW", "NNW", "N"}
