@@ -115,6 +115,18 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub UnsavedSettingsShowAsTheProgramReadsThem()
+        ' So that a Save of the page as shown keeps them: DisplayText on, minimum humidity 20.
+        Dim sIni As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config", "xapmcs1Wire.ini")
+        hs.FlushIniCache()
+        IO.File.WriteAllText(sIni, Regex.Replace(IO.File.ReadAllText(sIni), "(?im)^(displaykey|minimumhumidity)=.*\r?\n", ""))
+        IO.File.SetLastWriteTimeUtc(sIni, Date.UtcNow.AddSeconds(1))
+        Dim s As String = P.Page("\stat")
+        Assert.Contains("name='displaykey' value='1' checked ", s)
+        Assert.Contains("name='minimumhumidity' value='20'", s)
+    End Sub
+
+    <Fact>
     Public Sub SaveRewritesTheDS2408BetweenLcdAndRelays()
         Const D As String = "6E0000000AB12C29"
         Dim sLcd As String = ToHex(CShort(SensorDictionary(D).Index * 8 + 3))

@@ -1235,7 +1235,7 @@ ErrorHandler:
             sBGColor = "TABLEROWODD"
             '70:
             .Add(hs.FormatCell("Minimum Humidity&nbsp;<input type='text'  size='4' name='minimumhumidity' value='" & _
-                               EncodeHtml(GetIniSetting("ONEWIRE", "minimumhumidity", "", "xapmcs1Wire.ini")) & "'>", _
+                               EncodeHtml(GetIniSetting("ONEWIRE", "minimumhumidity", "20", "xapmcs1Wire.ini")) & "'>", _
                                sBGColor, 1, "Center"))
             '80:
             .Add(hs.FormatCell("Limit Humidity to 100%&nbsp;<input type='checkbox' name='limithumidity' value='1'" & IsChecked(GetIniSetting("ONEWIRE", "limithumidity", "", "xapmcs1Wire.ini")) & ">", sBGColor, 1, "Center"))
@@ -1525,7 +1525,7 @@ ErrorHandler:
             sBGColor = "TABLEROWODD"
             '70:
             .Add(hs.FormatCell("Include DisplayText Key&nbsp;<input type='checkbox' name='displaykey' value='1'" & _
-                   IsChecked(GetIniSetting("ONEWIRE", "displaykey", "", "xapmcs1Wire.ini")) & _
+                   IsChecked(GetIniSetting("ONEWIRE", "displaykey", "True", "xapmcs1Wire.ini")) & _
                    ">", _
                    sBGColor, 1, "Center"))
             '90:
