@@ -335,6 +335,9 @@ Public Class ReadingTests
             Dim nSpeed As Double = Math.Round(50 * 1.2265 / 10 * nWindCalibration * 0.44704)
             Assert.Equal(nSpeed, V(K, 0))
             Assert.Equal(nSpeed, V(K, 7))
+            ' Trunk devices read by the cycle, also on its hub branch passes, belong to no hub.
+            CommPort.PollDS9097Switches("USB1")
+            Assert.Equal({"", ""}, {SensorDictionary(K).HubDevice, SensorDictionary("1B0000001C2D3E05").HubDevice})
         Finally
             MetricWind = 0
             Hold(False)

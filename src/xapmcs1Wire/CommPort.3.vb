@@ -41,7 +41,7 @@ Partial Module CommPort
             ' DS2423Error.
             On Error Resume Next
             If .HubChannel >= 0 Then .HubChannel = gHubChannel
-            .HubDevice = gHubDevice
+            If .HubChannel < 0 Then .HubDevice = "" Else .HubDevice = gHubDevice ' a trunk device belongs to no hub
         End With
 
 

@@ -157,7 +157,7 @@ DS1822err:
             On Error Resume Next 'Assign default values to trackers, if not already defined
 
             If Not (.HubChannel < 0) Then .HubChannel = gHubChannel
-            .HubDevice = gHubDevice 'Value from message
+            If .HubChannel < 0 Then .HubDevice = "" Else .HubDevice = gHubDevice 'Value from message; a trunk device belongs to no hub
 
 
             oOWC = Adapter.getDeviceContainer(address)
@@ -253,7 +253,7 @@ DS2405err:
             On Error Resume Next 'Assign default values to trackers, if not already defined
 
             If Not (.HubChannel < 0) Then .HubChannel = gHubChannel
-            .HubDevice = gHubDevice 'Value from message
+            If .HubChannel < 0 Then .HubDevice = "" Else .HubDevice = gHubDevice 'Value from message; a trunk device belongs to no hub
 
             oOWC = Adapter.getDeviceContainer(address)
             oTMEX = oOWC
@@ -493,7 +493,7 @@ DS2413err:
         oSensor = SensorDictionary(address)
         With oSensor
             If Not (.HubChannel < 0) Then .HubChannel = gHubChannel
-            .HubDevice = gHubDevice
+            If .HubChannel < 0 Then .HubDevice = "" Else .HubDevice = gHubDevice ' a trunk device belongs to no hub
             oOWC = Adapter.getDeviceContainer(address)
             oTMEX = oOWC
             .OWC = oOWC
