@@ -338,6 +338,11 @@ Public Class ReadingTests
             ' Trunk devices read by the cycle, also on its hub branch passes, belong to no hub.
             CommPort.PollDS9097Switches("USB1")
             Assert.Equal({"", ""}, {SensorDictionary(K).HubDevice, SensorDictionary("1B0000001C2D3E05").HubDevice})
+            ' The cycle holds the bus while it runs, then frees it and handles what was queued.
+            CommPort.GetSensorData(New SensorQueue With {.Sensor = SensorDictionary(T), .RequestType = 0, .Retry = 1})
+            GetType(xap1Wire).Assembly.GetType("xapmcs1Wire.CommPort").GetMethod("SwitchCycleTimer_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {Nothing, Nothing})
+            Assert.False(gGetSensorBusy)
+            Assert.Empty(sensorQueueCollection)
         Finally
             MetricWind = 0
             Hold(False)

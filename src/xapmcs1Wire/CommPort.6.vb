@@ -10,24 +10,30 @@ Partial Module CommPort
     ''' <summary>
     ''' Polls the switches of every port between the normal polls: presence, DS2405 and DS2408
     ''' through PollDS9097Switches, then the DS2406 through their alarm when AlarmingSwitches is
-    ''' set or directly when not, then the wind gust. It waits while a scan or poll holds the bus.
+    ''' set or directly when not, then the wind gust. It waits while a scan or poll holds the bus,
+    ''' and holds it itself (gGetSensorBusy): queued reads, outputs and scans wait for it.
     ''' </summary>
     Private Sub SwitchCycleTimer_Tick(ByVal sender As Object, ByVal eventArgs As System.Timers.ElapsedEventArgs) Handles SwitchCycleTimer.Elapsed
         Dim i As Short
         On Error GoTo CatchAll
         SwitchCycleTimer.Enabled = False
         If Not (bStillPolling Or gBusySearching Or gGetSensorBusy) And DSPort <> "" Then
+            gGetSensorBusy = True
             For i = 0 To UBound(DSPortArray)
                 PollDS9097Switches(DSPortArray(i))
                 If AlarmingSwitches Then PollAlarmingDevices(DSPortArray(i)) Else GetSwitchData(DSPortArray(i))
                 ComputeWindGust(DSPortArray(i))
             Next i
+            gGetSensorBusy = False
+            ' What was queued meanwhile is handled now rather than on the next poll.
+            ProcessSensorQueue()
         End If
 CleanUp:
         SwitchCycleTimer.Enabled = True
         Exit Sub
 CatchAll:
         hsWritelog("xapmcs1Wire", "SwitchCycleTimer")
+        gGetSensorBusy = False
         Resume CleanUp
     End Sub
 
