@@ -147,16 +147,17 @@ Namespace com.dalsemi.onewire.container
         Inherits ResolutionBase
     End Class
 
-    ''' <summary>DS2423 counter: page 14 is key countA, page 15 key countB (other pages 0).</summary>
+    ''' <summary>DS2423 counter: page 14 is key countA, page 15 key countB (other pages 0). A count
+    ''' never goes back: its listed values are read in turn, then the last one holds.</summary>
     Public Class OneWireContainer1D
         Inherits OneWireContainer
 
         Public Function readCounter(ByVal page As Integer) As Long
             SyncLock SimBus.Gate
                 SimState.RequirePresent(Device)
-                If page = 14 Then Return CLng(Device.ReadNumber("countA", 0))
-                If page = 15 Then Return CLng(Device.ReadNumber("countB", 0))
-                Return 0
+                If page < 14 OrElse page > 15 Then Return 0
+                readCounter = CLng(Device.ReadNumber(If(page = 14, "countA", "countB"), 0))
+                SimBus.Flush()
             End SyncLock
         End Function
     End Class

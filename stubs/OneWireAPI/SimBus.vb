@@ -13,7 +13,8 @@ Namespace OneWireSim
 
     ''' <summary>
     ''' One reading: a single value, or values separated by "|" that are returned in turn, one
-    ''' per read of the device (wrapping round). A write replaces it with one fixed value.
+    ''' per read of the device (wrapping round; a DS2423 count drops what it has read, so the last
+    ''' one holds). A write replaces it with one fixed value.
     ''' </summary>
     Friend Class SimValue
         Private items() As String
@@ -30,6 +31,12 @@ Namespace OneWireSim
         Public Function Read() As String
             Dim v As String = items(index)
             index = (index + 1) Mod items.Length
+            Return v
+        End Function
+
+        Public Function ReadOn() As String
+            Dim v As String = items(0)
+            If items.Length > 1 Then items = items.Skip(1).ToArray() : SimBus.Dirty = True
             Return v
         End Function
 
@@ -87,7 +94,7 @@ Namespace OneWireSim
 
         Public Function Read(ByVal key As String, ByVal def As String) As String
             Dim v As SimValue = Nothing
-            If Values.TryGetValue(key, v) Then Return v.Read()
+            If Values.TryGetValue(key, v) Then Return If(Family = &H1D, v.ReadOn(), v.Read())
             Return def
         End Function
 
@@ -119,7 +126,8 @@ Namespace OneWireSim
     ''' <summary>
     ''' The whole simulated bus, loaded once from ONEWIRE_DEVICE_FILE. DeviceValue and Reload are
     ''' for tests; with ONEWIRE_STATE_FILE set, the current state of every device (written latches,
-    ''' wiper, LCD text, ...) is also written there, in the device-file format, after each change.
+    ''' wiper, LCD text, counts, ...) is also written there, in the device-file format, after each
+    ''' change, and a later start loads that file in place of ONEWIRE_DEVICE_FILE when it is there.
     ''' </summary>
     Public NotInheritable Class SimBus
         Friend Shared ReadOnly Gate As New Object
@@ -162,6 +170,8 @@ Namespace OneWireSim
             If loaded Then Return
             loaded = True
             Dim path As String = Environment.GetEnvironmentVariable("ONEWIRE_DEVICE_FILE")
+            Dim state As String = Environment.GetEnvironmentVariable("ONEWIRE_STATE_FILE")
+            If Not String.IsNullOrEmpty(state) AndAlso File.Exists(state) Then path = state
             If String.IsNullOrEmpty(path) OrElse Not File.Exists(path) Then Return
             Dim lineNo As Integer = 0
             For Each raw As String In File.ReadAllLines(path)
