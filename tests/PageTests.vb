@@ -60,6 +60,8 @@ Public Class PageTests
         Assert.Contains("name='Type" & k & "' size='1'><option value='Delete Sensor'>Delete Sensor</option><option selected='Temperature'>", s)
         ' A DS2438 A/D channel may also be a switch (the handler's threshold).
         Assert.Contains("<option value='Switch'>", Regex.Match(s, "name='Type" & Key("3A00000112AB3C26", 2) & "'.*?</select>").Value)
+        ' The rain gauge's rate (ComputeWaterCount writes it on channel 1) can be chosen there.
+        Assert.Contains("<option selected='Rain Rate'>", Regex.Match(s, "name='Type" & Key("2E000000DEAD011D", 1) & "'.*?</select>").Value)
         For Each sPart As String In {"Serial Comm", "Units of Measure", "Formatting", "Rejected Sensor Management", "Humidity", "Barometric Pressure", "LCD Display", "User-Defined Types", "xAP / HTTP", "Query Devices", "Copyright", "href=""/mess""", "name='Background' value='E0E0E0'"}
             Assert.Contains(sPart, s)
         Next

@@ -1647,8 +1647,9 @@ ErrorHandler:
             Case "1D"
                 Select Case iChannel
                     Case 0, 2 : ValidTypes = "," & Counter & ","
-                    Case 1 : ValidTypes = "," & jWindGust & ","
-                    Case 3, 4, 7 : ValidTypes = "," & jRainRate & "," & jLightning & "," & jUser1 & "," & jUser3 & "," & jGallonRate & "," & jWattRate & ","
+                    Case 1, 3, 7 : ValidTypes = "," & jRainRate & "," & jLightning & "," & jUser1 & "," & jUser3 & "," & jGallonRate & "," & jWattRate & ","
+                        If iChannel = 1 Then ValidTypes = "," & jWindGust & ValidTypes
+                    Case 4 : ValidTypes = "," & jLightning & "," & jSum & ","
                     Case 5, 6 : ValidTypes = "," & Counter & ",Cum"
                 End Select
             Case "20"
