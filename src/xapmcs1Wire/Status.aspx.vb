@@ -1621,6 +1621,7 @@ ErrorHandler:
     ''' </summary>
     Private Function ValidTypes(ByVal sFamily As String, ByVal iChannel As Short) As String
         Dim Counter As String = jWindSpeed & "," & jRainToday & "," & jLightning & "," & jUser0 & "," & jUser2 & "," & jGallonToday & "," & jWattToday
+        Dim Rate As String = jRainRate & "," & jLightning & "," & jUser1 & "," & jUser3 & "," & jGallonRate & "," & jWattRate
         ValidTypes = ""
         Select Case UCase(sFamily)
             Case "10", "22", "28" ' thermometers with their alarm switch
@@ -1647,8 +1648,8 @@ ErrorHandler:
             Case "1D"
                 Select Case iChannel
                     Case 0, 2 : ValidTypes = "," & Counter & ","
-                    Case 1, 3, 7 : ValidTypes = "," & jRainRate & "," & jLightning & "," & jUser1 & "," & jUser3 & "," & jGallonRate & "," & jWattRate & ","
-                        If iChannel = 1 Then ValidTypes = "," & jWindGust & ValidTypes
+                    Case 1 : ValidTypes = "," & jWindGust & "," & Rate & ","
+                    Case 3, 7 : ValidTypes = "," & Rate & ","
                     Case 4 : ValidTypes = "," & jLightning & "," & jSum & ","
                     Case 5, 6 : ValidTypes = "," & Counter & ",Cum"
                 End Select
