@@ -263,7 +263,17 @@ Public Class ReadingTests
             Assert.Equal(V(B1, 0), V(B2, 0))
             Near((20 + 154 * 100 / 10240.0) * 1.8 + 32, V(B2, 1))
             Assert.NotNull(EventOf(n, B1, 0, "BarometerAAG", "Text=" & Math.Round(V(B1, 0))))
+            ' A temperature word of 32768 or more is read as it is.
+            SimBus.SetDeviceValue(B1, "d2", "32800")
+            Poll(B1)
+            Near((20 + (32800 - 28224) * 100 / 10240.0) * 1.8 + 32, V(B2, 1))
+            ' A failed step (the read chip's sense line low) keeps the last values.
+            Dim nLast() As Double = {V(B1, 0), V(B2, 1)}
+            SimBus.SetDeviceValue(B2, "level", "0")
+            Poll(B1)
+            Assert.Equal(nLast, {V(B1, 0), V(B2, 1)})
         Finally
+            SimBus.SetDeviceValue(B1, "d2", "28378") : SimBus.SetDeviceValue(B2, "level", "3")
             MetricBaro = False : nBaroCalibrationOffset = 0
             Hold(False)
         End Try

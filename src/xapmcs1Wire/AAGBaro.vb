@@ -459,10 +459,11 @@ localerror:
         PressureReset = WritePressureSensor(cmd)
     End Function
     ''' <summary>
-    ''' Sends the command without a reset. The caller must have reset the sensor first.
+    ''' Sends the command without a reset. The caller must have reset the sensor first. If the
+    ''' command cannot be written, an empty string is returned, which callers' length checks reject.
     ''' </summary>
     Private Function ReadSensorValueStr(ByRef cmd As String) As String
-        Dim result As String = "0000000000000000"
+        Dim result As String = ""
 
         If WritePressureSensor(cmd) Then
             result = ReadPressureSensor(16)
@@ -471,7 +472,7 @@ localerror:
 
         Return result
     End Function
-    Private Function ReadSensorValue(ByRef cmd As String) As Short
+    Private Function ReadSensorValue(ByRef cmd As String) As Integer
 
         On Error GoTo localerror
         Dim Datas As String
@@ -522,7 +523,7 @@ localerror:
             End If
         Next
 
-        ReadSensorValue = CShort(Rawi)
+        ReadSensorValue = Rawi
 
 Salir:
         Exit Function
@@ -676,9 +677,10 @@ localerror:
         ReadSensor_Values = False
 
         ' Pressure (D1) is read before temperature (D2). Each read does its own reset. A failed
-        ' read feeds 0 into the formulas below.
+        ' read gives 0; then the outputs keep their previous values and False is returned.
         SensorPresion = ReadSensorValue(SEC_READD1)
         SensorTemp = ReadSensorValue(SEC_READD2)
+        If SensorPresion = 0 Or SensorTemp = 0 Then GoTo Salir
 
         ' Diff_temp is the raw temperature's offset from the reference. With C5 = 1000 the
         ' reference is 8 * 1000 + 20224 = 28224, so D2 = 28224 gives Diff_temp = 0.
@@ -718,11 +720,11 @@ localerror:
         readBarometerAAG = False
 
         ' Calibration is read only until it succeeds once, then cached through validCFG. If it
-        ' fails, the values are still read, using whatever C1 to C6 currently hold (zero after
-        ' BaroInit).
+        ' fails, no values are read and False is returned.
         If Not validCFG Then
             If Not ReadSensor_Calibration() Then
                 hsWritelog("xapmcs1Wire", "Error reading calibration constants")
+                GoTo Salir
             Else
                 validCFG = True
             End If
