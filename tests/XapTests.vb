@@ -92,7 +92,7 @@ Public Class XapTests
 
     <Fact>
     Public Sub CmdSetsWiperLevelAndLcdText()
-        Dim iFrom As Integer = P.Count
+        Dim iFrom As Integer = P.Count, sRows As String = gLCDRows, sCols As String = gLCDCols
         Try
             P.Receive(Cmd(Block("output.state", "ID=0088", "State=ON", "Level=200")))
             AssertState("55000000F0E1D22C", "wiper", "200")
@@ -101,7 +101,13 @@ Public Class XapTests
             P.Receive(Cmd(Block("output.state", "ID=006B", "State=ON", "Text=!48656C6C6F")))
             AssertState("6E0000000AB12C29", "lcd1", "Hello")
             Assert.NotNull(P.WaitSent(iFrom, "class=xAPBSC.event", "Display.6E0000000AB12C29.Text" & vbLf, "State=ON"))
+            ' On 4 x 20, each newline starts the next row and a line wraps at 20 characters.
+            gLCDRows = "4" : gLCDCols = "20"
+            P.Receive(Cmd(Block("output.state", "ID=006B", "State=ON", "Text=!41420A43440A4142434445464748494A4B4C4D4E4F505152535455")))
+            AssertState("6E0000000AB12C29", "lcd4", "U")
+            Assert.Equal({"AB", "CD", "ABCDEFGHIJKLMNOPQRST"}, {"lcd1", "lcd2", "lcd3"}.Select(Function(k) SimBus.DeviceValue("6E0000000AB12C29", k)))
         Finally
+            gLCDRows = sRows : gLCDCols = sCols
             P.Receive(Cmd(Block("output.state", "ID=0088", "State=ON", "Level=128")))
         End Try
         AssertState("55000000F0E1D22C", "wiper", "128")

@@ -42,6 +42,7 @@ label_Error2:
         Dim Cnt As Short
         Dim LineCount As Short
         Dim Col As Short
+        Dim Pos As Short       'cursor position: row * Col + column
         Dim b As Byte
         Dim sCh As String      'char
 
@@ -55,16 +56,17 @@ label_Error2:
 
         Col = CShort(Val(gLCDCols))
 
-        ' Wrapping uses the character index in the message, counting newlines, not the cursor
-        ' column.
+        ' Wrapping uses the cursor position Pos, which counts the characters placed and which a
+        ' newline moves to the start of the next row.
         For Cnt = 0 To TotCnt - 1
             sCh = Mid(sMessage, Cnt + 1, 1)
             If sCh = vbLf Or sCh = vbCr Then
-                ' A newline jumps to the line after the block of Col characters its index falls
-                ' in. A newline at index 3*Col or later sends nothing.
-                If Cnt < Col Then  'first line
+                ' A newline jumps to the start of the row after the one the cursor is on. A newline
+                ' on the fourth row sends nothing, and the text after it is dropped.
+                If Pos < Col Then  'first line
                     Call send_char(Adapter, &HC0, False) '40
-                ElseIf Cnt < (Col + Col) Then 'second line
+                    Pos = Col
+                ElseIf Pos < (Col + Col) Then 'second line
                     ' With two rows or fewer, every later line start falls back to the second line
                     ' at &HC0.
                     If gLCDRows > 2 Then
@@ -72,26 +74,30 @@ label_Error2:
                     Else
                         Call send_char(Adapter, &HC0, False)
                     End If
-                ElseIf Cnt < (Col * 3) Then 'third Line
+                    Pos = Col + Col
+                ElseIf Pos < (Col * 3) Then 'third Line
                     If gLCDRows > 3 Then
                         Call send_char(Adapter, &HD4, False) '54
                     Else
                         Call send_char(Adapter, &HC0, False)
                     End If
+                    Pos = Col * 3
+                Else
+                    Pos = Col * 4
                 End If
 
             Else
-                ' Automatic wrap when the index reaches exactly Col, 2*Col or 3*Col. With 20
-                ' columns on four rows, index 20 goes to &HC0, 40 to &H94 and 60 to &HD4.
-                If Cnt = Col Then
+                ' Automatic wrap when the position reaches exactly Col, 2*Col or 3*Col. With 20
+                ' columns on four rows, position 20 goes to &HC0, 40 to &H94 and 60 to &HD4.
+                If Pos = Col Then
                     Call send_char(Adapter, &HC0, False)
-                ElseIf Cnt = (Col + Col) Then
+                ElseIf Pos = (Col + Col) Then
                     If gLCDRows > 2 Then
                         Call send_char(Adapter, &H94, False)
                     Else
                         Call send_char(Adapter, &HC0, False)
                     End If
-                ElseIf Cnt = (Col * 3) Then
+                ElseIf Pos = (Col * 3) Then
                     If gLCDRows > 3 Then
                         Call send_char(Adapter, &HD4, False)
                     Else
@@ -100,8 +106,8 @@ label_Error2:
                 End If
 
                 ' Characters beyond cols*rows are dropped but the loop keeps going. On 16x2,
-                ' indexes 32 and above are never written.
-                If Cnt < Val(gLCDCols) * Val(gLCDRows) Then
+                ' positions 32 and above are never written.
+                If Pos < Val(gLCDCols) * Val(gLCDRows) Then
                     ' A code above 255 overflows the Byte, and the error handler then ends the
                     ' whole message.
                     b = Asc(sCh)
@@ -139,6 +145,7 @@ label_Error2:
                     Call send2display(Adapter, b)
 
                 End If
+                Pos = Pos + 1
             End If
         Next Cnt
 
@@ -211,8 +218,8 @@ label_Error2:
             If .isPresent(address) = False Then
                 If DebugLog Then
                     Call hsWritelog("xapmcs1Wire", "SetCMC Device " + address + " not present to Write Register")
-                    GoTo label_exit2
                 End If
+                GoTo label_exit2
             End If
 
             Call PutByte(Adapter, &HCC)  'Register address for write of output POLARITY register
