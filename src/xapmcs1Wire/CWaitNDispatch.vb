@@ -11,7 +11,7 @@ Namespace xapmcs1Wire
 Class CWaitNDispatch
 
 #Region "Declare extern functions" 
-    Private Declare Sub GetSystemTimeAsFiletimeCur Lib "kernel32" Alias "GetSystemTimeAsFileTime" (ByRef lpTime As Decimal)
+    Private Declare Sub GetSystemTimeAsFiletimeCur Lib "kernel32" Alias "GetSystemTimeAsFileTime" (ByRef lpTime As Long)
     Private Structure POINTAPI
         Dim x As Integer
         Dim y As Integer
@@ -65,13 +65,13 @@ Class CWaitNDispatch
 
     Const QS_TIMER As Integer = &H10
 
-    Const QS_MOUSE As Boolean = (QS_MOUSEMOVE Or QS_MOUSEBUTTON)
+    Const QS_MOUSE As Integer = (QS_MOUSEMOVE Or QS_MOUSEBUTTON)
 
-    Const QS_INPUT As Boolean = (QS_MOUSE Or QS_KEY)
+    Const QS_INPUT As Integer = (QS_MOUSE Or QS_KEY)
 
-    Const QS_ALLINPUT As Boolean = (QS_SENDMESSAGE Or QS_PAINT Or QS_HOTKEY Or QS_POSTMESSAGE Or QS_INPUT Or QS_TIMER)
+    Const QS_ALLINPUT As Integer = (QS_SENDMESSAGE Or QS_PAINT Or QS_HOTKEY Or QS_POSTMESSAGE Or QS_INPUT Or QS_TIMER)
 
-    Const QS_ALLEVENTS As Boolean = (QS_INPUT Or QS_POSTMESSAGE Or QS_TIMER Or QS_PAINT Or QS_HOTKEY)
+    Const QS_ALLEVENTS As Integer = (QS_INPUT Or QS_POSTMESSAGE Or QS_TIMER Or QS_PAINT Or QS_HOTKEY)
 
     Const INFINITE As Integer = &HFFFF
 
@@ -89,8 +89,8 @@ Class CWaitNDispatch
     ''' FACILITY_WIN32 shifted left 16 bits: 7 * 65536 = 458752 (&amp;H70000).
     ''' </summary>
     Const FACILITY_WIN32shl16 As Integer = 458752
-    Private m_Start As Decimal
-    Private m_end As Decimal
+    Private m_Start As Long
+    Private m_end As Long
     Private m_hEvent_Cancel As Integer
     Private m_bWaiting As Boolean
 #End Region ' "private attributes" 
@@ -122,9 +122,9 @@ Class CWaitNDispatch
         End If
         m_bWaiting = True
         GetSystemTimeAsFiletimeCur(m_Start)
-        ' End time is start plus the requested span, so the first timeout MsgLoop passes equals
-        ' waitMilliseconds, e.g. 500.
-        m_end = m_Start + waitMilliseconds
+        ' Times are file times, in units of 100 ns. End time is start plus the requested span, so
+        ' the first timeout MsgLoop passes equals waitMilliseconds, e.g. 500.
+        m_end = m_Start + waitMilliseconds * 10000L
         ' Manual-reset event, created unsignalled, so once set it stays set for every later check
         ' until closed.
         m_hEvent_Cancel = CreateEvent(0, -1, 0, vbNullString)
@@ -159,7 +159,7 @@ Class CWaitNDispatch
         Dim elapsedMilliseconds As Integer
         Dim msg1 As msg
 
-        elapsedMilliseconds = CInt(m_end - m_Start)
+        elapsedMilliseconds = CInt((m_end - m_Start) \ 10000)
         lastMessage = 0
 
         ' Clears any signal left from earlier so the loop starts waiting.
@@ -178,12 +178,13 @@ Class CWaitNDispatch
 
 
             If (bContinue) Then
-                ' Input woke the wait before the time ran out; the remaining time is recomputed
-                ' from the current clock.
+                ' Input woke the wait before the time ran out; the waiting messages are handled,
+                ' then the remaining time is recomputed from the current clock.
                 If (PeekMessage(msg1, 0, 0, 0, PM_NOYIELD)) Then
+                    My.Application.DoEvents()
 
                     GetSystemTimeAsFiletimeCur(m_Start)
-                    elapsedMilliseconds = CInt(m_end - m_Start)
+                    elapsedMilliseconds = CInt((m_end - m_Start) \ 10000)
                     If elapsedMilliseconds <= 0 Then
                         ' Time is already used up, so signalling the event makes the next pass end
                         ' the loop with a zero timeout.
@@ -197,14 +198,14 @@ Class CWaitNDispatch
         MsgLoop = lastMessage
     End Function
     ''' <summary>
-    ''' Returns 0 for no error; otherwise combines the low bits of the Win32 code with the Win32
-    ''' facility.
+    ''' Returns 0 for no error; otherwise combines the low 16 bits of the Win32 code with the Win32
+    ''' facility and the failure bit, e.g. 5 gives &amp;H80070005.
     ''' </summary>
     Private Function HRESULT_FROM_WIN32(ByVal Win32Err As Object) As Integer
         If (Win32Err = 0) Then
             HRESULT_FROM_WIN32 = 0
         Else
-            HRESULT_FROM_WIN32 = -1 * CShort(Win32Err And INFINITE Or FACILITY_WIN32shl16)
+            HRESULT_FROM_WIN32 = (Win32Err And INFINITE) Or FACILITY_WIN32shl16 Or &H80000000
         End If
     End Function
 
