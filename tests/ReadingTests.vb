@@ -118,6 +118,41 @@ Public Class ReadingTests
     End Sub
 
     <Fact>
+    Public Sub BusScanWithoutHubsOnceAndSearchErrorsEnd()
+        Hold(True)
+        Try
+            ' A port with no hubs is searched once: each device echoed once.
+            With AdapterDictionary("USB1")
+                Dim oHubs As Dictionary(Of String, String) = .HubDictionary
+                .HubDictionary = New Dictionary(Of String, String) : .BuildHubArray()
+                gEchoText = ""
+                CommPort.GetDS9097DataOnce("USB1")
+                .HubDictionary = oHubs : .BuildHubArray()
+            End With
+            Assert.Single(Text.RegularExpressions.Regex.Matches(gEchoText, "Address=D50000034F1A2B28 "))
+            ' A failing search ends the scan and clears its flag; the wind read frees the adapter.
+            SimBus.SearchFails = True
+            Dim oScan As New Thread(Sub() CommPort.GetDS9097DataOnce("USB1"))
+            oScan.Start()
+            Dim bEnded As Boolean = oScan.Join(10000)
+            SimBus.SearchFails = False
+            oScan.Join()
+            Assert.True(bEnded)
+            Assert.False(bStillPolling)
+            SimBus.SearchFails = True
+            Dim oGust As New Thread(Sub() CommPort.ComputeWindGust("USB1"))
+            oGust.Start() : oGust.Join()
+            SimBus.SearchFails = False
+            Assert.True(CommPort.SetAdapterPort("USB1").beginExclusive(False))
+        Finally
+            SimBus.SearchFails = False
+            CommPort.SetAdapterPort("USB1").endExclusive()
+            CommPort.GetDS9097DataOnce("USB1")
+            Hold(False)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TemperaturesInChosenUnitsOnTrunkAndBranch()
         ' DS18B20, DS1822, DS1920, DS1921, and a DS18B20 on a hub branch read while the trunk is selected.
         Dim sAll() As String = {"D50000034F1A2B28", "7F000000A1B2C322", "E8000801B3C4D510", "4F00000B2C3D4E21", "C80000034F1A2D28"}

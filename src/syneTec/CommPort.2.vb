@@ -268,10 +268,10 @@ CatchAll:
                     FirstChannel = -1
                     For iPort = 0 To LoopMax
                         ' Hubs whose address ends in "EF" get four channels, every other hub gets
-                        ' two.
+                        ' two. With no hubs (iHub 0) only the trunk pass runs.
                         If iHub > 0 AndAlso Right(strs(iPort), 2) = "EF" Then
                             iHub = 4
-                        Else
+                        ElseIf iHub > 0 Then
                             iHub = 2
                         End If
                         For HubChannel = FirstChannel To iHub - 1
@@ -343,6 +343,8 @@ CatchAll:
                                         If ShowRawData Then hsWritelog("syneTec", "DS9x9x Port " & sPort & ": " & sFeedback)
                                     End If
 
+                                    ' A failed search call leaves present False and ends the loop.
+                                    present = False
                                     present = adapter.findNextDevice()
                                 End While
                             End If
@@ -465,6 +467,7 @@ CatchAll:
                         If Not adapter Is Nothing Then
                             If adapter.beginExclusive(True) Then
                                 found = True
+                                SkipBranch = False
                                 If .HubDevice <> "" Then
                                     gHubDevice = .HubDevice
                                     gHubChannel = .HubChannel
@@ -528,6 +531,7 @@ CatchAll:
                     If Not adapter Is Nothing Then
                         If adapter.beginExclusive(True) Then
                             found = True
+                            SkipBranch = False
                             If .HubDevice <> "" Then
                                 gHubDevice = .HubDevice
                                 gHubChannel = .HubChannel
@@ -561,6 +565,7 @@ CleanUp:
         Exit Sub
 CatchAll:
         ShowTime("ComputeGust")
+        If Not adapter Is Nothing Then adapter.endExclusive()
         Resume CleanUp
 
     End Sub

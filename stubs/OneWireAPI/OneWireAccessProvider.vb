@@ -191,6 +191,7 @@ Namespace com.dalsemi.onewire.adapter
         End Function
 
         Public Function findNextDevice() As Boolean
+            If SimBus.SearchFails Then Throw New com.dalsemi.onewire.OneWireException("Search failed")
             If foundIndex < 0 OrElse foundIndex >= found.Count Then Return False
             foundIndex += 1
             Return foundIndex < found.Count

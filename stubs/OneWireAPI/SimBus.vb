@@ -136,6 +136,8 @@ Namespace OneWireSim
         Friend Shared AdapterCache As New Dictionary(Of String, com.dalsemi.onewire.adapter.DSPortAdapter)(StringComparer.OrdinalIgnoreCase)
         Friend Shared Containers As New Dictionary(Of SimDevice, com.dalsemi.onewire.container.OneWireContainer)
         Friend Shared Dirty As Boolean
+        ''' <summary>For tests: while True, findNextDevice fails as on a lost bus.</summary>
+        Public Shared SearchFails As Boolean
         Private Shared loaded As Boolean
 
         Private Sub New()
