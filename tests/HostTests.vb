@@ -117,9 +117,15 @@ Public Class HostTests
     <Fact>
     Public Sub ThermocronDumpReadsTheLogWithoutInitOnThePoll()
         Dim sHour As String = OneWireSim.SimBus.DeviceValue(THERMOCRON, "alarmhour")
-        ThermocronDump = True
+        ' A mission asked for another Thermocron leaves this one's log alone.
+        MissionAddress = "0000000000000021TC" : ThermocronInit = True
+        PollThermocron(Function() True)
+        ThermocronInit = False
+        MissionAddress = THERMOCRON & "TC" : ThermocronDump = True
         PollThermocron(Function() Not ThermocronDump)
         Assert.Equal(sHour, OneWireSim.SimBus.DeviceValue(THERMOCRON, "alarmhour"))
+        ' The sample's log 19, 19.5, 20, 20.5 C is kept, in Fahrenheit, with the rate of 10.
+        Assert.Contains("Thermochron dump (" & THERMOCRON & "), sample rate 10: 66.2,67.1,68,68.9" & vbCrLf, LogOf(AppDomain.CurrentDomain.BaseDirectory))
         Assert.DoesNotContain("Sensor " & THERMOCRON, LogOf(AppDomain.CurrentDomain.BaseDirectory))
     End Sub
 

@@ -221,8 +221,9 @@ BuggerUp:
 1370:   Resume CloseAddress
     End Function
     ''' <summary>
-    ''' Does nothing to the device unless ThermocronInit or ThermocronDump is set, and each flag is
-    ''' cleared on use so every request runs once. Returns True if an error occurred.
+    ''' Does nothing to the device unless ThermocronInit or ThermocronDump is set for it (its
+    ''' MissionAddress), and each flag is cleared on use so every request runs once. Returns True
+    ''' if an error occurred.
     ''' </summary>
     Function DS1921K(ByRef Adapter As com.dalsemi.onewire.adapter.DSPortAdapter, ByRef address As String, ByRef sPort As String) As Boolean
 
@@ -262,7 +263,7 @@ BuggerUp:
 40:     End If
 
 50:     With SensorDictionary(address)
-60:         If ThermocronInit Then
+60:         If ThermocronInit And MissionAddress = address & gSensorTypeSuffix(SensorTypes.DS1921K) Then
                 ' Quotes are removed before splitting on commas, and element 1 holds the
                 ' semicolon-separated mission fields.
                 Dim DblVal As Object
@@ -365,9 +366,9 @@ BuggerUp:
 
                     ' The flag is cleared before any device access, so a failed dump is not
                     ' retried until requested again. Readings are decoded in Celsius and converted
-                    ' with * 1.8 + 32 when MetricTemp is off, so 25 becomes 77. Temperatures is
-                    ' sized one slot longer than the log.
-                    If ThermocronDump Then
+                    ' with * 1.8 + 32 when MetricTemp is off, so 25 becomes 77. Temperatures has one
+                    ' slot per log entry, and the dump goes to the message log with the sample rate.
+                    If ThermocronDump And MissionAddress = address & gSensorTypeSuffix(SensorTypes.DS1921K) Then
 
 850:                    ThermocronDump = False
 561:                    owd = Adapter.getDeviceContainer(address)
@@ -389,7 +390,7 @@ BuggerUp:
 1000:                   TemperatureLog = DceVar.getTemperatureLog(newest_pageBuffer)
 1010:                   If TemperatureLog.getSize() > 0 Then
 
-1020:                       ReDim Temperatures(TemperatureLog.getSize())
+1020:                       ReDim Temperatures(TemperatureLog.getSize() - 1)
 1030:                       LastEntry = -1
 1040:                       If SensorDictionary.ContainsKey(address) Then
 1050:                           For LogIndex = 0 To TemperatureLog.getSize() - 1
@@ -399,6 +400,7 @@ BuggerUp:
 1090:                               End If
 1100:                               Temperatures(LogIndex) = sTemperature
 1110:                           Next
+1115:                           hsWritelog("syneTec", "Thermochron dump (" & address & "), sample rate " & SampleRate & ": " & Join(Temperatures, ","))
 1120:                       Else
 1130:                           hsWritelog("syneTec", "Thermochron dump not able to find database table to save data for device (" & address & ")")
 1140:                       End If
