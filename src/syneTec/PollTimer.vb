@@ -99,11 +99,12 @@ Public Class PollTimer
 		Dim iNewInterval As Integer
 		Dim oSensorItem As SensorQueue
 
-		StatusASP.ShowTime("PollTimer " & sPollKey & ", Count=" & CStr(iPollCounter) & ", NextTick=" & CStr(iTimerStartTick) & ", TickNow=" & CStr(System.Environment.TickCount))
+		StatusASP.ShowTime("PollTimer " & sPollKey & ", Count=" & CStr(iPollCounter) & ", StartTick=" & CStr(iTimerStartTick) & ", TickNow=" & CStr(System.Environment.TickCount))
 
 		' Events that arrive before 75% of the scheduled interval has passed are dropped, for
 		' example under 11250 ms after a 15000 ms reschedule. Each event is still logged above.
-		If Not iTimerStartTick <= System.Environment.TickCount Then Exit Sub
+		' The ticks elapsed are taken modulo 2^32, so this holds across the tick counter's wrap.
+		If ((CLng(System.Environment.TickCount) - iTimerStartTick) And &HFFFFFFFFL) < ServerTimer.Interval * 3 / 4 Then Exit Sub
 
 		oMyTimer = ServerTimer
 
@@ -126,7 +127,7 @@ Public Class PollTimer
 					iPollCounter = CInt(Int(iPollInterval / 15000))
 				End If
 			End If
-            iTimerStartTick = CInt(System.Environment.TickCount + (iNewInterval * 3 / 4))       ' 75% of interval
+            iTimerStartTick = System.Environment.TickCount       ' the next 75% of interval counts from here
 			'turn off and back on with a new interval
 			oMyTimer.Enabled = False
 			oMyTimer.Interval = iNewInterval
