@@ -47,9 +47,7 @@ Friend Class Sensor
 
 		For i = 0 To 7
 			nHistory(i) = 0
-			' Ignore defaults to 1, but bIgnoreDevice starts True and is recomputed only in the
-			' Ignore setter. A new sensor therefore reports IgnoreDevice until some channel's
-			' Ignore is set.
+			' Ignore defaults to 1 (not 2), so a new sensor does not report IgnoreDevice.
 			iIgnore(i) = 1
 			nCalibration(i, 0) = 0
 			nCalibration(i, 1) = 9999
@@ -62,7 +60,7 @@ Friend Class Sensor
 			dLastChange(i) = DateAdd(DateInterval.DayOfYear, -1, Now)
 		Next i
 
-		bIgnoreDevice = True
+		bIgnoreDevice = False
 		bPresent = False
 		sPort = ""
 		iIndex = 0
