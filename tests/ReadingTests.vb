@@ -270,6 +270,28 @@ Public Class ReadingTests
     End Sub
 
     <Fact>
+    Public Sub DS2438BarometerCalibratedWithRatePerHour()
+        ' A/D channel 1 as a barometer, smoothed by its calibration 0.5 from 1, and the rate in channel 7.
+        Const H As String = "3A00000112AB3C26"
+        Dim o As Sensor = SensorDictionary(H)
+        Dim iType() As Short = {o.FunctionType(0), o.FunctionType(7)}, sValue() As String = {o.Value(0), o.Value(7)}
+        Hold(True)
+        Try
+            o.FunctionType(0) = jBarometer : o.FunctionType(7) = jBarometerRate
+            o.Calibration(0, 0) = 0.5 : o.History(0) = 1
+            SlowBaroAccumulation = 0 : FastBaroAccumulation = 0
+            Poll(H)
+            Dim nBaro As Double = CSng(o.Value(3)) * nBaroCalibrationSlope + nBaroCalibrationOffset
+            Near(Math.Round((1 + nBaro) / 2, 2), V(H, 0))
+            Near((FastBaroAccumulation - SlowBaroAccumulation) / o.Poll * 3600000, V(H, 7))
+        Finally
+            o.FunctionType(0) = iType(0) : o.FunctionType(7) = iType(1) : o.Calibration(0, 0) = 0
+            o.Value(0) = sValue(0) : o.Value(7) = sValue(1)
+            Hold(False)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ChangedReadingSendsOneEventUnchangedNone()
         Const C As String = "A100000055667741"
         Hold(True)

@@ -124,12 +124,12 @@ ErrHandler:
 
         With oSensor
             If .Calibration(iChannel, 0) <> 0 Then
-                strVal = Calibrate(.serialNumber, CStr(newValue), 0)
+                strVal = Calibrate(.serialNumber, CStr(newValue), iChannel)
             Else
                 strVal = newValue
             End If
 
-            strVal = System.Math.Round(newValue, 2)
+            strVal = System.Math.Round(CDbl(strVal), 2)
 
             ' Values are stored as strings and only published when the text changes, which avoids
             ' repeating unchanged readings.
@@ -145,7 +145,7 @@ ErrHandler:
             FastBaroAccumulation = ((FastBaroAccumulation * FastWeight) + newValue) / (FastWeight + 1)
             If .FunctionType(7) = HubDS2436FunctionType.eRateHplus Then
                 'Computes the rate of change per hour HPascal/hr
-                barometerRate = CStr(System.Math.Round(CDbl(CStr(FastBaroAccumulation - SlowBaroAccumulation)) / .Poll * 1000 * 60, 2))
+                barometerRate = CStr(System.Math.Round(CDbl(CStr(FastBaroAccumulation - SlowBaroAccumulation)) / .Poll * 1000 * 60 * 60, 2))
 
                 If .Value(7) <> barometerRate Then
                     .Value(7) = barometerRate
