@@ -292,6 +292,42 @@ Public Class ReadingTests
     End Sub
 
     <Fact>
+    Public Sub FailedReadsAndMissingHubsFreeTheAdapter()
+        ' Reads that fail (a CRC error) on the DS2890 written to and on a DS2409 being switched, a
+        ' configured hub that is gone, an unknown port: each call fails, and the adapter is free.
+        Const Hub As String = "3C0000000D9E8F1F", Gone As String = "7700000000AB001F"
+        Dim oAdapter As com.dalsemi.onewire.adapter.DSPortAdapter = AdapterDictionary("USB1").Adapter
+        Dim Free As Func(Of Boolean) = Function() Tasks.Task.Run(Function()
+                                                                       If Not oAdapter.beginExclusive(False) Then Return False
+                                                                       oAdapter.endExclusive()
+                                                                       Return True
+                                                                   End Function).Result
+        Dim oGone As New Sensor With {.serialNumber = Gone, .Port = "USB1"}
+        oGone.FunctionType(0) = 33
+        Hold(True)
+        Try
+            SimBus.SetDeviceValue(Wiper, "readerror", "1")
+            CommPort.OneWireOutput(SensorDictionary(Wiper), 200, 0, 1)
+            Assert.True(Free())
+            Assert.True(CommPort.SelectHubBranch("USB1", "", -1))
+            SimBus.SetDeviceValue(Hub, "readerror", "1")
+            Assert.False(CommPort.SelectHubBranch("USB1", Hub, 0))
+            Assert.True(Free())
+            SimBus.SetDeviceValue(Hub, "readerror", "0")
+            SensorDictionary.Add(Gone, oGone) : AdapterDictionary("USB1").HubDictionary.Add(Gone, "USB1")
+            Assert.False(CommPort.SelectHubBranch("USB1", Gone, 0))
+            Assert.True(Free())
+            Assert.False(CommPort.SelectHubBranch("COM9", "", 0))
+        Finally
+            oAdapter.endExclusive()
+            SimBus.SetDeviceValue(Wiper, "readerror", "0") : SimBus.SetDeviceValue(Hub, "readerror", "0")
+            SensorDictionary.Remove(Gone) : AdapterDictionary("USB1").HubDictionary.Remove(Gone)
+            SensorDictionary(Wiper).Present = True : SensorDictionary(Hub).Present = True
+            Hold(False)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ChangedReadingSendsOneEventUnchangedNone()
         Const C As String = "A100000055667741"
         Hold(True)

@@ -168,7 +168,8 @@ Partial Module CommPort
 
 750:                                .Present = wiper.isPresent()
                                     ' A failed read marks the device absent, adds to sFeedback and
-                                    ' leaves through Exit1 after clearing the error.
+                                    ' leaves through Exit1 after clearing the error and releasing the
+                                    ' adapter.
                                     If .Present Then
 670:                                    ReturnValue = wiper.readDevice()
 
@@ -176,6 +177,7 @@ Partial Module CommPort
 690:                                        .Present = False
 700:                                        sFeedback = sFeedback & " " & DeviceID & " Not Present / " & Err.Description
 710:                                        Err.Clear()
+                                        thisAdapter.endExclusive()
 720:                                        GoTo Exit1
 730:                                    End If
 
@@ -212,6 +214,7 @@ Partial Module CommPort
 970:                                        .Present = False
 980:                                        sFeedback = sFeedback & " " & DeviceID & " Not Present / " & Err.Description
 990:                                        Err.Clear()
+                                        thisAdapter.endExclusive()
 1000:                                       GoTo Exit1
 1010:                                   End If
                                         ' For this family the polarity always comes from channel
@@ -271,6 +274,7 @@ Partial Module CommPort
 972:                                        .Present = False
 982:                                        sFeedback = sFeedback & " " & DeviceID & " Not Present / " & Err.Description
 992:                                        Err.Clear()
+                                        thisAdapter.endExclusive()
 1002:                                       GoTo Exit1
 1012:                                   End If
                                         pChanged = CBool((Value And Not .ReversePolarity(iChannel)) Or (Not Value And .ReversePolarity(iChannel)))
@@ -329,6 +333,7 @@ Partial Module CommPort
 971:                                        .Present = False
 981:                                        sFeedback = sFeedback & " " & DeviceID & " Not Present / " & Err.Description
 991:                                        Err.Clear()
+                                        thisAdapter.endExclusive()
 1001:                                       GoTo Exit1
 1011:                                   End If
                                         ' A failed read here also leaves through Exit1.
@@ -383,7 +388,7 @@ ErrorHandler:
 1480:   eDescription = Err.Description & " at " & Erl()
 1500:   FormatError(DeviceID, eDescription)
 1510:   ShowTime("OneWireOutput(2): ")
-        thisAdapter.endExclusive()
+        If Not thisAdapter Is Nothing Then thisAdapter.endExclusive()
 1590:   Resume Exit1
     End Sub
 

@@ -140,7 +140,7 @@ PROC_EXIT:
 PROC_ERR:
 420:
         hsWritelog("xapmcs1Wire", "PollAlarmingDevices: ")
-        adapter.endExclusive()
+        If Not adapter Is Nothing Then adapter.endExclusive()
 430:
         Resume PROC_EXIT
     End Sub
@@ -411,8 +411,9 @@ PROC_ERR:
 300:
                                 Err.Clear()
 310:
-                                ' A failed read leaves the function with its default False, and
-                                ' the remaining hubs are not visited.
+                                ' A failed read releases the adapter and leaves the function with
+                                ' its default False, and the remaining hubs are not visited.
+                                thisAdapter.endExclusive()
                                 GoTo PROC_EXIT
 320:
                             End If
@@ -565,6 +566,7 @@ PROC_ERR:
                             ' the loop.
                             If sNum = sHub Then
                                 bSuccess = False
+                                thisAdapter.endExclusive()
                                 Exit For
                             End If
                         End If
@@ -616,7 +618,7 @@ PROC_ERR:
         End If
 1240:
         SelectHubBranch = False
-        thisAdapter.endExclusive()
+        If Not thisAdapter Is Nothing Then thisAdapter.endExclusive()
 1250:
         Resume PROC_EXIT
     End Function

@@ -44,6 +44,7 @@ Namespace OneWireSim
         ''' <summary>A snapshot of the device; every stepped reading advances by one.</summary>
         Public Function Read(ByVal d As SimDevice) As SByte()
             RequirePresent(d)
+            If d.ReadNumber("readerror", 0) <> 0 Then Throw New com.dalsemi.onewire.OneWireException("CRC error reading " & d.Address)
             Dim f() As String = Fields(d.Family)
             Dim state(f.Length * 16 - 1) As SByte
             For i As Integer = 0 To f.Length - 1
