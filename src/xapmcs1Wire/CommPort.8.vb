@@ -19,10 +19,10 @@ Partial Module CommPort
         ''' 63 as the upper bound gives 64 bytes, which holds the 32 UTF-16 characters of the Win32
         ''' name field.
         ''' </summary>
-        <VBFixedArray(63)> Public StandardName() As Byte
+        <VBFixedArray(63), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=64)> Public StandardName() As Byte
         Public StandardDate As SYSTEMTIME
         Public StandardBias As Integer
-        <VBFixedArray(63)> Public DaylightName() As Byte
+        <VBFixedArray(63), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=64)> Public DaylightName() As Byte
         Public DaylightDate As SYSTEMTIME
         Public DaylightBias As Integer
 
@@ -184,7 +184,7 @@ PROC_ERR:
         Select Case tzType
             Case 0
                 'Daylight savings disabled
-                GetBeginningOfTime = New Date(621355968000000000)
+                GetBeginningOfTime = DateAdd(DateInterval.Minute, -timezone.Bias, New Date(621355968000000000))
             Case 1
                 'Windows normal time at beginning of ticks
                 GetBeginningOfTime = DateAdd(DateInterval.Minute, -(timezone.Bias + timezone.StandardBias), New Date(621355968000000000))
