@@ -527,11 +527,12 @@ PROC_ERR:
                                 End If
 840:
                                 On Error GoTo PROC_ERR
+                                bytState = oHubSwitch.readDevice()
 850:
                                 If bThisDevice Then
 860:
-                                    ' This second check reads the bytState buffer just written,
-                                    ' not a fresh readDevice.
+                                    ' This second check reads the state read back from the hub
+                                    ' after the retry write.
                                     bOtherChannels = oHubSwitch.getLatchState(Index, bytState)
 870:
                                     bOtherDevice = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
