@@ -315,6 +315,64 @@ Public Class ReadingTests
     End Sub
 
     <Fact>
+    Public Sub DS2438BarometerCalibratedWithRatePerHour()
+        ' A/D channel 1 as a barometer, smoothed by its calibration 0.5 from 1, and the rate in channel 7.
+        Const H As String = "3A00000112AB3C26"
+        Dim o As Sensor = SensorDictionary(H)
+        Dim iType() As Short = {o.FunctionType(0), o.FunctionType(7)}, sValue() As String = {o.Value(0), o.Value(7)}
+        Hold(True)
+        Try
+            o.FunctionType(0) = jBarometer : o.FunctionType(7) = jBarometerRate
+            o.Calibration(0, 0) = 0.5 : o.History(0) = 1
+            SlowBaroAccumulation = 0 : FastBaroAccumulation = 0
+            Poll(H)
+            Dim nBaro As Double = CSng(o.Value(3)) * nBaroCalibrationSlope + nBaroCalibrationOffset
+            Near(Math.Round((1 + nBaro) / 2, 2), V(H, 0))
+            Near((FastBaroAccumulation - SlowBaroAccumulation) / o.Poll * 3600000, V(H, 7))
+        Finally
+            o.FunctionType(0) = iType(0) : o.FunctionType(7) = iType(1) : o.Calibration(0, 0) = 0
+            o.Value(0) = sValue(0) : o.Value(7) = sValue(1)
+            Hold(False)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FailedReadsAndMissingHubsFreeTheAdapter()
+        ' Reads that fail (a CRC error) on the DS2890 written to and on a DS2409 being switched, a
+        ' configured hub that is gone, an unknown port: each call fails, and the adapter is free.
+        Const Hub As String = "3C0000000D9E8F1F", Gone As String = "7700000000AB001F"
+        Dim oAdapter As com.dalsemi.onewire.adapter.DSPortAdapter = AdapterDictionary("USB1").Adapter
+        Dim Free As Func(Of Boolean) = Function() Tasks.Task.Run(Function()
+                                                                       If Not oAdapter.beginExclusive(False) Then Return False
+                                                                       oAdapter.endExclusive()
+                                                                       Return True
+                                                                   End Function).Result
+        Dim oGone As New Sensor With {.serialNumber = Gone, .Port = "USB1"}
+        oGone.FunctionType(0) = 33
+        Hold(True)
+        Try
+            SimBus.SetDeviceValue(Wiper, "readerror", "1")
+            CommPort.OneWireOutput(SensorDictionary(Wiper), 200, 0, 1)
+            Assert.True(Free())
+            Assert.True(CommPort.SelectHubBranch("USB1", "", -1))
+            SimBus.SetDeviceValue(Hub, "readerror", "1")
+            Assert.False(CommPort.SelectHubBranch("USB1", Hub, 0))
+            Assert.True(Free())
+            SimBus.SetDeviceValue(Hub, "readerror", "0")
+            SensorDictionary.Add(Gone, oGone) : AdapterDictionary("USB1").HubDictionary.Add(Gone, "USB1")
+            Assert.False(CommPort.SelectHubBranch("USB1", Gone, 0))
+            Assert.True(Free())
+            Assert.False(CommPort.SelectHubBranch("COM9", "", 0))
+        Finally
+            oAdapter.endExclusive()
+            SimBus.SetDeviceValue(Wiper, "readerror", "0") : SimBus.SetDeviceValue(Hub, "readerror", "0")
+            SensorDictionary.Remove(Gone) : AdapterDictionary("USB1").HubDictionary.Remove(Gone)
+            SensorDictionary(Wiper).Present = True : SensorDictionary(Hub).Present = True
+            Hold(False)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ChangedReadingSendsOneEventUnchangedNone()
         Const C As String = "A100000055667741"
         Hold(True)

@@ -19,10 +19,10 @@ Partial Module CommPort
         ''' 63 as the upper bound gives 64 bytes, which holds the 32 UTF-16 characters of the Win32
         ''' name field.
         ''' </summary>
-        <VBFixedArray(63)> Public StandardName() As Byte
+        <VBFixedArray(63), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=64)> Public StandardName() As Byte
         Public StandardDate As SYSTEMTIME
         Public StandardBias As Integer
-        <VBFixedArray(63)> Public DaylightName() As Byte
+        <VBFixedArray(63), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=64)> Public DaylightName() As Byte
         Public DaylightDate As SYSTEMTIME
         Public DaylightBias As Integer
 
@@ -140,7 +140,7 @@ PROC_EXIT:
 PROC_ERR:
 420:
         hsWritelog("xapmcs1Wire", "PollAlarmingDevices: ")
-        adapter.endExclusive()
+        If Not adapter Is Nothing Then adapter.endExclusive()
 430:
         Resume PROC_EXIT
     End Sub
@@ -184,7 +184,7 @@ PROC_ERR:
         Select Case tzType
             Case 0
                 'Daylight savings disabled
-                GetBeginningOfTime = New Date(621355968000000000)
+                GetBeginningOfTime = DateAdd(DateInterval.Minute, -timezone.Bias, New Date(621355968000000000))
             Case 1
                 'Windows normal time at beginning of ticks
                 GetBeginningOfTime = DateAdd(DateInterval.Minute, -(timezone.Bias + timezone.StandardBias), New Date(621355968000000000))
@@ -411,8 +411,9 @@ PROC_ERR:
 300:
                                 Err.Clear()
 310:
-                                ' A failed read leaves the function with its default False, and
-                                ' the remaining hubs are not visited.
+                                ' A failed read releases the adapter and leaves the function with
+                                ' its default False, and the remaining hubs are not visited.
+                                thisAdapter.endExclusive()
                                 GoTo PROC_EXIT
 320:
                             End If
@@ -526,11 +527,12 @@ PROC_ERR:
                                 End If
 840:
                                 On Error GoTo PROC_ERR
+                                bytState = oHubSwitch.readDevice()
 850:
                                 If bThisDevice Then
 860:
-                                    ' This second check reads the bytState buffer just written,
-                                    ' not a fresh readDevice.
+                                    ' This second check reads the state read back from the hub
+                                    ' after the retry write.
                                     bOtherChannels = oHubSwitch.getLatchState(Index, bytState)
 870:
                                     bOtherDevice = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
@@ -565,6 +567,7 @@ PROC_ERR:
                             ' the loop.
                             If sNum = sHub Then
                                 bSuccess = False
+                                thisAdapter.endExclusive()
                                 Exit For
                             End If
                         End If
@@ -616,7 +619,7 @@ PROC_ERR:
         End If
 1240:
         SelectHubBranch = False
-        thisAdapter.endExclusive()
+        If Not thisAdapter Is Nothing Then thisAdapter.endExclusive()
 1250:
         Resume PROC_EXIT
     End Function
