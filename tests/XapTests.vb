@@ -97,6 +97,9 @@ Public Class XapTests
             P.Receive(Cmd(Block("output.state", "ID=0088", "State=ON", "Level=200")))
             AssertState("55000000F0E1D22C", "wiper", "200")
             Assert.NotNull(P.WaitSent(iFrom, "class=xAPBSC.event", "Dimmer.55000000F0E1D22C", "Level=200/255"))
+            ' DS2890Write selects the pot by its address and commits the wiper with the release code.
+            Common.adapter.beginExclusive(True) : DS2890Write("55000000F0E1D22C", 77) : Common.adapter.endExclusive()
+            Assert.Equal("77", SimBus.DeviceValue("55000000F0E1D22C", "wiper"))
             ' Text after "!" is hex byte pairs.
             P.Receive(Cmd(Block("output.state", "ID=006B", "State=ON", "Text=!48656C6C6F")))
             AssertState("6E0000000AB12C29", "lcd1", "Hello")

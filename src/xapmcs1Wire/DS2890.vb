@@ -23,7 +23,7 @@ Module DS2890
         If oneWire_conx.isPresent(address) Then
 
             ' Send Write Command to Control Register
-            PutByte(&HCC)
+            oneWire_conx.select(address)
             PutByte(&H55)
             PutByte(&HC)
 
@@ -42,7 +42,7 @@ Module DS2890
             If Not oneWire_conx.isPresent(address) Then Common.hsWritelog("xapmcs1Wire", "DS2890Write " & address & " not present to Read Register after control setup") : Exit Sub
 
             ' Send Command to Write Register
-            PutByte(&HCC)
+            oneWire_conx.select(address)
             PutByte(&HF)
 
             ' Only the low byte is used, e.g. 300 gives 44. A negative value leaves a negative
@@ -55,10 +55,8 @@ Module DS2890
             ' A mismatch is only logged; the release command is still sent.
             If value <> pot Then Common.hsWritelog("xapmcs1Wire", "Wiper Position returns " & value & " rather than " & pot)
 
-            oneWire_conx.reset()
-
             ' Send Command to Release Register
-            PutByte(&HA5)
+            PutByte(&H96)
             oneWire_conx.reset()
         Else
             Common.hsWritelog("xapmcs1Wire", "DS2890Write " & address & " not present to Write Register")

@@ -9,7 +9,8 @@
 '   HB hub (EF): 21 b sets (b has 10 set) or clears the channel bits b&0F (one channel only in
 '     single-channel mode, config bit 02); 22 -> active bits; 23 -> shorted bits; 60 b -> config;
 '     61 -> config; 11 -> version low, high; 12 -> type.
-'   DS2890 (2C): 55 c -> c, then 96 -> 0 stores the control byte; 0F p -> p stores the wiper.
+'   DS2890 (2C): 55 c -> c, then 96 -> 0 stores the control byte; 0F p -> p, then 96 -> 0 stores
+'     the wiper.
 '     CC (skip ROM) and A5 (resume) are ignored.
 '   DS2406 (12): F5 c1 c2 -> info byte starts a channel access; on a bus with an AAG barometer
 '     (a DS2406 line with keys w1..w4, d1, d2) c1=8C sends bits to its pressure sensor, EC reads
@@ -176,22 +177,18 @@ Namespace OneWireSim
             Select Case d.Mode
                 Case ""
                     If b = &H55 OrElse b = &HF Then d.Mode = Hex(b)
-                Case "55"
+                Case "55", "F"
                     d.Args.Clear()
                     d.Args.Add(b)
                     d.Replies.Enqueue(b)
-                    d.Mode = "release"
-                Case "release"
+                    d.Mode = "release" & d.Mode
+                Case "release55", "releaseF"
                     If b = &H96 Then
-                        d.SetNumber("control", d.Args(0))
+                        d.SetNumber(If(d.Mode = "release55", "control", "wiper"), d.Args(0))
                         d.Replies.Enqueue(0)
                     Else
                         d.Replies.Enqueue(&HFF)
                     End If
-                    d.Mode = ""
-                Case "F"
-                    d.SetNumber("wiper", b)
-                    d.Replies.Enqueue(b)
                     d.Mode = ""
             End Select
         End Sub
