@@ -15,7 +15,7 @@ Module DS2890
         Dim oneWire_conx As com.dalsemi.onewire.adapter.DSPortAdapter
 
         ' Any runtime error, including the byte conversions below, goes to ErrHandler, which logs
-        ' only the routine name.
+        ' the routine name and the error.
         On Error GoTo ErrHandler
         oneWire_conx = Common.adapter
         oneWire_conx.reset()
@@ -66,7 +66,7 @@ Module DS2890
         Exit Sub
 
 ErrHandler:
-        Common.hsWritelog("xapmcs1Wire", "DS2890Write")
+        Common.hsWritelog("xapmcs1Wire", "DS2890Write " & address & " " & Err.Description)
         Exit Sub
 
     End Sub
