@@ -295,10 +295,10 @@ err_Renamed:
 
         adapters = com.dalsemi.onewire.OneWireAccessProvider.enumerateAllAdapters
 
-        Do While adapters.hasMoreElements
+        Do While Not adapters Is Nothing AndAlso adapters.hasMoreElements
             thisAdapter = adapters.nextElement
             ports = thisAdapter.getPortNames
-            Do While ports.hasMoreElements
+            Do While Not ports Is Nothing AndAlso ports.hasMoreElements
                 strPort = CStr(ports.nextElement)
 
                 ' DefPort was uppercased, so a port is skipped only when its name matches the
