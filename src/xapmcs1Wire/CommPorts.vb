@@ -313,6 +313,7 @@ err_Renamed:
                     ' port list grow together, so the nth adapter belongs to the nth port, as in
                     ' "A,B" with "<P1>,P2".
                     If Err().Number = 0 Then
+                        thisPort.freePort()
 
                         'remove surrounding <> and add commas to separate lists
                         If defadapter <> "" Then defadapter = defadapter & ","

@@ -152,6 +152,10 @@ Namespace com.dalsemi.onewire.adapter
             End SyncLock
         End Sub
 
+        ''' <summary>A simulated port is never held open, so there is nothing to free.</summary>
+        Public Sub freePort()
+        End Sub
+
         Public Sub setSearchAllDevices()
             onlyAlarming = False
         End Sub
