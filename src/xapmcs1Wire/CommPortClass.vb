@@ -389,8 +389,8 @@ Err_Handler:
 90:         currentBank = memBanks.nextElement()
 
             '// set the buffers to the correct size
-100:        pageBuf.setSize(currentBank.getPageLength())
-110:        extraBuf.setSize(currentBank.getExtraInfoLength())
+100:        pageBuf = New SByte(currentBank.getPageLength() - 1) {}
+110:        extraBuf = New SByte(currentBank.getExtraInfoLength() - 1) {}
 
             '    // read current bank
 120:        bValid = False
@@ -442,7 +442,7 @@ ErrorHandler:
 
     ''' <summary>
     ''' Writes two hex digits per byte. The &amp;HFF mask maps signed bytes to 0 to 255, so -1
-    ''' becomes FF and 10 becomes 0A. A length of 0 returns an empty string. Errors from buf.getAt
+    ''' becomes FF and 10 becomes 0A. A length of 0 returns an empty string. Errors from reading buf
     ''' reach the caller.
     ''' </summary>
     Public Function ToHexStr(ByRef buf As Object, ByVal offset As Short, ByVal length As Short) As String
@@ -453,11 +453,11 @@ ErrorHandler:
 
 20:     For i = 0 To length - 1
 
-30:         If (buf.getAt(i + offset) And &HFF) < &H10 Then
+30:         If (buf(i + offset) And &HFF) < &H10 Then
 40:             ToHexStr = ToHexStr & "0"
 50:         End If
 
-60:         ToHexStr = ToHexStr & Hex(buf.getAt(i + offset) And &HFF)
+60:         ToHexStr = ToHexStr & Hex(buf(i + offset) And &HFF)
 70:     Next i
 
 Exit_Here:
