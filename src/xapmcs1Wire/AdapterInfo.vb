@@ -78,7 +78,7 @@ Public Class AdapterInfo
                 arrayHub(i) = key.Key
                 i += 1
                 ' keep track of how many total Hub branches there are
-                If Right(key.Key, 2) = "EF" Then
+                If UCase(Right(key.Key, 2)) = "EF" Then
                     iTotalHubBranches += 4
                 Else
                     iTotalHubBranches += 2
