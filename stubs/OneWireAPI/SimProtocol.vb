@@ -10,8 +10,7 @@
 '     single-channel mode, config bit 02); 22 -> active bits; 23 -> shorted bits; 60 b -> config;
 '     61 -> config; 11 -> version low, high; 12 -> type.
 '   DS2890 (2C): 55 c -> c, then 96 -> 0 stores the control byte; 0F p -> p, then 96 -> 0 stores
-'     the wiper.
-'     CC (skip ROM) and A5 (resume) are ignored.
+'     the wiper. Any other command byte makes it ignore the bus until the next reset or select.
 '   DS2406 (12): F5 c1 c2 -> info byte starts a channel access; on a bus with an AAG barometer
 '     (a DS2406 line with keys w1..w4, d1, d2) c1=8C sends bits to its pressure sensor, EC reads
 '     the sensor's 16-bit word and C8 reports the end of conversion (see SimBaro).
@@ -176,7 +175,7 @@ Namespace OneWireSim
         Private Sub DS2890Byte(ByVal d As SimDevice, ByVal b As Integer)
             Select Case d.Mode
                 Case ""
-                    If b = &H55 OrElse b = &HF Then d.Mode = Hex(b)
+                    If b = &H55 OrElse b = &HF Then d.Mode = Hex(b) Else d.Mode = "idle"
                 Case "55", "F"
                     d.Args.Clear()
                     d.Args.Add(b)
