@@ -295,10 +295,10 @@ err_Renamed:
 
         adapters = com.dalsemi.onewire.OneWireAccessProvider.enumerateAllAdapters
 
-        Do While adapters.hasMoreElements
+        Do While Not adapters Is Nothing AndAlso adapters.hasMoreElements
             thisAdapter = adapters.nextElement
             ports = thisAdapter.getPortNames
-            Do While ports.hasMoreElements
+            Do While Not ports Is Nothing AndAlso ports.hasMoreElements
                 strPort = CStr(ports.nextElement)
 
                 ' DefPort was uppercased, so a port is skipped only when its name matches the
@@ -313,6 +313,7 @@ err_Renamed:
                     ' port list grow together, so the nth adapter belongs to the nth port, as in
                     ' "A,B" with "<P1>,P2".
                     If Err().Number = 0 Then
+                        thisPort.freePort()
 
                         'remove surrounding <> and add commas to separate lists
                         If defadapter <> "" Then defadapter = defadapter & ","
