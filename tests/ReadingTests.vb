@@ -138,7 +138,15 @@ Public Class ReadingTests
                 Next
                 Assert.Equal(If(bMetric, 0.5, 0.0625), Raw(sAll(0), "res"))
             Next
+            ' A failed conversion gives no reading: no event, the value stays.
+            Dim sLast As String = SensorDictionary(sAll(1)).Value(0), n2 As Integer = Settled()
+            SimBus.SetDeviceValue(sAll(1), "convert", "0")
+            Poll(sAll(1))
+            Settled()
+            Assert.Empty(P.Sent(n2, "xAPBSC.event", sAll(1)))
+            Assert.Equal(sLast, SensorDictionary(sAll(1)).Value(0))
         Finally
+            SimBus.SetDeviceValue(sAll(1), "convert", "1")
             MetricTemp = False
             SensorDictionary(sAll(0)).LowResolution(0) = False
             Hold(False)

@@ -68,6 +68,8 @@ Partial Module CommPort
                         FormatError(address, sError)
                         ShowTime(" DS1822(1): ")
                         bFeedbackError = True
+                        Err.Clear()
+                        GoTo JustLeave
                     End If
                     ' Re-arming the handler clears Err. Any later error goes to DS1822err, which
                     ' makes the function return True.
@@ -184,6 +186,8 @@ DS1822err:
                     FormatError(address, sError)
                     ShowTime(" DS2405(1): ")
                     bFeedbackError = True
+                    Err.Clear()
+                    GoTo JustLeave
                 End If
                 On Error GoTo DS2405err
                 ' Feedback shows the raw state, before polarity reversal.
@@ -295,6 +299,8 @@ DS2405err:
                     FormatError(address, sError)
                     ShowTime(" DS2406(1): ")
                     bFeedbackError = True
+                    Err.Clear()
+                    GoTo JustLeave
                 End If
                 On Error GoTo DS2406err
                 .Port = sPort
@@ -418,6 +424,8 @@ DS2406err:
                     FormatError(address, sError)
                     ShowTime(" DS2413(1): ")
                     bFeedbackError = True
+                    Err.Clear()
+                    GoTo JustLeave
                 End If
                 On Error GoTo DS2413err
                 .Port = sPort

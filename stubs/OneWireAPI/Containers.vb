@@ -408,7 +408,9 @@ Namespace OneWireSim
     Public MustInherit Class TemperatureBase
         Inherits com.dalsemi.onewire.container.OneWireContainer
 
+        ''' <summary>Key convert=0: the device answers reads but fails the conversion.</summary>
         Public Sub doTemperatureConvert(ByVal state As SByte())
+            If Device.PeekNumber("convert", 1) = 0 Then Throw New com.dalsemi.onewire.OneWireException("Conversion failed: " & Device.Address)
         End Sub
 
         Public Overridable Function getTemperature(ByVal state As SByte()) As Double

@@ -124,10 +124,11 @@ Namespace OneWireSim
     End Class
 
     ''' <summary>
-    ''' The whole simulated bus, loaded once from ONEWIRE_DEVICE_FILE. DeviceValue and Reload are
-    ''' for tests; with ONEWIRE_STATE_FILE set, the current state of every device (written latches,
-    ''' wiper, LCD text, counts, ...) is also written there, in the device-file format, after each
-    ''' change, and a later start loads that file in place of ONEWIRE_DEVICE_FILE when it is there.
+    ''' The whole simulated bus, loaded once from ONEWIRE_DEVICE_FILE. DeviceValue, SetDeviceValue
+    ''' and Reload are for tests; with ONEWIRE_STATE_FILE set, the current state of every device
+    ''' (written latches, wiper, LCD text, counts, ...) is also written there, in the device-file
+    ''' format, after each change, and a later start loads that file in place of
+    ''' ONEWIRE_DEVICE_FILE when it is there.
     ''' </summary>
     Public NotInheritable Class SimBus
         Friend Shared ReadOnly Gate As New Object
@@ -153,6 +154,17 @@ Namespace OneWireSim
                 Return Nothing
             End SyncLock
         End Function
+
+        ''' <summary>Sets one reading or setting of a device, as a change on the device would.</summary>
+        Public Shared Sub SetDeviceValue(ByVal address As String, ByVal key As String, ByVal value As String)
+            SyncLock Gate
+                EnsureLoaded()
+                For Each p As SimPort In Ports.Values
+                    Dim d As SimDevice = FindDevice(p, address)
+                    If d IsNot Nothing Then d.SetValue(key, value)
+                Next
+            End SyncLock
+        End Sub
 
         ''' <summary>Forgets the bus; the next API call reads ONEWIRE_DEVICE_FILE again.</summary>
         Public Shared Sub Reload()
