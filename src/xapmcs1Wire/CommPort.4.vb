@@ -222,6 +222,7 @@ DS2405err:
         sError = Err.Description & " at " & Erl()
         FormatError(address, sError)
         ShowTime(" DS2405(2): ")
+        bFeedbackError = True
         Resume JustLeave
     End Function
 
@@ -355,6 +356,7 @@ DS2406err:
         sError = Err.Description & " at " & Erl()
         FormatError(address, sError)
         ShowTime(" DS2406(2): ")
+        bFeedbackError = True
         Resume JustLeave
     End Function
     ''' <summary>
@@ -475,6 +477,7 @@ DS2413err:
         sError = Err.Description & " at " & Erl()
         FormatError(address, sError)
         ShowTime(" DS2413(2): ")
+        bFeedbackError = True
         Resume JustLeave
     End Function
     ''' <summary>
