@@ -31,6 +31,7 @@ Partial Module CommPort
         Dim sAddress As String
         Dim iPort As Short
         Dim bBranchOpened As Boolean
+        Dim bBusySet As Boolean
         Dim oKeys As Dictionary(Of String, SensorQueue).KeyCollection
         StatusASP.ShowTime("ProcessSensorQueue Synclock QueueSize=" & sensorQueueCollection.Count & ", OutputQueueSize=" & OutputQueue.Count & ", SensorBusy=" & gGetSensorBusy)
 
@@ -47,6 +48,7 @@ Partial Module CommPort
             If bCreateNewQueue Then GoTo PROC_EXIT
             Do While OutputQueue.Count > 0
                 SyncLock (OutputQueue)
+                    If OutputQueue.Count = 0 Then Exit Do
                     oSensorQueue = OutputQueue.Dequeue
                 End SyncLock
                 With oSensorQueue
@@ -60,6 +62,7 @@ Partial Module CommPort
         ' is cleared only at the normal end or in the error handler.
         If gGetSensorBusy Then GoTo PROC_EXIT
         gGetSensorBusy = True
+        bBusySet = True
 
         ' Work from a snapshot of the keys so the collection can be added to while devices are
         ' read. Each entry is looked up again under the lock before use.
@@ -99,6 +102,7 @@ Partial Module CommPort
                     If gFlatTopology Then
                         Do While OutputQueue.Count > 0
                             SyncLock (OutputQueue)
+                                If OutputQueue.Count = 0 Then Exit Do
                                 oSensorQueue = OutputQueue.Dequeue
                             End SyncLock
                             With oSensorQueue
@@ -330,7 +334,7 @@ PROC_EXIT:
 PROC_ERR:
         hsWritelog("xapmcs1Wire", "ProcessSensorQueue iHubIndex=" & iHubIndex & ", gHubChannel=" & gHubChannel & ", iSensor=" & iInnerLoop & ", iAttemptsToFindHub=" & ByteCount)
 
-        gGetSensorBusy = False
+        If bBusySet Then gGetSensorBusy = False
         ' Releases the adapter if an error struck while it was held, so later reads are not
         ' blocked.
         If Not objPort Is Nothing Then objPort.endExclusive()
