@@ -316,7 +316,7 @@ ExitPollDS9097Switches:
         Err.Clear()
         Exit Sub
 PollDS9097Switches_Err:
-        StatusASP.ShowTime("PollDS9097Switches: ")
+        StatusASP.ShowTime("PollDS9097Switches: " & Err.Description)
         AdapterObject.endExclusive()
         Resume ExitPollDS9097Switches
 
