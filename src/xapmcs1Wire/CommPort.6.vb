@@ -101,10 +101,10 @@ CatchAll:
                 HubIdx = -1
                 For deviceidx = 0 To MaxDevice
                     ' AndAlso keeps arrHub from being indexed when there are no hubs. With no hubs
-                    ' this still sets CntrDevice to 2, so the inner loop runs channels -1 to 1.
+                    ' CntrDevice stays 0, so the inner loop runs the trunk pass (-1) alone.
                     If CntrDevice > 0 AndAlso Right(arrHub(deviceidx), 2) = "EF" Then
                         CntrDevice = 4
-                    Else
+                    ElseIf CntrDevice > 0 Then
                         CntrDevice = 2
                     End If
                     ' VB evaluates the loop bounds once on entry, so setting HubIdx inside the
