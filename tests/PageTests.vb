@@ -34,6 +34,11 @@ Public Class PageTests
     ''' </summary>
     Private Function Save(ByVal sRows As String, ParamArray sSettings() As String) As String
         P.Page("\stat")
+        Return P.Page("\stat", SaveForm(sRows, sSettings))
+    End Function
+
+    ''' <summary>The post of Save, as Save describes it.</summary>
+    Private Shared Function SaveForm(ByVal sRows As String, ParamArray sSettings() As String) As String
         Dim o As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         For i As Integer = 0 To UBound(gArrIniKey)
             o(gArrIniKey(i)) = Replace(hs.GetIniSetting("ONEWIRE", gArrIniKey(i), CStr(gArrIniDefault(i)), "xapmcs1Wire.ini"), """", "")
@@ -41,7 +46,7 @@ Public Class PageTests
         For Each s As String In sSettings
             o(s.Split("="c)(0)) = s.Split("="c)(1)
         Next
-        Return P.Page("\stat", "clientvalue=yes&Save=Save" & sRows & String.Concat(o.Select(Function(kv) "&" & kv.Key & "=" & Uri.EscapeDataString(kv.Value & ""))))
+        Return "clientvalue=yes&Save=Save" & sRows & String.Concat(o.Select(Function(kv) "&" & kv.Key & "=" & Uri.EscapeDataString(kv.Value & "")))
     End Function
 
     Private Shared Function WaitDevice(ByVal sAddress As String, ByVal sKey As String, ByVal sValue As String) As String
@@ -114,6 +119,21 @@ Public Class PageTests
                  Row(C, 5, "Name=", "Type=Delete Sensor", "Cal=0"), "minimumhumidity=" & sHumidity, "decimalcharacter=.", "SigDigits35=0")
         End Try
         Assert.Equal({"Garage", "15000", "-1"}, {SensorDictionary(G).Name(0), CStr(SensorDictionary(G).Poll), CStr(SensorDictionary(C).FunctionType(5))})
+    End Sub
+
+    <Fact>
+    Public Sub SaveBeforeAnyPageIsShownSavesTheForm()
+        ' As after a start, with the page open from before it: no table built yet, and a device
+        ' found since then (so not on that page) has no names yet.
+        Const G As String = "7F000000A1B2C322", E As String = "E8000801B3C4D510"
+        GetType(StatusASP).GetField("oRS", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        SensorDictionary(E).Name(0) = Nothing
+        Try
+            P.Page("\stat", SaveForm(Row(G, 0, "Name=Garage Two", "Type=Temperature", "Cal=0", "Poll=15000", "Ignore=1")))
+            Assert.Equal({"Garage Two;;;;;;;", ";;;;;;;", "Outside;Frost;;;;;;"}, {Ini("DEVICES_NAME", G), Ini("DEVICES_NAME", E), Ini("DEVICES_NAME", "D50000034F1A2B28")})
+        Finally
+            Save(Row(G, 0, "Name=Garage", "Type=Temperature", "Cal=0", "Poll=15000", "Ignore=1") & Row(E, 0, "Name=Loft", "Type=Temperature", "Cal=0", "Poll=15000", "Ignore=1"))
+        End Try
     End Sub
 
     <Fact>

@@ -46,6 +46,12 @@ ErrorHandler:
         Status_ASP = ""
 
         If Not (oRequest.Form("clientvalue") = "") Then
+            ' ClientRequest reads the form's rows from the table that showing the page builds. A
+            ' form posted before any page was shown since the start builds it first.
+            If oRS Is Nothing Then
+                fsg = New FastString
+                FormatScreen(oRequest)
+            End If
             If Not (ClientRequest(oRequest)) Then
                 GoTo ExitHandler
             End If
@@ -1998,7 +2004,7 @@ ErrorHandler:
                     If oRequest.Form("Key" & sItemKey) = "" Then
                         'Pull from Database
                         '580:
-                        sNames(x) = oSortedRow.Item("Name")
+                        sNames(x) = oSortedRow.Item("Name").ToString()
                         '590:
                         sCalibrations(x) = oSortedRow.Item("Calibration")
                         '600:
