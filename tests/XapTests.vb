@@ -97,6 +97,10 @@ Public Class XapTests
             P.Receive(Cmd(Block("output.state", "ID=0088", "State=ON", "Level=200")))
             AssertState("55000000F0E1D22C", "wiper", "200")
             Assert.NotNull(P.WaitSent(iFrom, "class=xAPBSC.event", "Dimmer.55000000F0E1D22C", "Level=200/255"))
+            ' With no Level the wiper goes to 0, and the value kept is that level.
+            P.Receive(Cmd(Block("output.state", "ID=0088", "State=ON")))
+            Assert.Equal("0", SensorDictionary("55000000F0E1D22C").Value(0))
+            AssertState("55000000F0E1D22C", "wiper", "0")
             ' Text after "!" is hex byte pairs.
             P.Receive(Cmd(Block("output.state", "ID=006B", "State=ON", "Text=!48656C6C6F")))
             AssertState("6E0000000AB12C29", "lcd1", "Hello")

@@ -905,7 +905,7 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 770:                            Else
 780:                                If k.Value.FunctionType(l) = 13 Then
 790:                                    Call CommPort.Resistor(k.Value.serialNumber, l, CStr(Val(sLevel)))
-810:                                    k.Value.Value(l) = sLevel
+810:                                    k.Value.Value(l) = s2
 820:                                End If
 830:                            End If
 840:                        End If
