@@ -441,7 +441,7 @@ ErrorHandler:
                         End If
                     Next
                 End With
-                If StatusAdd Then SensorDictionary.Add(sKey, tSensor)
+                If StatusAdd Then SensorDictionary.Add(DeviceName, tSensor)
 
             Case LCase("DEVICES_NAME")
                 If Not SensorDictionary.ContainsKey(DeviceName) Then  ' find out if a given serial number is already in the dictionary - Will add new if not
@@ -785,7 +785,7 @@ ErrorHandler:
                 nWattageWeight = ToSingle(s, 0.2)
             Case LCase("barocalibrationoffset")
                 s = hs.GetIniSetting("ONEWIRE", "barocalibrationoffset", "0", "xapmcs1Wire.ini")
-                nBaroCalibrationOffset = ToSingle(s, 1)
+                nBaroCalibrationOffset = ToSingle(s, 0)
             Case LCase("barocalibrationslope")
                 s = hs.GetIniSetting("ONEWIRE", "barocalibrationslope", "1", "xapmcs1Wire.ini")
                 nBaroCalibrationSlope = ToSingle(s, 1)
