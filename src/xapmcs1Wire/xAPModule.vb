@@ -901,7 +901,7 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 
 750:                                hs.SendXap("", "xAPBSC.event", "output.state", "State" & Chr(1) & sState, _
                                         "xapmcs1Wire_" & k.Value.Name(l) & "." & k.Value.serialNumber _
-                                        & "." & Replace(DeviceTypeName(28), " ", ""), uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + 3)))
+                                        & "." & Replace(DeviceTypeName(28), " ", ""), uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + l)))
 770:                            Else
 780:                                If k.Value.FunctionType(l) = 13 Then
 790:                                    Call CommPort.Resistor(k.Value.serialNumber, l, CStr(Val(sLevel)))
