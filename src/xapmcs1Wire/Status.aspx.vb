@@ -770,7 +770,7 @@ ErrorHandler:
             sBGColor = "TABLEROWODD"
             '70:
             .Add(hs.FormatCell("Comm Port(s)&nbsp;<input type='text' size='12' name='DSPort' value='" & _
-                               EncodeHtml(GetIniSetting("ONEWIRE", "DSPort", "", "xapmcs1Wire.ini")) & "' &nbsp;comma-separated>", _
+                               EncodeHtml(GetIniSetting("ONEWIRE", "DSPort", "", "xapmcs1Wire.ini")) & "'>&nbsp;comma-separated", _
                                sBGColor, 1, "Center"))
             '71:
             .Add(hs.FormatCell("Adapter Type&nbsp;<input type='text' size='25' name='AdapterType' value='" & _
@@ -1923,7 +1923,7 @@ ErrorHandler:
                     '220:
                     sNames(x) = ""
                     '230:
-                    sIgnores(x) = 1
+                    sIgnores(x) = 2
                     '240:
                     sResolutions(x) = "0"
                     '250:
