@@ -100,6 +100,10 @@ Public Class XapTests
             ' DS2890Write selects the pot by its address and commits the wiper with the release code.
             Common.adapter.beginExclusive(True) : DS2890Write("55000000F0E1D22C", 77) : Common.adapter.endExclusive()
             Assert.Equal("77", SimBus.DeviceValue("55000000F0E1D22C", "wiper"))
+            ' With no Level the wiper goes to 0, and the value kept is that level.
+            P.Receive(Cmd(Block("output.state", "ID=0088", "State=ON")))
+            Assert.Equal("0", SensorDictionary("55000000F0E1D22C").Value(0))
+            AssertState("55000000F0E1D22C", "wiper", "0")
             ' Text after "!" is hex byte pairs.
             P.Receive(Cmd(Block("output.state", "ID=006B", "State=ON", "Text=!48656C6C6F")))
             AssertState("6E0000000AB12C29", "lcd1", "Hello")

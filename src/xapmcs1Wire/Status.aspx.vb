@@ -46,6 +46,12 @@ ErrorHandler:
         Status_ASP = ""
 
         If Not (oRequest.Form("clientvalue") = "") Then
+            ' ClientRequest reads the form's rows from the table that showing the page builds. A
+            ' form posted before any page was shown since the start builds it first.
+            If oRS Is Nothing Then
+                fsg = New FastString
+                FormatScreen(oRequest)
+            End If
             If Not (ClientRequest(oRequest)) Then
                 GoTo ExitHandler
             End If
@@ -764,7 +770,7 @@ ErrorHandler:
             sBGColor = "TABLEROWODD"
             '70:
             .Add(hs.FormatCell("Comm Port(s)&nbsp;<input type='text' size='12' name='DSPort' value='" & _
-                               EncodeHtml(GetIniSetting("ONEWIRE", "DSPort", "", "xapmcs1Wire.ini")) & "' &nbsp;comma-separated>", _
+                               EncodeHtml(GetIniSetting("ONEWIRE", "DSPort", "", "xapmcs1Wire.ini")) & "'>&nbsp;comma-separated", _
                                sBGColor, 1, "Center"))
             '71:
             .Add(hs.FormatCell("Adapter Type&nbsp;<input type='text' size='25' name='AdapterType' value='" & _
@@ -1917,7 +1923,7 @@ ErrorHandler:
                     '220:
                     sNames(x) = ""
                     '230:
-                    sIgnores(x) = 1
+                    sIgnores(x) = 2
                     '240:
                     sResolutions(x) = "0"
                     '250:
@@ -1998,7 +2004,7 @@ ErrorHandler:
                     If oRequest.Form("Key" & sItemKey) = "" Then
                         'Pull from Database
                         '580:
-                        sNames(x) = oSortedRow.Item("Name")
+                        sNames(x) = oSortedRow.Item("Name").ToString()
                         '590:
                         sCalibrations(x) = oSortedRow.Item("Calibration")
                         '600:
