@@ -125,9 +125,9 @@ Namespace OneWireSim
 
     ''' <summary>
     ''' The whole simulated bus, loaded once from ONEWIRE_DEVICE_FILE. DeviceValue, SetDeviceValue,
-    ''' Reload and SearchFails are for tests; with ONEWIRE_STATE_FILE set, the current state of every device
-    ''' (written latches, wiper, LCD text, counts, ...) is also written there, in the device-file
-    ''' format, after each change, and a later start loads that file in place of
+    ''' Reload and SearchFails are for tests; with ONEWIRE_STATE_FILE set, the current state of
+    ''' every device (written latches, wiper, LCD text, counts, ...) is also written there, in the
+    ''' device-file format, after each change, and a later start loads that file in place of
     ''' ONEWIRE_DEVICE_FILE when it is there.
     ''' </summary>
     Public NotInheritable Class SimBus
