@@ -15,14 +15,14 @@ Partial Module CommPort
         Dim AM322Value As Single
         Dim pSensor As Sensor
         Dim owd As com.dalsemi.onewire.container.OneWireContainer
-        Dim DceVar As com.dalsemi.onewire.container.OneWireContainer20
+        Dim oDS2450 As com.dalsemi.onewire.container.OneWireContainer20
         ' Indices 0 to 4 exist but only 0 to 3 are filled, one per channel, and a channel that is
         ' not converted keeps 0.
         Dim VOut(4) As Single
         Dim sError As String
         ' Image of the control/status memory. The setADResolution and setADRange calls change only
         ' this copy, so they must all come before writeDevice.
-        Dim lnewest_pageBuffer() As SByte
+        Dim pageBuffer() As SByte
 
 30:     If Not (SensorDictionary.ContainsKey(address)) Then
 40:         AddSensor(Adapter.getDeviceContainer(address), address, SensorTypes.DS2450, sPort)
@@ -45,10 +45,10 @@ Partial Module CommPort
 180:        .HubDevice = gHubDevice
 
 190:        owd = Adapter.getDeviceContainer(address)
-200:        DceVar = owd
+200:        oDS2450 = owd
 290:        .OWC = owd
 
-300:        .Present = DceVar.isPresent()
+300:        .Present = oDS2450.isPresent()
             ' From here to the end of the loop, errors fall through under Resume Next and are
             ' reported once after the loop. At 8 bits over 5.12 V, each step is 0.02 V. A
             ' voltage-monitor channel is converted only when slot 0 is a compass or fuel gauge.
@@ -60,7 +60,7 @@ Partial Module CommPort
             ' Value(2) is refreshed only when slot 2 is an analog input.
             If (.Present) Then
 
-210:            lnewest_pageBuffer = DceVar.readDevice()
+210:            pageBuffer = oDS2450.readDevice()
 220:            If Err.Number <> 0 Then
 230:                .Present = False
 240:                sFeedback = sFeedback & " " & address & " Not Present / " & Err.Description
@@ -70,19 +70,19 @@ Partial Module CommPort
 280:            End If
 
                 ' setting ADC resolution to 8 bits
-310:            DceVar.setADResolution(0, 8, lnewest_pageBuffer)
-320:            DceVar.setADResolution(1, 8, lnewest_pageBuffer)
-330:            DceVar.setADResolution(2, 8, lnewest_pageBuffer)
-340:            DceVar.setADResolution(3, 8, lnewest_pageBuffer)
+310:            oDS2450.setADResolution(0, 8, pageBuffer)
+320:            oDS2450.setADResolution(1, 8, pageBuffer)
+330:            oDS2450.setADResolution(2, 8, pageBuffer)
+340:            oDS2450.setADResolution(3, 8, pageBuffer)
 
                 ' setting AD input range to 5.12 volts
-350:            DceVar.setADRange(0, 5.12, lnewest_pageBuffer)
-360:            DceVar.setADRange(1, 5.12, lnewest_pageBuffer)
-370:            DceVar.setADRange(2, 5.12, lnewest_pageBuffer)
-380:            DceVar.setADRange(3, 5.12, lnewest_pageBuffer)
+350:            oDS2450.setADRange(0, 5.12, pageBuffer)
+360:            oDS2450.setADRange(1, 5.12, pageBuffer)
+370:            oDS2450.setADRange(2, 5.12, pageBuffer)
+380:            oDS2450.setADRange(3, 5.12, pageBuffer)
 
                 ' writing new control/status memory
-390:            DceVar.writeDevice(lnewest_pageBuffer)
+390:            oDS2450.writeDevice(pageBuffer)
 
 400:            sFeedback = sFeedback & " Voltage="
 
@@ -91,8 +91,8 @@ Partial Module CommPort
                         'Read status on channel
                         'This time we are going to take voltage readings
 
-430:                    DceVar.doADConvert(ch, lnewest_pageBuffer)
-440:                    VOut(ch) = CType(DceVar.getADVoltage(ch, lnewest_pageBuffer), Single)
+430:                    oDS2450.doADConvert(ch, pageBuffer)
+440:                    VOut(ch) = CType(oDS2450.getADVoltage(ch, pageBuffer), Single)
 450:                    sFeedback = sFeedback & VOut(ch) & ","
 
 460:                    If .FunctionType(ch + 2) = SensorFunctions.DS2450_VoltageMonitor Then
@@ -172,10 +172,10 @@ Partial Module CommPort
                     VOut(3) = VOut(3) * gds2540voltage
 
 1010:               For ch = 0 To 15
-1020:                   If VOut(0) <= CSng(conv_table(ch)(0)) + 0.25 And VOut(0) >= CSng(conv_table(ch)(0)) - 0.25 And _
-                            VOut(1) <= CSng(conv_table(ch)(1)) + 0.25 And VOut(1) >= CSng(conv_table(ch)(1)) - 0.25 And _
-                            VOut(2) <= CSng(conv_table(ch)(2)) + 0.25 And VOut(2) >= CSng(conv_table(ch)(2)) - 0.25 And _
-                            VOut(3) <= CSng(conv_table(ch)(3)) + 0.25 And VOut(3) >= CSng(conv_table(ch)(3)) - 0.25 Then
+1020:                   If VOut(0) <= conv_table(ch)(0) + 0.25 And VOut(0) >= conv_table(ch)(0) - 0.25 And _
+                            VOut(1) <= conv_table(ch)(1) + 0.25 And VOut(1) >= conv_table(ch)(1) - 0.25 And _
+                            VOut(2) <= conv_table(ch)(2) + 0.25 And VOut(2) >= conv_table(ch)(2) - 0.25 And _
+                            VOut(3) <= conv_table(ch)(3) + 0.25 And VOut(3) >= conv_table(ch)(3) - 0.25 Then
 1030:                       BestMatch = ch
 1040:                       Exit For
 1050:                   End If
@@ -187,12 +187,12 @@ Partial Module CommPort
 1110:                   Else
 1120:                       BestMatch = BestMatch - NorthDirection
 1130:                   End If
-1140:                   Dim iDiff As Short
-1150:                   iDiff = BestMatch * 22.5
-1160:                   iDiff = CInt(CommPort.Calibrate(address, CStr(iDiff), 0))
+1140:                   Dim iDegrees As Short
+1150:                   iDegrees = BestMatch * 22.5
+1160:                   iDegrees = CInt(CommPort.Calibrate(address, CStr(iDegrees), 0))
 1170:                   .Port = sPort
-1190:                   If .Value(0) <> CStr(iDiff) Then
-1200:                       .Value(0) = CStr(iDiff)
+1190:                   If .Value(0) <> CStr(iDegrees) Then
+1200:                       .Value(0) = CStr(iDegrees)
 1210:                       FormatAnalog(pSensor, 0, .Index * 8, "")
 1220:                   End If
 1230:               End If
@@ -205,8 +205,8 @@ Partial Module CommPort
 CloseAddress:
 1260:   pSensor = Nothing
 1270:   owd = Nothing
-        DceVar = Nothing
-1280:   lnewest_pageBuffer = Nothing
+        oDS2450 = Nothing
+1280:   pageBuffer = Nothing
 
 1290:   DS2450 = CErrors
 1300:   Exit Function
@@ -237,7 +237,7 @@ BuggerUp:
         Dim LastEntry As Short
         Dim LogIndex As Short
         Dim owd As com.dalsemi.onewire.container.OneWireContainer
-        Dim DceVar As com.dalsemi.onewire.container.OneWireContainer21
+        Dim oDS1921 As com.dalsemi.onewire.container.OneWireContainer21
         ' These stay zero when the INI value has fewer than two comma fields, and the clamps then
         ' raise sample rate and alarm day to 1. With twelve or more semicolon fields they are read
         ' in order; with fewer, the fixed defaults apply.
@@ -256,7 +256,7 @@ BuggerUp:
         Dim DefaultAlarmFrequency As Short
         Dim DefaultSetClock As Boolean
         Dim DefaultClockAlarm As Boolean
-        Dim newest_pageBuffer() As SByte
+        Dim pageBuffer() As SByte
 
 20:     If Not (SensorDictionary.ContainsKey(address)) Then
 30:         AddSensor(Adapter.getDeviceContainer(address), address, SensorTypes.DS1921K, sPort)
@@ -266,11 +266,11 @@ BuggerUp:
 60:         If ThermocronInit And MissionAddress = address & gSensorTypeSuffix(SensorTypes.DS1921K) Then
                 ' Quotes are removed before splitting on commas, and element 1 holds the
                 ' semicolon-separated mission fields.
-                Dim DblVal As Object
-70:             DblVal = Split(Replace(hs.GetIniSetting("Devices", address & gSensorTypeSuffix(SensorTypes.DS1921K), "", "xapmcs1Wire.ini"), """", ""), ",")
+                Dim IniFields As Object
+70:             IniFields = Split(Replace(hs.GetIniSetting("Devices", address & gSensorTypeSuffix(SensorTypes.DS1921K), "", "xapmcs1Wire.ini"), """", ""), ",")
 80:             Dim DblName As Short = 1
-90:             If UBound(DblVal) > 0 Then
-100:                Temp = Split(DblVal(1), ";")
+90:             If UBound(IniFields) > 0 Then
+100:                Temp = Split(IniFields(1), ";")
 110:                If UBound(Temp) > 10 Then
 120:                    DefaultMissionSampleRate = CShort(Temp(0))
 130:                    DefaultMissionLowThreshold = CShort(Temp(1))
@@ -319,18 +319,18 @@ BuggerUp:
 550:            DefaultAlarmHour = DefaultAlarmHour Mod 24
 
 560:            owd = Adapter.getDeviceContainer(address)
-570:            DceVar = owd
+570:            oDS1921 = owd
 680:            .OWC = owd
 
-690:            .Present = DceVar.isPresent()
+690:            .Present = oDS1921.isPresent()
                 If .Present Then
                     ' The mission is stopped and memory cleared before the buffer is read, so the
                     ' edits start from the cleared state. enableMission comes last, after
                     ' writeDevice has stored the new settings.
-                    DceVar.disableMission()
-590:                DceVar.clearMemory()
+                    oDS1921.disableMission()
+590:                oDS1921.clearMemory()
 
-600:                newest_pageBuffer = DceVar.readDevice()
+600:                pageBuffer = oDS1921.readDevice()
 610:                If Err.Number <> 0 Then
 620:                    .Present = False
 630:                    sFeedback = sFeedback & " " & address & " Not Present / " & Err.Description
@@ -338,28 +338,28 @@ BuggerUp:
 650:                    Err.Clear()
 660:                    GoTo CloseAddress
 670:                End If
-700:                DceVar.setFlag(526, 8, DefaultMissionRollover, newest_pageBuffer)
+700:                oDS1921.setFlag(526, 8, DefaultMissionRollover, pageBuffer)
 
-710:                DceVar.setTemperatureAlarm(2, DefaultMissionHighThreshold, newest_pageBuffer)
-720:                DceVar.setTemperatureAlarm(4, DefaultMissionLowThreshold, newest_pageBuffer)
+710:                oDS1921.setTemperatureAlarm(2, DefaultMissionHighThreshold, pageBuffer)
+720:                oDS1921.setTemperatureAlarm(4, DefaultMissionLowThreshold, pageBuffer)
 
 730:                If DefaultClockAlarm Then
-740:                    DceVar.setClockAlarm(DefaultAlarmHour, DefaultAlarmMinute, DefaultAlarmSecond, DefaultAlarmDay, DefaultAlarmFrequency, newest_pageBuffer)
-750:                    DceVar.setClockAlarmEnable(True, newest_pageBuffer)
+740:                    oDS1921.setClockAlarm(DefaultAlarmHour, DefaultAlarmMinute, DefaultAlarmSecond, DefaultAlarmDay, DefaultAlarmFrequency, pageBuffer)
+750:                    oDS1921.setClockAlarmEnable(True, pageBuffer)
 760:                End If
 
 770:                If DefaultSetClock Then
-780:                    DceVar.setClock(VBDateToUnixTime(Now()), newest_pageBuffer)
+780:                    oDS1921.setClock(VBDateToUnixTime(Now()), pageBuffer)
 790:                End If
 
-800:                DceVar.setMissionStartDelay(DefaultMissionStart, newest_pageBuffer)
-810:                DceVar.setClockRunEnable(True, newest_pageBuffer)
+800:                oDS1921.setMissionStartDelay(DefaultMissionStart, pageBuffer)
+810:                oDS1921.setClockRunEnable(True, pageBuffer)
 
                     ' Writing device with new mission information
-820:                DceVar.writeDevice(newest_pageBuffer)
+820:                oDS1921.writeDevice(pageBuffer)
 
                     ' Enabling mission
-830:                DceVar.enableMission(DefaultMissionSampleRate)
+830:                oDS1921.enableMission(DefaultMissionSampleRate)
                 End If
 
 840:            Else
@@ -372,11 +372,11 @@ BuggerUp:
 
 850:                    ThermocronDump = False
 561:                    owd = Adapter.getDeviceContainer(address)
-571:                    DceVar = owd
+571:                    oDS1921 = owd
 960:                    .OWC = owd
 
-970:                    .Present = DceVar.isPresent()
-880:                    newest_pageBuffer = DceVar.readDevice()
+970:                    .Present = oDS1921.isPresent()
+880:                    pageBuffer = oDS1921.readDevice()
 890:                    If Err.Number <> 0 Then
 900:                        .Present = False
 910:                        sFeedback = sFeedback & " " & address & " Not Present / " & Err.Description
@@ -384,17 +384,17 @@ BuggerUp:
 930:                        Err.Clear()
 940:                        GoTo CloseAddress
 950:                    End If
-990:                    Dim SampleRate As Short = DceVar.getSampleRate(newest_pageBuffer)
+990:                    Dim SampleRate As Short = oDS1921.getSampleRate(pageBuffer)
 
                         'Read temperature log on device
-1000:                   TemperatureLog = DceVar.getTemperatureLog(newest_pageBuffer)
+1000:                   TemperatureLog = oDS1921.getTemperatureLog(pageBuffer)
 1010:                   If TemperatureLog.getSize() > 0 Then
 
 1020:                       ReDim Temperatures(TemperatureLog.getSize() - 1)
 1030:                       LastEntry = -1
 1040:                       If SensorDictionary.ContainsKey(address) Then
 1050:                           For LogIndex = 0 To TemperatureLog.getSize() - 1
-1060:                               sTemperature = DceVar.decodeTemperature(TemperatureLog.getAt(LogIndex))
+1060:                               sTemperature = oDS1921.decodeTemperature(TemperatureLog.getAt(LogIndex))
 1070:                               If MetricTemp = False Then
 1080:                                   sTemperature = (CSng(sTemperature) * 1.8) + 32
 1090:                               End If
@@ -411,8 +411,8 @@ BuggerUp:
 CloseAddress:
 
 1180:   owd = Nothing
-        DceVar = Nothing
-1190:   newest_pageBuffer = Nothing
+        oDS1921 = Nothing
+1190:   pageBuffer = Nothing
 1200:   DS1921K = CErrors
 
 1210:   Exit Function
