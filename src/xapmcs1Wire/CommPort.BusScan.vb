@@ -10,7 +10,7 @@ Partial Module CommPort
     ''' </summary>
     Private Sub DoSensorFamily(ByRef adapter As com.dalsemi.onewire.adapter.DSPortAdapter, ByRef address As String, ByRef sPort As String, ByRef DeviceFamily As String)
         Dim valid As Boolean
-        Dim iFunction As Short
+        Dim iPass As Short
         Dim sOpenHub As String = gHubDevice
 
         hs.ActivateTray(DeviceFamily & ":" & address)
@@ -18,7 +18,7 @@ Partial Module CommPort
         ' but belongs to no hub.
         If SensorDictionary.ContainsKey(address) AndAlso SensorDictionary(address).HubChannel < 0 Then gHubDevice = ""
 
-        For iFunction = 0 To 1
+        For iPass = 0 To 1
 
             Select Case DeviceFamily
 
@@ -130,7 +130,7 @@ Partial Module CommPort
             End Select
 
             If Not valid Then Exit For
-        Next iFunction
+        Next iPass
         gHubDevice = sOpenHub
     End Sub
 
@@ -205,7 +205,7 @@ CatchAll:
 
         Dim adapter As com.dalsemi.onewire.adapter.DSPortAdapter
         Dim dvname As String
-        Dim strs() As String
+        Dim sHubArray() As String
         Dim family As String
         Dim HubChannel As Short
         Dim HubCount As Short
@@ -216,10 +216,10 @@ CatchAll:
         ' Angle brackets are stripped for display only. Lookups still use sPortIn, which keeps
         ' them.
         Dim sPort As String = Replace(Replace(sPortIn, "<", ""), ">", "")
-        Dim iHub As Integer
+        Dim iHubChannels As Integer
         Dim LoopMax As Integer
         Dim FirstChannel As Integer
-        Dim iPort As Integer
+        Dim iHubIndex As Integer
 
         ShowTime("GetDS9097DataOnce Port=" & sPort & ",bStillPolling=" & CStr(bStillPolling))
         ' A scan already in progress is not interrupted: SwitchTimer runs the scan again once it ends.
@@ -254,34 +254,34 @@ CatchAll:
                         ' runs.
                         If HubCount = 0 Then
                             LoopMax = 0
-                            iHub = 0
+                            iHubChannels = 0
                         Else
                             LoopMax = HubCount - 1
-                            iHub = 2
+                            iHubChannels = 2
                         End If
-                        strs = .ArrHub
+                        sHubArray = .ArrHub
                     End With
                     ShowTime("GetDS9097DataOnce Hubs=" & CStr(HubCount))
                     ' Channel -1 is the trunk pass and runs once, before the first hub, after
                     ' which FirstChannel becomes 0. Example: with two hubs, the second ending in
                     ' "EF", channels -1, 0, 1 and then 0 to 3 are searched, seven searches in all.
                     FirstChannel = -1
-                    For iPort = 0 To LoopMax
+                    For iHubIndex = 0 To LoopMax
                         ' Hubs whose address ends in "EF" get four channels, every other hub gets
-                        ' two. With no hubs (iHub 0) only the trunk pass runs.
-                        If iHub > 0 AndAlso Right(strs(iPort), 2) = "EF" Then
-                            iHub = 4
-                        ElseIf iHub > 0 Then
-                            iHub = 2
+                        ' two. With no hubs (iHubChannels 0) only the trunk pass runs.
+                        If iHubChannels > 0 AndAlso Right(sHubArray(iHubIndex), 2) = "EF" Then
+                            iHubChannels = 4
+                        ElseIf iHubChannels > 0 Then
+                            iHubChannels = 2
                         End If
-                        For HubChannel = FirstChannel To iHub - 1
+                        For HubChannel = FirstChannel To iHubChannels - 1
                             gHubChannel = HubChannel
                             If FirstChannel = -1 Then
                                 gHubDevice = ""
                                 SkipBranch = False
                                 FirstChannel = 0
                             Else
-                                gHubDevice = strs(iPort)
+                                gHubDevice = sHubArray(iHubIndex)
                             End If
                             ' Without hubs no branch is selected, and SkipBranch stays False.
                             If HubCount <> 0 Then
@@ -350,7 +350,7 @@ CatchAll:
                             End If
                         Next
 
-                    Next iPort
+                    Next iHubIndex
 
                     owc = Nothing
                     ' Released before the contact pass, which reads only SensorDictionary.
@@ -450,18 +450,18 @@ CatchAll:
         Dim valid As Boolean
         ' Keyed by family code, not by hub. Each family is searched at most once per call, for the
         ' first FunctionType 11 sensor of that family on the port.
-        Dim HubDictionary As New System.Collections.Generic.Dictionary(Of String, String)
+        Dim FamilyDictionary As New System.Collections.Generic.Dictionary(Of String, String)
         Dim family As String
         Dim kvp As KeyValuePair(Of String, Sensor)
         On Error GoTo CatchAll
         found = False
         For Each kvp In SensorDictionary
             With kvp.Value
-                If .FunctionType(0) = 11 And (.Port = sPort) Then
+                If .FunctionType(0) = jSwitch And (.Port = sPort) Then
                     ' Characters 15 and 16 of the 16-character serial are the family code.
                     family = Mid(.serialNumber, 15, 2)
-                    If Not HubDictionary.ContainsKey(family) Then
-                        HubDictionary.Add(family, family)
+                    If Not FamilyDictionary.ContainsKey(family) Then
+                        FamilyDictionary.Add(family, family)
 
                         adapter = SetAdapterPort(.Port)
                         If Not adapter Is Nothing Then
@@ -503,7 +503,7 @@ CatchAll:
                 End If
             End With
         Next
-        HubDictionary = Nothing
+        FamilyDictionary = Nothing
 CleanUp:
         Exit Sub
 CatchAll:
@@ -524,7 +524,7 @@ CatchAll:
         For Each kvp In SensorDictionary
             With kvp.Value
                 'Second index=0 required for a device that may be configured in multiple places.
-                If .FunctionType(0) = 2 And (.Port = sPort) Then
+                If .FunctionType(0) = jWindSpeed And (.Port = sPort) Then
                     ' Unlike GetSwitchData, each FunctionType 2 sensor gets its own exclusive
                     ' search.
                     adapter = SetAdapterPort(.Port)
