@@ -166,17 +166,15 @@ Friend Class Sensor
 	''' </summary>
 	Public Property Display(ByVal iChannel As Short) As String
 		Get
-			Dim dummy As String
 			' Both conditions are always evaluated. Value must parse as a number, and Math.Round
 			' rounds halves to even: 22.5 gives "WindDirection22" and 23.5 gives
 			' "WindDirection24".
 			If iFunctionType(iChannel) = 1 And Right(sSerialNumber, 2) = "29" Then
-				dummy = "WindDirection" & CStr(Math.Round(CDbl(sValue(iChannel))))
-				Display = xAPModule.FormatHTML(25, CStr(sValue(iChannel)), dummy)
+				Display = xAPModule.FormatHTML(25, sValue(iChannel), "WindDirection" & CStr(Math.Round(CDbl(sValue(iChannel)))))
 			ElseIf iFunctionType(iChannel) = 37 And (iFunctionType(0) = 31 Or iFunctionType(0) = 4 Or iFunctionType(0) = 29 Or iFunctionType(0) = 10) Then   'counter in Millibars and counter is a pressure sensor
-				Display = xAPModule.FormatHTML(iFunctionType(0), CStr(sValue(iChannel)), "")
+				Display = xAPModule.FormatHTML(iFunctionType(0), sValue(iChannel), "")
 			Else
-				Display = xAPModule.FormatHTML(iFunctionType(iChannel), CStr(sValue(iChannel)), "")
+				Display = xAPModule.FormatHTML(iFunctionType(iChannel), sValue(iChannel), "")
 			End If
 		End Get
 		Set(ByVal Value As String)
