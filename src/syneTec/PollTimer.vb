@@ -29,7 +29,7 @@ Public Class PollTimer
 		iTimerStartTick = System.Environment.TickCount
 	End Sub
 
-	Private Sub Class_Terminate_Renamed() 
+	Private Sub Class_Terminate() 
 		ServerTimer.Stop()
 		ServerTimer = Nothing
 		SensorCollection = Nothing

@@ -32,7 +32,7 @@ Friend Class Sensor
 	Private bIgnoreDevice As Boolean
 	Private iCount As Integer
 
-	Public Sub Class_Initialize_Renamed()
+	Public Sub Class_Initialize()
 		Dim i As Short
 		sSerialNumber = ""
 		sPort = ""
@@ -67,7 +67,7 @@ Friend Class Sensor
 	End Sub
 	Public Sub New()
 		MyBase.New()
-		Class_Initialize_Renamed()
+		Class_Initialize()
 	End Sub
 
 	Default Public Property Name(ByVal iChannel As Short) As String
