@@ -245,7 +245,7 @@ EH:
 200:            sType = "input.state"
 
 210:            If .Ignore(iChannel) = 0 Then
-220:                If .FunctionType(iChannel) = 37 Then
+220:                If .FunctionType(iChannel) = jSum Then
 230:                    sTarget = DeviceTypeName(.FunctionType(0))
 240:                Else
 250:                    If .FunctionType(iChannel) > -1 Then
@@ -254,11 +254,11 @@ EH:
 280:                        If iChannel > 4 Then
 
 290:                            If iChannel = 5 Then
-300:                                If (.FunctionType(0) = 29) Or (.FunctionType(0) = 4) Or (.FunctionType(0) = 31) Or (.FunctionType(0) = 10) Then
+300:                                If (.FunctionType(0) = jGallonToday) Or (.FunctionType(0) = jRainToday) Or (.FunctionType(0) = jWattToday) Or (.FunctionType(0) = jLightning) Then
 310:                                    sTarget = "Cum " & Replace(sTarget, " Today", "")
 320:                                End If
 330:                            Else
-340:                                If (.FunctionType(2) = 29) Or (.FunctionType(2) = 4) Or (.FunctionType(2) = 31) Or (.FunctionType(2) = 10) Then
+340:                                If (.FunctionType(2) = jGallonToday) Or (.FunctionType(2) = jRainToday) Or (.FunctionType(2) = jWattToday) Or (.FunctionType(2) = jLightning) Then
 350:                                    sTarget = "Cum " & Replace(sTarget, " Today", "")
 360:                                End If
 370:                            End If
@@ -352,7 +352,7 @@ Public Sub FormatDiscrete(ByRef oSensor As Sensor, ByRef iChannel As Short, ByRe
 70:     End If
 80:     .LastChange(iChannel) = Now
 90:     iFunctiontype = .FunctionType(iChannel)
-100:    If iFunctiontype < 0 Then iFunctiontype = 11
+100:    If iFunctiontype < 0 Then iFunctiontype = jSwitch
 110:    sValue = .Value(iChannel)
 120:    sChan = ""
 130:    If Not IsNothing(sChannel) Then
@@ -361,7 +361,7 @@ Public Sub FormatDiscrete(ByRef oSensor As Sensor, ByRef iChannel As Short, ByRe
 160:        End If
 170:    End If
 
-180:    If iFunctiontype = 12 Or iFunctiontype = 13 Then
+180:    If iFunctiontype = jRelay Or iFunctiontype = jIndex Then
 190:        sType = "output.state"
 200:    Else
 210:        sType = "input.state"
@@ -589,7 +589,7 @@ Public Sub BSCQuery(ByRef sTargetIn As String)
 
 
 320:     arrTarget(1) = LCase(k.Value.serialNumber)   ' address
-330:     For j = 0 To 7    ' 8 levels, for each function on this sensor
+330:     For j = 0 To MAX_CHANNEL    ' 8 levels, for each function on this sensor
 
 340:         StatusASP.ShowTime("BSC Query " & CType(k.Key, String) _
                                     & "(" & CType(j, String) & ") Type=" _
@@ -619,7 +619,7 @@ Public Sub BSCQuery(ByRef sTargetIn As String)
 570:                     s2 = "." & CType(j, String)
 580:                 End If
 
-600:                 If q = 12 Or q = 28 Or q = 13 Then
+600:                 If q = jRelay Or q = jText Or q = jIndex Then
 610:                     s3 = "output.state"
 620:                 Else
 630:                     s3 = "input.state"
@@ -681,7 +681,7 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
 50:         SensorID = "OFF"
 60:     End If
 
-70:     bDiscrete = .FunctionType(iChannel) = 12 Or .FunctionType(iChannel) = 11
+70:     bDiscrete = .FunctionType(iChannel) = jRelay Or .FunctionType(iChannel) = jSwitch
 
 
 80:     sValue = .Value(iChannel)
@@ -699,7 +699,7 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
 220:            .Add("DisplayText")
 230:            .Add(Chr(1))
 240:            If IsNumeric(oSensor.Value(iChannel)) Then
-250:                If oSensor.FunctionType(iChannel) = 1 And Right(oSensor.serialNumber, 2) <> "29" Then ' wind temp 1
+250:                If oSensor.FunctionType(iChannel) = jWindDirection And Right(oSensor.serialNumber, 2) <> "29" Then ' wind temp 1
 260:                    .Add(WindText(oSensor.Value(iChannel)))
 270:                Else
 280:                    If gShowIcons Then
@@ -714,7 +714,7 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
 370:        End If
 380:        If .Value <> "" Then .Add(Chr(0))
 
-390:        If oSensor.FunctionType(iChannel) = 13 Then
+390:        If oSensor.FunctionType(iChannel) = jIndex Then
 420:            .Add("Level")
 430:            .Add(Chr(1))
 440:            .Add(oSensor.Value(iChannel))
@@ -723,7 +723,7 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
 470:            .Add("Text")
 480:            .Add(Chr(1))
 490:            i = oSensor.FunctionType(iChannel)
-500:            If i >= 0 And i <> 28 Then
+500:            If i >= 0 And i <> jText Then
 510:                .Add(CType(Math.Round(CDbl(oSensor.Value(iChannel)), Significant_Digits(oSensor.FunctionType(iChannel))), String))
 520:            Else
 530:                .Add(oSensor.Value(iChannel))
@@ -861,7 +861,7 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
      For Each k As KeyValuePair(Of String, Sensor) In SensorDictionary
 
 430:    arrTarget(1) = LCase(k.Value.serialNumber)
-450:    For l = 0 To 7  ' for each function on this sensor
+450:    For l = 0 To MAX_CHANNEL  ' for each function on this sensor
 455:        s = CType(True, String)
 460:        StatusASP.ShowTime("BSCCmd Search " & k.Key & ", FunctionType(" & CType(l, String) & ")=" & CType(k.Value.FunctionType(l), String) _
                 & ", Index=" & CType(k.Value.Index, String))
@@ -869,9 +869,9 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 
 480:        If k.Value.Ignore(l) = 0 And _
                 ((k.Value.Index = i Or i = -1) And (l = j Or j = -1)) And _
-                   (k.Value.FunctionType(l) = 12 _
-                    Or k.Value.FunctionType(l) = 13 _
-                    Or k.Value.FunctionType(l) = 28) Then
+                   (k.Value.FunctionType(l) = jRelay _
+                    Or k.Value.FunctionType(l) = jIndex _
+                    Or k.Value.FunctionType(l) = jText) Then
 
 500:                arrTarget(0) = LCase("xapmcs1Wire_") & LCase(k.Value.Name(l))
 510:                arrTarget(2) = LCase(DeviceTypeName(k.Value.FunctionType(l)))
@@ -885,11 +885,11 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 590:                StatusASP.ShowTime("BSCCmd Search " & k.Key & ", Match=" & s)
 
 610:                If CType(s, Boolean) Then
-620:                        If k.Value.FunctionType(l) = 12 Then
+620:                        If k.Value.FunctionType(l) = jRelay Then
 630:                            bTest = UCase(sState) = "ON"
 635:                            Call CommPort.Relay(k.Value.serialNumber, l, bTest)
 640:                        Else
-650:                            If k.Value.FunctionType(l) = 28 Then
+650:                            If k.Value.FunctionType(l) = jText Then
                                     ' Text starting with "!" is read as hex byte pairs after the
                                     ' "!", so "!4142" becomes "AB". Any other text is passed
                                     ' through as is.
@@ -901,9 +901,9 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 
 750:                                hs.SendXap("", "xAPBSC.event", "output.state", "State" & Chr(1) & sState, _
                                         "xapmcs1Wire_" & k.Value.Name(l) & "." & k.Value.serialNumber _
-                                        & "." & Replace(DeviceTypeName(28), " ", ""), uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + l)))
+                                        & "." & Replace(DeviceTypeName(jText), " ", ""), uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + l)))
 770:                            Else
-780:                                If k.Value.FunctionType(l) = 13 Then
+780:                                If k.Value.FunctionType(l) = jIndex Then
 790:                                    Call CommPort.Resistor(k.Value.serialNumber, l, CStr(Val(sLevel)))
 810:                                    k.Value.Value(l) = s2
 820:                                End If
@@ -941,7 +941,7 @@ Private Sub Acknowledge(ByRef oSensor As Sensor)
     ' 03/28/2011
     Dim SendSensorData As New SensorQueue
     SendSensorData.Sensor = oSensor
-    SendSensorData.RequestType = 0
+    SendSensorData.RequestType = REQUEST_INPUT
     SendSensorData.Retry = 1
     Call CommPort.GetSensorData(SendSensorData)
     SendSensorData = Nothing
