@@ -29,7 +29,7 @@ Module xAPModule
     ''' </summary>
     Public WithEvents BSCTimer As System.Timers.Timer
     ''' <summary>
-    ''' This is a double-quote character. BSCQuery declares a local q that hides it.
+    ''' This is a double-quote character.
     ''' </summary>
     Public Const q As String = ChrW(34)
 
@@ -297,7 +297,7 @@ End Sub
 Public Function ToHex(ByRef iDec As Short) As String
 
     On Error GoTo EH
-    Dim sValue() As String
+    Dim hexDigits() As String
 
 10:
 
@@ -306,10 +306,10 @@ Public Function ToHex(ByRef iDec As Short) As String
     If (iDec > 254) Or (iDec < 0) Then
 20:     ToHex = "FE"
 30: Else
-40:     sValue = {"0", "1", "2", "3", "4", "5", "6", "7", _
+40:     hexDigits = {"0", "1", "2", "3", "4", "5", "6", "7", _
                        "8", "9", "A", "B", "C", "D", "E", "F"}
 50:
-60:     ToHex = sValue(Int(iDec / 16)) & sValue(iDec Mod 16)
+60:     ToHex = hexDigits(Int(iDec / 16)) & hexDigits(iDec Mod 16)
 70: End If
 exit_function:
 80: Exit Function
@@ -545,12 +545,11 @@ Public Sub BSCQuery(ByRef sTargetIn As String)
     Dim i As Short
     Dim j As Short
     Dim p As Short
-    ' This local q shadows the module's quote-character constant inside BSCQuery.
-    Dim q As Short
+    Dim iFunctionType As Short
     Dim s As String
-    Dim s1 As String
-    Dim s2 As String
-    Dim s3 As String
+    Dim sFamily As String
+    Dim sChan As String
+    Dim sType As String
     Dim sTarget As String
 
     ReDim arrTarget(3)
@@ -591,18 +590,18 @@ Public Sub BSCQuery(ByRef sTargetIn As String)
 320:     arrTarget(1) = LCase(k.Value.serialNumber)   ' address
 330:     For j = 0 To MAX_CHANNEL    ' 8 levels, for each function on this sensor
 
-340:         StatusASP.ShowTime("BSC Query " & CType(k.Key, String) _
+340:         StatusASP.ShowTime("BSC Query " & k.Key _
                                     & "(" & CType(j, String) & ") Type=" _
                                     & CType(k.Value.FunctionType(j), String) _
                                     & ", Port=" & k.Value.Port _
-                                    & ", SerialNum=" & CType(k.Value.serialNumber, String) _
+                                    & ", SerialNum=" & k.Value.serialNumber _
                                     & ", name=" & k.Value.Name(j))
 
-360:         q = k.Value.FunctionType(j)
+360:         iFunctionType = k.Value.FunctionType(j)
 370:         ' Is this sensor active ?
-380:         If q >= 0 Then     ' yes
+380:         If iFunctionType >= 0 Then     ' yes
 450:             arrTarget(0) = LCase("xapmcs1Wire_") & LCase(k.Value.Name(j))     'class
-460:             arrTarget(2) = LCase(DeviceTypeName(q))    'device
+460:             arrTarget(2) = LCase(DeviceTypeName(iFunctionType))    'device
 470:             arrTarget(3) = LCase(CType(j, String)) ' instance number
 
 480:             bTest = True
@@ -612,23 +611,23 @@ Public Sub BSCQuery(ByRef sTargetIn As String)
 510:             Next i
 
 520:             If bTest Then
-530:                 s1 = UCase(Mid(arrTarget(1), 15, 2))
-540:                 If j = 0 And (s1 <> "29" And s1 <> "1F" And s1 <> "12") Then
-550:                     s2 = ""
+530:                 sFamily = UCase(Mid(arrTarget(1), 15, 2))
+540:                 If j = 0 And (sFamily <> "29" And sFamily <> "1F" And sFamily <> "12") Then
+550:                     sChan = ""
 560:                 Else
-570:                     s2 = "." & CType(j, String)
+570:                     sChan = "." & CType(j, String)
 580:                 End If
 
-600:                 If q = jRelay Or q = jText Or q = jIndex Then
-610:                     s3 = "output.state"
+600:                 If iFunctionType = jRelay Or iFunctionType = jText Or iFunctionType = jIndex Then
+610:                     sType = "output.state"
 620:                 Else
-630:                     s3 = "input.state"
+630:                     sType = "input.state"
 640:                 End If
 670:                 s = k.Value.Port
 680:                 If s <> "" Then
-690:                     hs.SendXap("", "xAPBSC.info", s3, IncludeContent(k.Value, j, True), _
+690:                     hs.SendXap("", "xAPBSC.info", sType, IncludeContent(k.Value, j, True), _
                              "xapmcs1Wire_" & k.Value.Name(j) & "." & k.Value.serialNumber & "." & _
-                             Replace(DeviceTypeName(q), " ", "") & s2, uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + j)))
+                             Replace(DeviceTypeName(iFunctionType), " ", "") & sChan, uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + j)))
 
 710:                 End If
 
@@ -808,7 +807,7 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
     Dim l As Short
     Dim m As Short
     Dim s As String
-    Dim s2 As String
+    Dim sLevelValue As String
 
     On Error GoTo EH
 
@@ -837,12 +836,12 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 170:    Exit Sub
 180: End If
 190: If IsNothing(sLevel) Then
-200:    s2 = "0"
+200:    sLevelValue = "0"
 210: Else
 220:    If sLevel = "Unknown" Then
-230:        s2 = "0"
+230:        sLevelValue = "0"
 240:    Else
-250:        s2 = CType(Val(sLevel), String)
+250:        sLevelValue = CType(Val(sLevel), String)
 260:    End If
 
 270: End If
@@ -905,7 +904,7 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 770:                            Else
 780:                                If k.Value.FunctionType(l) = jIndex Then
 790:                                    Call CommPort.Resistor(k.Value.serialNumber, l, CStr(Val(sLevel)))
-810:                                    k.Value.Value(l) = s2
+810:                                    k.Value.Value(l) = sLevelValue
 820:                                End If
 830:                            End If
 840:                        End If
@@ -1571,8 +1570,6 @@ End Function
 '  ******************************************************************************************************
 Private Sub BSCTimer_Tick(ByVal sender As Object, ByVal eventArgs As System.Timers.ElapsedEventArgs) Handles BSCTimer.Elapsed
 
-    Dim s As String
-
     On Error GoTo EH
 
     ' gSendBSCinfo is the number of timer ticks between broadcasts. For example, 5 sends on every
@@ -1588,9 +1585,8 @@ Private Sub BSCTimer_Tick(ByVal sender As Object, ByVal eventArgs As System.Time
     If gSendBSCinfoCount <= 0 Then ' time for a trigger
         gSendBSCinfoCount = gSendBSCinfo
         ' Send polling plugin infomration back to xap BSC request
-        s = "*.*.*:>"
         ' Nothing follows the colon except ">", so every known channel is reported.
-        BSCQuery(s)
+        BSCQuery("*.*.*:>")
     End If
     Exit Sub
 EH:
