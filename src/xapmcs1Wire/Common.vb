@@ -320,7 +320,7 @@ Partial Module Common
                             0, 0, 0, 0, 2, 2, 2, 2, 0, 2, _
                             2, 0, 2, 0, 0, 2, 1, 0, 0, 0, _
                             0, 1, 0, 0, 0, 0, 1}
-        Dim s, DeviceName As String
+        Dim DeviceName As String
         ' Significant_Digits must already be sized for every DeviceTypeName entry, and
         ' DeviceTypeName may not go past index 37, where d ends. Either error ends the loop
         ' through the error handler.
@@ -332,8 +332,7 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "SetSignificantDigits")
+        hsWritelog("xapmcs1Wire", "SetSignificantDigits")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -341,7 +340,6 @@ ErrorHandler:
     ''' interval converted from seconds to milliseconds, e.g. "5" gives 5000.
     ''' </summary>
     Private Sub SetDefaultPolling()
-        Dim s As String
         Dim tStr() As String
         Dim s1() As String
         Dim i As Short
@@ -349,11 +347,9 @@ ErrorHandler:
         Dim strSection As String
         Dim interval As String
         On Error GoTo ErrorHandler
-        s = "DEVICES_POLL"
-        If hs.GetINISection(s, "xapmcs1Wire.ini") <> "" Then Exit Sub ' We have a section, so don't do anything
+        If hs.GetINISection("DEVICES_POLL", "xapmcs1Wire.ini") <> "" Then Exit Sub ' We have a section, so don't do anything
 
-        s = "DEVICES_NAME"
-        strSection = Replace(Replace(hs.GetINISection(s, "xapmcs1Wire.ini"), """", ""), "\[", "[")
+        strSection = Replace(Replace(hs.GetINISection("DEVICES_NAME", "xapmcs1Wire.ini"), """", ""), "\[", "[")
         If strSection <> "" Then
             interval = Val(Replace(hs.GetIniSetting("ONEWIRE", "DSSampleInterval", "5", "xapmcs1Wire.ini"), """", "")) * 1000
             s1 = Split(strSection, vbNullChar)
@@ -369,8 +365,7 @@ ErrorHandler:
 ExitHere:
         Exit Sub
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "SetDefaultPolling")
+        hsWritelog("xapmcs1Wire", "SetDefaultPolling")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -386,7 +381,6 @@ ErrorHandler:
         Dim i As Short
         Dim tidx As Short
         Dim tSensor As Sensor
-        Dim s As String
         On Error GoTo ErrorHandler
         sTemp = Split(sValue, ";")
         tidx = UBound(sTemp)
@@ -637,8 +631,7 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "SetIniSectionValue")
+        hsWritelog("xapmcs1Wire", "SetIniSectionValue")
         Resume ExitHere
 
     End Sub
@@ -649,7 +642,6 @@ ErrorHandler:
     Public Sub SetIniValue(ByRef sKey As String, ByRef sValue As String)
         Dim s, t() As String
         Dim i As Short
-        Dim s1 As String
         On Error GoTo ErrorHandler
         Select Case LCase(sKey)
             Case LCase("NorthDirection")
@@ -859,8 +851,7 @@ ErrorHandler:
 ExitHere:
         Return
 ErrorHandler:
-        s1 = "xapmcs1Wire"
-        hsWritelog(s1, "SetIniValue")
+        hsWritelog("xapmcs1Wire", "SetIniValue")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -930,8 +921,7 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "InitIniKeys")
+        hsWritelog("xapmcs1Wire", "InitIniKeys")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -968,13 +958,11 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "InitIniSection")
+        hsWritelog("xapmcs1Wire", "InitIniSection")
         Resume ExitHere
     End Sub
     Public Sub InitINIVariables()
         Dim i As Short
-        Dim j As String
         Dim sTemp, sNew As String
         Dim tList As Collection
         Dim Item As System.Collections.Generic.KeyValuePair(Of String, Sensor)
@@ -1046,8 +1034,7 @@ ErrorHandler:
 ExitHere:
         Return
 ErrorHandler:
-        j = "xapmcs1Wire"
-        hsWritelog(j, "InitINIVariables")
+        hsWritelog("xapmcs1Wire", "InitINIVariables")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -1232,7 +1219,6 @@ ErrorHandler:
         Dim LastChange(7) As String
         Dim Idx(7) As String
         Dim tSensor As Sensor
-        Dim s As String
 
         Dim Item As System.Collections.Generic.KeyValuePair(Of String, Sensor)
 
@@ -1290,8 +1276,7 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "SaveSensors")
+        hsWritelog("xapmcs1Wire", "SaveSensors")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -1309,7 +1294,6 @@ ErrorHandler:
     Public Function StripHTML(ByRef strText As String) As String
         Dim nLeft, nRight As Short
         Dim strTemp As String
-        Dim s As String
         On Error GoTo ErrorHandler
         ' The form with the semicolon goes first; removing "&nbsp" first would leave a stray ";".
         strTemp = Replace(Replace(strText, "&nbsp;", "", , , CompareMethod.Text), "&nbsp", "", , , CompareMethod.Text)
@@ -1338,16 +1322,15 @@ ExitHere:
         StripHTML = strTemp
         Return StripHTML
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "StripHTML Error: ")
+        hsWritelog("xapmcs1Wire", "StripHTML Error: ")
         Resume ExitHere
     End Function
-    Public Sub hsWritelogFile(ByRef sName As String, Optional ByRef sName2 As String = "")
+    Public Sub hsWritelogFile(ByRef sName As String, Optional ByRef sText As String = "")
 
-        hs.WritelogFile(sName, sName2)
+        hs.WritelogFile(sName, sText)
     End Sub
-    Public Sub hsWritelog(ByRef s1 As String, ByRef s2 As String)
-        hs.Writelog(s1, s2)
+    Public Sub hsWritelog(ByRef sSource As String, ByRef sMessage As String)
+        hs.Writelog(sSource, sMessage)
     End Sub
 End Module
 End Namespace
