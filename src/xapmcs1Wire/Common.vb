@@ -422,13 +422,13 @@ ErrorHandler:
                 With tSensor
                     .serialNumber = DeviceName
                     For i = 0 To UBound(sTemp)
-                        Dim rr As String() = Split(sTemp(i), "|")
+                        Dim calParts As String() = Split(sTemp(i), "|")
                         ' A field of the form "a|b" sets both calibration values, e.g. "0.5|2"
                         ' gives 0.5 and 2. A plain field such as "1.2" gets 9999 as its second
                         ' value, which SaveSensors treats as absent and leaves off when writing.
-                        If UBound(rr) = 1 Then
-                            .Calibration(i, 0) = Val(rr(0))
-                            .Calibration(i, 1) = Val(rr(1))
+                        If UBound(calParts) = 1 Then
+                            .Calibration(i, 0) = Val(calParts(0))
+                            .Calibration(i, 1) = Val(calParts(1))
                         Else
                             .Calibration(i, 0) = Val(sTemp(i))
                             .Calibration(i, 1) = 9999
@@ -855,16 +855,16 @@ ErrorHandler:
         Resume ExitHere
     End Sub
     ''' <summary>
-    ''' Strips quotes and returns n when the rest is not numeric. CSng parses with the current
+    ''' Strips quotes and returns nDefault when the rest is not numeric. CSng parses with the current
     ''' culture's decimal separator.
     ''' </summary>
-    Private Function ToSingle(ByRef s1 As String, ByRef n As Single) As Single
-        Dim s As String = Replace(s1, """", "")
-        If IsNumeric(s) Then ToSingle = CSng(s) Else ToSingle = n
+    Private Function ToSingle(ByRef sSetting As String, ByRef nDefault As Single) As Single
+        Dim s As String = Replace(sSetting, """", "")
+        If IsNumeric(s) Then ToSingle = CSng(s) Else ToSingle = nDefault
 
     End Function
     Public Sub BuildAdapterDictionary()
-        Dim str() As String
+        Dim adapterTypes() As String
         Dim i As Short
         Dim newAdapter As AdapterInfo
         Try
@@ -873,24 +873,24 @@ ErrorHandler:
             AdapterDictionary = New Generic.Dictionary(Of String, AdapterInfo)(StringComparer.CurrentCultureIgnoreCase)
             If gAdapterType = "" Then Exit Sub
             If DSPort = "" Then Exit Sub
-            str = Split(gAdapterType, ",")
-            Dim t As Short = UBound(str)
+            adapterTypes = Split(gAdapterType, ",")
+            Dim t As Short = UBound(adapterTypes)
             ' Adapter types pair with ports by position. Extra types are dropped, and with too few
             ' the last type is repeated, e.g. "A,B" for four ports gives A, B, B, B.
             If t > UBound(DSPortArray) Then
                 hsWritelog("xapmcs1Wire", "List of ports (" & DSPort & ") does not match size of list of adapters (" & gAdapterType & ")")
-                ReDim Preserve str(UBound(DSPortArray))
+                ReDim Preserve adapterTypes(UBound(DSPortArray))
             ElseIf t < UBound(DSPortArray) Then
                 hsWritelog("xapmcs1Wire", "List of ports (" & DSPort & ") does not match size of list of adapters (" & gAdapterType & ")")
-                ReDim Preserve str(UBound(DSPortArray))
+                ReDim Preserve adapterTypes(UBound(DSPortArray))
                 For i = t + 1 To UBound(DSPortArray)
-                    str(i) = str(t)
+                    adapterTypes(i) = adapterTypes(t)
                 Next
             End If
             For i = 0 To UBound(DSPortArray)
                 If Not DSPortArray(i) Is Nothing Then
                     newAdapter = New AdapterInfo
-                    newAdapter.Name = str(i)
+                    newAdapter.Name = adapterTypes(i)
                     newAdapter.Adapter = Nothing
                     newAdapter.HubDictionary = New Generic.Dictionary(Of String, String)(StringComparer.CurrentCultureIgnoreCase)
                     ' A port listed twice makes Add throw. The Catch logs it, and the later ports
@@ -966,7 +966,7 @@ ErrorHandler:
         Dim sTemp, sNew As String
         Dim tList As Collection
         Dim Item As System.Collections.Generic.KeyValuePair(Of String, Sensor)
-        Dim tt1 As System.Collections.Generic.KeyValuePair(Of String, AdapterInfo)
+        Dim adapterEntry As System.Collections.Generic.KeyValuePair(Of String, AdapterInfo)
         Dim sensToAdd As Sensor
         Dim tSensor As Sensor
         On Error GoTo ErrorHandler
@@ -1023,8 +1023,8 @@ ErrorHandler:
             Next
         Next
         ' Hub arrays are built only after DEVICES_PORT has filled each HubDictionary.
-        For Each tt1 In AdapterDictionary
-            tt1.Value.BuildHubArray()
+        For Each adapterEntry In AdapterDictionary
+            adapterEntry.Value.BuildHubArray()
         Next
         StatusASP.InitPolling()
         StatusASP.BuildMessageDisplayCollection()
@@ -1217,7 +1217,6 @@ ErrorHandler:
         Dim ReversePolarity(7) As String
         Dim Values(7) As String
         Dim LastChange(7) As String
-        Dim Idx(7) As String
         Dim tSensor As Sensor
 
         Dim Item As System.Collections.Generic.KeyValuePair(Of String, Sensor)
@@ -1240,7 +1239,7 @@ ErrorHandler:
                 tSensor = Item.Value
                 sKey = Item.Key
                 ' Each section gets eight ";" fields per sensor, the count SetIniSectionValue pads
-                ' to on load. Names holds the ignore flags and Idx holds the sensor names.
+                ' to on load.
                 For ly = 0 To 7
                     c(ly) = tSensor.Calibration(ly, 0)
                     ' 9999 marks a missing second calibration value. For example, (0.5, 2) is
@@ -1249,19 +1248,19 @@ ErrorHandler:
                         c(ly) = c(ly) & "|" & CStr(tSensor.Calibration(ly, 1))
                     End If
                     b(ly) = tSensor.FunctionType(ly)
-                    Names(ly) = tSensor.Ignore(ly)
+                    Ignore(ly) = tSensor.Ignore(ly)
                     LowResolution(ly) = BoolTo01(tSensor.LowResolution(ly))
                     ReversePolarity(ly) = BoolTo01(tSensor.ReversePolarity(ly))
                     Values(ly) = tSensor.Value(ly)
                     LastChange(ly) = tSensor.LastChange(ly)
-                    Idx(ly) = tSensor.Name(ly)
+                    Names(ly) = tSensor.Name(ly)
                 Next ly
 
                 hs.SaveINISetting("DEVICES_CAL", sKey, Join(c, ";"), "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVICES_INDEX", sKey, tSensor.Index, "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVICES_TYPE", sKey, Join(b, ";"), "xapmcs1Wire.ini")
-                hs.SaveINISetting("DEVICES_NAME", sKey, Join(Idx, ";"), "xapmcs1Wire.ini")
-                hs.SaveINISetting("DEVICES_IGNORE", sKey, Join(Names, ";"), "xapmcs1Wire.ini")
+                hs.SaveINISetting("DEVICES_NAME", sKey, Join(Names, ";"), "xapmcs1Wire.ini")
+                hs.SaveINISetting("DEVICES_IGNORE", sKey, Join(Ignore, ";"), "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVICES_RESOLUTION", sKey, Join(LowResolution, ";"), "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVCIES_REVERSEPOLARITY", sKey, Join(ReversePolarity, ";"), "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVICES_POLL", sKey, tSensor.Poll, "xapmcs1Wire.ini")
