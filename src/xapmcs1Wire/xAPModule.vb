@@ -671,13 +671,13 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
     Dim i As Short
     Dim bDiscrete As Boolean
     Dim sValue As String
-    Dim SensorID As String
+    Dim sState As String
 
 10: With oSensor
 20:     If .IsOn(iChannel) Then
-30:         SensorID = "ON"
+30:         sState = "ON"
 40:     Else
-50:         SensorID = "OFF"
+50:         sState = "OFF"
 60:     End If
 
 70:     bDiscrete = .FunctionType(iChannel) = jRelay Or .FunctionType(iChannel) = jSwitch
@@ -690,7 +690,7 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
 140:    If gStateKey Or bDiscrete Then
 150:        .Add("State")
 160:        .Add(Chr(1))
-170:        .Add(SensorID)
+170:        .Add(sState)
 180:    End If
 190:    If Not bDiscrete Then
 200:        If gDisplayKey Then
