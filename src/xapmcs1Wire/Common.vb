@@ -320,7 +320,7 @@ Partial Module Common
                             0, 0, 0, 0, 2, 2, 2, 2, 0, 2, _
                             2, 0, 2, 0, 0, 2, 1, 0, 0, 0, _
                             0, 1, 0, 0, 0, 0, 1}
-        Dim s, DeviceName As String
+        Dim DeviceName As String
         ' Significant_Digits must already be sized for every DeviceTypeName entry, and
         ' DeviceTypeName may not go past index 37, where d ends. Either error ends the loop
         ' through the error handler.
@@ -332,8 +332,7 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "SetSignificantDigits")
+        hsWritelog("xapmcs1Wire", "SetSignificantDigits")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -341,7 +340,6 @@ ErrorHandler:
     ''' interval converted from seconds to milliseconds, e.g. "5" gives 5000.
     ''' </summary>
     Private Sub SetDefaultPolling()
-        Dim s As String
         Dim tStr() As String
         Dim s1() As String
         Dim i As Short
@@ -349,11 +347,9 @@ ErrorHandler:
         Dim strSection As String
         Dim interval As String
         On Error GoTo ErrorHandler
-        s = "DEVICES_POLL"
-        If hs.GetINISection(s, "xapmcs1Wire.ini") <> "" Then Exit Sub ' We have a section, so don't do anything
+        If hs.GetINISection("DEVICES_POLL", "xapmcs1Wire.ini") <> "" Then Exit Sub ' We have a section, so don't do anything
 
-        s = "DEVICES_NAME"
-        strSection = Replace(Replace(hs.GetINISection(s, "xapmcs1Wire.ini"), """", ""), "\[", "[")
+        strSection = Replace(Replace(hs.GetINISection("DEVICES_NAME", "xapmcs1Wire.ini"), """", ""), "\[", "[")
         If strSection <> "" Then
             interval = Val(Replace(hs.GetIniSetting("ONEWIRE", "DSSampleInterval", "5", "xapmcs1Wire.ini"), """", "")) * 1000
             s1 = Split(strSection, vbNullChar)
@@ -369,8 +365,7 @@ ErrorHandler:
 ExitHere:
         Exit Sub
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "SetDefaultPolling")
+        hsWritelog("xapmcs1Wire", "SetDefaultPolling")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -386,7 +381,6 @@ ErrorHandler:
         Dim i As Short
         Dim tidx As Short
         Dim tSensor As Sensor
-        Dim s As String
         On Error GoTo ErrorHandler
         sTemp = Split(sValue, ";")
         tidx = UBound(sTemp)
@@ -428,13 +422,13 @@ ErrorHandler:
                 With tSensor
                     .serialNumber = DeviceName
                     For i = 0 To UBound(sTemp)
-                        Dim rr As String() = Split(sTemp(i), "|")
+                        Dim calParts As String() = Split(sTemp(i), "|")
                         ' A field of the form "a|b" sets both calibration values, e.g. "0.5|2"
                         ' gives 0.5 and 2. A plain field such as "1.2" gets 9999 as its second
                         ' value, which SaveSensors treats as absent and leaves off when writing.
-                        If UBound(rr) = 1 Then
-                            .Calibration(i, 0) = Val(rr(0))
-                            .Calibration(i, 1) = Val(rr(1))
+                        If UBound(calParts) = 1 Then
+                            .Calibration(i, 0) = Val(calParts(0))
+                            .Calibration(i, 1) = Val(calParts(1))
                         Else
                             .Calibration(i, 0) = Val(sTemp(i))
                             .Calibration(i, 1) = 9999
@@ -637,8 +631,7 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "SetIniSectionValue")
+        hsWritelog("xapmcs1Wire", "SetIniSectionValue")
         Resume ExitHere
 
     End Sub
@@ -649,7 +642,6 @@ ErrorHandler:
     Public Sub SetIniValue(ByRef sKey As String, ByRef sValue As String)
         Dim s, t() As String
         Dim i As Short
-        Dim s1 As String
         On Error GoTo ErrorHandler
         Select Case LCase(sKey)
             Case LCase("NorthDirection")
@@ -859,21 +851,20 @@ ErrorHandler:
 ExitHere:
         Return
 ErrorHandler:
-        s1 = "xapmcs1Wire"
-        hsWritelog(s1, "SetIniValue")
+        hsWritelog("xapmcs1Wire", "SetIniValue")
         Resume ExitHere
     End Sub
     ''' <summary>
-    ''' Strips quotes and returns n when the rest is not numeric. CSng parses with the current
+    ''' Strips quotes and returns nDefault when the rest is not numeric. CSng parses with the current
     ''' culture's decimal separator.
     ''' </summary>
-    Private Function ToSingle(ByRef s1 As String, ByRef n As Single) As Single
-        Dim s As String = Replace(s1, """", "")
-        If IsNumeric(s) Then ToSingle = CSng(s) Else ToSingle = n
+    Private Function ToSingle(ByRef sSetting As String, ByRef nDefault As Single) As Single
+        Dim s As String = Replace(sSetting, """", "")
+        If IsNumeric(s) Then ToSingle = CSng(s) Else ToSingle = nDefault
 
     End Function
     Public Sub BuildAdapterDictionary()
-        Dim str() As String
+        Dim adapterTypes() As String
         Dim i As Short
         Dim newAdapter As AdapterInfo
         Try
@@ -882,24 +873,24 @@ ErrorHandler:
             AdapterDictionary = New Generic.Dictionary(Of String, AdapterInfo)(StringComparer.CurrentCultureIgnoreCase)
             If gAdapterType = "" Then Exit Sub
             If DSPort = "" Then Exit Sub
-            str = Split(gAdapterType, ",")
-            Dim t As Short = UBound(str)
+            adapterTypes = Split(gAdapterType, ",")
+            Dim t As Short = UBound(adapterTypes)
             ' Adapter types pair with ports by position. Extra types are dropped, and with too few
             ' the last type is repeated, e.g. "A,B" for four ports gives A, B, B, B.
             If t > UBound(DSPortArray) Then
                 hsWritelog("xapmcs1Wire", "List of ports (" & DSPort & ") does not match size of list of adapters (" & gAdapterType & ")")
-                ReDim Preserve str(UBound(DSPortArray))
+                ReDim Preserve adapterTypes(UBound(DSPortArray))
             ElseIf t < UBound(DSPortArray) Then
                 hsWritelog("xapmcs1Wire", "List of ports (" & DSPort & ") does not match size of list of adapters (" & gAdapterType & ")")
-                ReDim Preserve str(UBound(DSPortArray))
+                ReDim Preserve adapterTypes(UBound(DSPortArray))
                 For i = t + 1 To UBound(DSPortArray)
-                    str(i) = str(t)
+                    adapterTypes(i) = adapterTypes(t)
                 Next
             End If
             For i = 0 To UBound(DSPortArray)
                 If Not DSPortArray(i) Is Nothing Then
                     newAdapter = New AdapterInfo
-                    newAdapter.Name = str(i)
+                    newAdapter.Name = adapterTypes(i)
                     newAdapter.Adapter = Nothing
                     newAdapter.HubDictionary = New Generic.Dictionary(Of String, String)(StringComparer.CurrentCultureIgnoreCase)
                     ' A port listed twice makes Add throw. The Catch logs it, and the later ports
@@ -930,8 +921,7 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "InitIniKeys")
+        hsWritelog("xapmcs1Wire", "InitIniKeys")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -968,17 +958,15 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "InitIniSection")
+        hsWritelog("xapmcs1Wire", "InitIniSection")
         Resume ExitHere
     End Sub
     Public Sub InitINIVariables()
         Dim i As Short
-        Dim j As String
         Dim sTemp, sNew As String
         Dim tList As Collection
         Dim Item As System.Collections.Generic.KeyValuePair(Of String, Sensor)
-        Dim tt1 As System.Collections.Generic.KeyValuePair(Of String, AdapterInfo)
+        Dim adapterEntry As System.Collections.Generic.KeyValuePair(Of String, AdapterInfo)
         Dim sensToAdd As Sensor
         Dim tSensor As Sensor
         On Error GoTo ErrorHandler
@@ -1035,8 +1023,8 @@ ErrorHandler:
             Next
         Next
         ' Hub arrays are built only after DEVICES_PORT has filled each HubDictionary.
-        For Each tt1 In AdapterDictionary
-            tt1.Value.BuildHubArray()
+        For Each adapterEntry In AdapterDictionary
+            adapterEntry.Value.BuildHubArray()
         Next
         StatusASP.InitPolling()
         StatusASP.BuildMessageDisplayCollection()
@@ -1046,8 +1034,7 @@ ErrorHandler:
 ExitHere:
         Return
 ErrorHandler:
-        j = "xapmcs1Wire"
-        hsWritelog(j, "InitINIVariables")
+        hsWritelog("xapmcs1Wire", "InitINIVariables")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -1230,9 +1217,7 @@ ErrorHandler:
         Dim ReversePolarity(7) As String
         Dim Values(7) As String
         Dim LastChange(7) As String
-        Dim Idx(7) As String
         Dim tSensor As Sensor
-        Dim s As String
 
         Dim Item As System.Collections.Generic.KeyValuePair(Of String, Sensor)
 
@@ -1254,7 +1239,7 @@ ErrorHandler:
                 tSensor = Item.Value
                 sKey = Item.Key
                 ' Each section gets eight ";" fields per sensor, the count SetIniSectionValue pads
-                ' to on load. Names holds the ignore flags and Idx holds the sensor names.
+                ' to on load.
                 For ly = 0 To 7
                     c(ly) = tSensor.Calibration(ly, 0)
                     ' 9999 marks a missing second calibration value. For example, (0.5, 2) is
@@ -1263,19 +1248,19 @@ ErrorHandler:
                         c(ly) = c(ly) & "|" & CStr(tSensor.Calibration(ly, 1))
                     End If
                     b(ly) = tSensor.FunctionType(ly)
-                    Names(ly) = tSensor.Ignore(ly)
+                    Ignore(ly) = tSensor.Ignore(ly)
                     LowResolution(ly) = BoolTo01(tSensor.LowResolution(ly))
                     ReversePolarity(ly) = BoolTo01(tSensor.ReversePolarity(ly))
                     Values(ly) = tSensor.Value(ly)
                     LastChange(ly) = tSensor.LastChange(ly)
-                    Idx(ly) = tSensor.Name(ly)
+                    Names(ly) = tSensor.Name(ly)
                 Next ly
 
                 hs.SaveINISetting("DEVICES_CAL", sKey, Join(c, ";"), "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVICES_INDEX", sKey, tSensor.Index, "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVICES_TYPE", sKey, Join(b, ";"), "xapmcs1Wire.ini")
-                hs.SaveINISetting("DEVICES_NAME", sKey, Join(Idx, ";"), "xapmcs1Wire.ini")
-                hs.SaveINISetting("DEVICES_IGNORE", sKey, Join(Names, ";"), "xapmcs1Wire.ini")
+                hs.SaveINISetting("DEVICES_NAME", sKey, Join(Names, ";"), "xapmcs1Wire.ini")
+                hs.SaveINISetting("DEVICES_IGNORE", sKey, Join(Ignore, ";"), "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVICES_RESOLUTION", sKey, Join(LowResolution, ";"), "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVCIES_REVERSEPOLARITY", sKey, Join(ReversePolarity, ";"), "xapmcs1Wire.ini")
                 hs.SaveINISetting("DEVICES_POLL", sKey, tSensor.Poll, "xapmcs1Wire.ini")
@@ -1290,8 +1275,7 @@ ExitHere:
         Exit Sub
 
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "SaveSensors")
+        hsWritelog("xapmcs1Wire", "SaveSensors")
         Resume ExitHere
     End Sub
     ''' <summary>
@@ -1309,7 +1293,6 @@ ErrorHandler:
     Public Function StripHTML(ByRef strText As String) As String
         Dim nLeft, nRight As Short
         Dim strTemp As String
-        Dim s As String
         On Error GoTo ErrorHandler
         ' The form with the semicolon goes first; removing "&nbsp" first would leave a stray ";".
         strTemp = Replace(Replace(strText, "&nbsp;", "", , , CompareMethod.Text), "&nbsp", "", , , CompareMethod.Text)
@@ -1338,16 +1321,15 @@ ExitHere:
         StripHTML = strTemp
         Return StripHTML
 ErrorHandler:
-        s = "xapmcs1Wire"
-        hsWritelog(s, "StripHTML Error: ")
+        hsWritelog("xapmcs1Wire", "StripHTML Error: ")
         Resume ExitHere
     End Function
-    Public Sub hsWritelogFile(ByRef sName As String, Optional ByRef sName2 As String = "")
+    Public Sub hsWritelogFile(ByRef sName As String, Optional ByRef sText As String = "")
 
-        hs.WritelogFile(sName, sName2)
+        hs.WritelogFile(sName, sText)
     End Sub
-    Public Sub hsWritelog(ByRef s1 As String, ByRef s2 As String)
-        hs.Writelog(s1, s2)
+    Public Sub hsWritelog(ByRef sSource As String, ByRef sMessage As String)
+        hs.Writelog(sSource, sMessage)
     End Sub
 End Module
 End Namespace

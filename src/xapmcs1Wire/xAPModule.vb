@@ -29,7 +29,7 @@ Module xAPModule
     ''' </summary>
     Public WithEvents BSCTimer As System.Timers.Timer
     ''' <summary>
-    ''' This is a double-quote character. BSCQuery declares a local q that hides it.
+    ''' This is a double-quote character.
     ''' </summary>
     Public Const q As String = ChrW(34)
 
@@ -245,7 +245,7 @@ EH:
 200:            sType = "input.state"
 
 210:            If .Ignore(iChannel) = 0 Then
-220:                If .FunctionType(iChannel) = 37 Then
+220:                If .FunctionType(iChannel) = jSum Then
 230:                    sTarget = DeviceTypeName(.FunctionType(0))
 240:                Else
 250:                    If .FunctionType(iChannel) > -1 Then
@@ -254,11 +254,11 @@ EH:
 280:                        If iChannel > 4 Then
 
 290:                            If iChannel = 5 Then
-300:                                If (.FunctionType(0) = 29) Or (.FunctionType(0) = 4) Or (.FunctionType(0) = 31) Or (.FunctionType(0) = 10) Then
+300:                                If (.FunctionType(0) = jGallonToday) Or (.FunctionType(0) = jRainToday) Or (.FunctionType(0) = jWattToday) Or (.FunctionType(0) = jLightning) Then
 310:                                    sTarget = "Cum " & Replace(sTarget, " Today", "")
 320:                                End If
 330:                            Else
-340:                                If (.FunctionType(2) = 29) Or (.FunctionType(2) = 4) Or (.FunctionType(2) = 31) Or (.FunctionType(2) = 10) Then
+340:                                If (.FunctionType(2) = jGallonToday) Or (.FunctionType(2) = jRainToday) Or (.FunctionType(2) = jWattToday) Or (.FunctionType(2) = jLightning) Then
 350:                                    sTarget = "Cum " & Replace(sTarget, " Today", "")
 360:                                End If
 370:                            End If
@@ -297,7 +297,7 @@ End Sub
 Public Function ToHex(ByRef iDec As Short) As String
 
     On Error GoTo EH
-    Dim sValue() As String
+    Dim hexDigits() As String
 
 10:
 
@@ -306,10 +306,10 @@ Public Function ToHex(ByRef iDec As Short) As String
     If (iDec > 254) Or (iDec < 0) Then
 20:     ToHex = "FE"
 30: Else
-40:     sValue = {"0", "1", "2", "3", "4", "5", "6", "7", _
+40:     hexDigits = {"0", "1", "2", "3", "4", "5", "6", "7", _
                        "8", "9", "A", "B", "C", "D", "E", "F"}
 50:
-60:     ToHex = sValue(Int(iDec / 16)) & sValue(iDec Mod 16)
+60:     ToHex = hexDigits(Int(iDec / 16)) & hexDigits(iDec Mod 16)
 70: End If
 exit_function:
 80: Exit Function
@@ -352,7 +352,7 @@ Public Sub FormatDiscrete(ByRef oSensor As Sensor, ByRef iChannel As Short, ByRe
 70:     End If
 80:     .LastChange(iChannel) = Now
 90:     iFunctiontype = .FunctionType(iChannel)
-100:    If iFunctiontype < 0 Then iFunctiontype = 11
+100:    If iFunctiontype < 0 Then iFunctiontype = jSwitch
 110:    sValue = .Value(iChannel)
 120:    sChan = ""
 130:    If Not IsNothing(sChannel) Then
@@ -361,7 +361,7 @@ Public Sub FormatDiscrete(ByRef oSensor As Sensor, ByRef iChannel As Short, ByRe
 160:        End If
 170:    End If
 
-180:    If iFunctiontype = 12 Or iFunctiontype = 13 Then
+180:    If iFunctiontype = jRelay Or iFunctiontype = jIndex Then
 190:        sType = "output.state"
 200:    Else
 210:        sType = "input.state"
@@ -545,12 +545,11 @@ Public Sub BSCQuery(ByRef sTargetIn As String)
     Dim i As Short
     Dim j As Short
     Dim p As Short
-    ' This local q shadows the module's quote-character constant inside BSCQuery.
-    Dim q As Short
+    Dim iFunctionType As Short
     Dim s As String
-    Dim s1 As String
-    Dim s2 As String
-    Dim s3 As String
+    Dim sFamily As String
+    Dim sChan As String
+    Dim sType As String
     Dim sTarget As String
 
     ReDim arrTarget(3)
@@ -589,20 +588,20 @@ Public Sub BSCQuery(ByRef sTargetIn As String)
 
 
 320:     arrTarget(1) = LCase(k.Value.serialNumber)   ' address
-330:     For j = 0 To 7    ' 8 levels, for each function on this sensor
+330:     For j = 0 To MAX_CHANNEL    ' 8 levels, for each function on this sensor
 
-340:         StatusASP.ShowTime("BSC Query " & CType(k.Key, String) _
+340:         StatusASP.ShowTime("BSC Query " & k.Key _
                                     & "(" & CType(j, String) & ") Type=" _
                                     & CType(k.Value.FunctionType(j), String) _
                                     & ", Port=" & k.Value.Port _
-                                    & ", SerialNum=" & CType(k.Value.serialNumber, String) _
+                                    & ", SerialNum=" & k.Value.serialNumber _
                                     & ", name=" & k.Value.Name(j))
 
-360:         q = k.Value.FunctionType(j)
+360:         iFunctionType = k.Value.FunctionType(j)
 370:         ' Is this sensor active ?
-380:         If q >= 0 Then     ' yes
+380:         If iFunctionType >= 0 Then     ' yes
 450:             arrTarget(0) = LCase("xapmcs1Wire_") & LCase(k.Value.Name(j))     'class
-460:             arrTarget(2) = LCase(DeviceTypeName(q))    'device
+460:             arrTarget(2) = LCase(DeviceTypeName(iFunctionType))    'device
 470:             arrTarget(3) = LCase(CType(j, String)) ' instance number
 
 480:             bTest = True
@@ -612,23 +611,23 @@ Public Sub BSCQuery(ByRef sTargetIn As String)
 510:             Next i
 
 520:             If bTest Then
-530:                 s1 = UCase(Mid(arrTarget(1), 15, 2))
-540:                 If j = 0 And (s1 <> "29" And s1 <> "1F" And s1 <> "12") Then
-550:                     s2 = ""
+530:                 sFamily = UCase(Mid(arrTarget(1), 15, 2))
+540:                 If j = 0 And (sFamily <> "29" And sFamily <> "1F" And sFamily <> "12") Then
+550:                     sChan = ""
 560:                 Else
-570:                     s2 = "." & CType(j, String)
+570:                     sChan = "." & CType(j, String)
 580:                 End If
 
-600:                 If q = 12 Or q = 28 Or q = 13 Then
-610:                     s3 = "output.state"
+600:                 If iFunctionType = jRelay Or iFunctionType = jText Or iFunctionType = jIndex Then
+610:                     sType = "output.state"
 620:                 Else
-630:                     s3 = "input.state"
+630:                     sType = "input.state"
 640:                 End If
 670:                 s = k.Value.Port
 680:                 If s <> "" Then
-690:                     hs.SendXap("", "xAPBSC.info", s3, IncludeContent(k.Value, j, True), _
+690:                     hs.SendXap("", "xAPBSC.info", sType, IncludeContent(k.Value, j, True), _
                              "xapmcs1Wire_" & k.Value.Name(j) & "." & k.Value.serialNumber & "." & _
-                             Replace(DeviceTypeName(q), " ", "") & s2, uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + j)))
+                             Replace(DeviceTypeName(iFunctionType), " ", "") & sChan, uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + j)))
 
 710:                 End If
 
@@ -672,16 +671,16 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
     Dim i As Short
     Dim bDiscrete As Boolean
     Dim sValue As String
-    Dim SensorID As String
+    Dim sState As String
 
 10: With oSensor
 20:     If .IsOn(iChannel) Then
-30:         SensorID = "ON"
+30:         sState = "ON"
 40:     Else
-50:         SensorID = "OFF"
+50:         sState = "OFF"
 60:     End If
 
-70:     bDiscrete = .FunctionType(iChannel) = 12 Or .FunctionType(iChannel) = 11
+70:     bDiscrete = .FunctionType(iChannel) = jRelay Or .FunctionType(iChannel) = jSwitch
 
 
 80:     sValue = .Value(iChannel)
@@ -691,7 +690,7 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
 140:    If gStateKey Or bDiscrete Then
 150:        .Add("State")
 160:        .Add(Chr(1))
-170:        .Add(SensorID)
+170:        .Add(sState)
 180:    End If
 190:    If Not bDiscrete Then
 200:        If gDisplayKey Then
@@ -699,7 +698,7 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
 220:            .Add("DisplayText")
 230:            .Add(Chr(1))
 240:            If IsNumeric(oSensor.Value(iChannel)) Then
-250:                If oSensor.FunctionType(iChannel) = 1 And Right(oSensor.serialNumber, 2) <> "29" Then ' wind temp 1
+250:                If oSensor.FunctionType(iChannel) = jWindDirection And Right(oSensor.serialNumber, 2) <> "29" Then ' wind temp 1
 260:                    .Add(WindText(oSensor.Value(iChannel)))
 270:                Else
 280:                    If gShowIcons Then
@@ -714,7 +713,7 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
 370:        End If
 380:        If .Value <> "" Then .Add(Chr(0))
 
-390:        If oSensor.FunctionType(iChannel) = 13 Then
+390:        If oSensor.FunctionType(iChannel) = jIndex Then
 420:            .Add("Level")
 430:            .Add(Chr(1))
 440:            .Add(oSensor.Value(iChannel))
@@ -723,7 +722,7 @@ Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short,
 470:            .Add("Text")
 480:            .Add(Chr(1))
 490:            i = oSensor.FunctionType(iChannel)
-500:            If i >= 0 And i <> 28 Then
+500:            If i >= 0 And i <> jText Then
 510:                .Add(CType(Math.Round(CDbl(oSensor.Value(iChannel)), Significant_Digits(oSensor.FunctionType(iChannel))), String))
 520:            Else
 530:                .Add(oSensor.Value(iChannel))
@@ -808,7 +807,7 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
     Dim l As Short
     Dim m As Short
     Dim s As String
-    Dim s2 As String
+    Dim sLevelValue As String
 
     On Error GoTo EH
 
@@ -837,12 +836,12 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 170:    Exit Sub
 180: End If
 190: If IsNothing(sLevel) Then
-200:    s2 = "0"
+200:    sLevelValue = "0"
 210: Else
 220:    If sLevel = "Unknown" Then
-230:        s2 = "0"
+230:        sLevelValue = "0"
 240:    Else
-250:        s2 = CType(Val(sLevel), String)
+250:        sLevelValue = CType(Val(sLevel), String)
 260:    End If
 
 270: End If
@@ -861,7 +860,7 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
      For Each k As KeyValuePair(Of String, Sensor) In SensorDictionary
 
 430:    arrTarget(1) = LCase(k.Value.serialNumber)
-450:    For l = 0 To 7  ' for each function on this sensor
+450:    For l = 0 To MAX_CHANNEL  ' for each function on this sensor
 455:        s = CType(True, String)
 460:        StatusASP.ShowTime("BSCCmd Search " & k.Key & ", FunctionType(" & CType(l, String) & ")=" & CType(k.Value.FunctionType(l), String) _
                 & ", Index=" & CType(k.Value.Index, String))
@@ -869,9 +868,9 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 
 480:        If k.Value.Ignore(l) = 0 And _
                 ((k.Value.Index = i Or i = -1) And (l = j Or j = -1)) And _
-                   (k.Value.FunctionType(l) = 12 _
-                    Or k.Value.FunctionType(l) = 13 _
-                    Or k.Value.FunctionType(l) = 28) Then
+                   (k.Value.FunctionType(l) = jRelay _
+                    Or k.Value.FunctionType(l) = jIndex _
+                    Or k.Value.FunctionType(l) = jText) Then
 
 500:                arrTarget(0) = LCase("xapmcs1Wire_") & LCase(k.Value.Name(l))
 510:                arrTarget(2) = LCase(DeviceTypeName(k.Value.FunctionType(l)))
@@ -885,11 +884,11 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 590:                StatusASP.ShowTime("BSCCmd Search " & k.Key & ", Match=" & s)
 
 610:                If CType(s, Boolean) Then
-620:                        If k.Value.FunctionType(l) = 12 Then
+620:                        If k.Value.FunctionType(l) = jRelay Then
 630:                            bTest = UCase(sState) = "ON"
 635:                            Call CommPort.Relay(k.Value.serialNumber, l, bTest)
 640:                        Else
-650:                            If k.Value.FunctionType(l) = 28 Then
+650:                            If k.Value.FunctionType(l) = jText Then
                                     ' Text starting with "!" is read as hex byte pairs after the
                                     ' "!", so "!4142" becomes "AB". Any other text is passed
                                     ' through as is.
@@ -901,11 +900,11 @@ Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState A
 
 750:                                hs.SendXap("", "xAPBSC.event", "output.state", "State" & Chr(1) & sState, _
                                         "xapmcs1Wire_" & k.Value.Name(l) & "." & k.Value.serialNumber _
-                                        & "." & Replace(DeviceTypeName(28), " ", ""), uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + l)))
+                                        & "." & Replace(DeviceTypeName(jText), " ", ""), uID(ToLongHex(k.Value.Index * (MAX_CHANNEL + 1) + l)))
 770:                            Else
-780:                                If k.Value.FunctionType(l) = 13 Then
+780:                                If k.Value.FunctionType(l) = jIndex Then
 790:                                    Call CommPort.Resistor(k.Value.serialNumber, l, CStr(Val(sLevel)))
-810:                                    k.Value.Value(l) = s2
+810:                                    k.Value.Value(l) = sLevelValue
 820:                                End If
 830:                            End If
 840:                        End If
@@ -941,7 +940,7 @@ Private Sub Acknowledge(ByRef oSensor As Sensor)
     ' 03/28/2011
     Dim SendSensorData As New SensorQueue
     SendSensorData.Sensor = oSensor
-    SendSensorData.RequestType = 0
+    SendSensorData.RequestType = REQUEST_INPUT
     SendSensorData.Retry = 1
     Call CommPort.GetSensorData(SendSensorData)
     SendSensorData = Nothing
@@ -1571,8 +1570,6 @@ End Function
 '  ******************************************************************************************************
 Private Sub BSCTimer_Tick(ByVal sender As Object, ByVal eventArgs As System.Timers.ElapsedEventArgs) Handles BSCTimer.Elapsed
 
-    Dim s As String
-
     On Error GoTo EH
 
     ' gSendBSCinfo is the number of timer ticks between broadcasts. For example, 5 sends on every
@@ -1588,9 +1585,8 @@ Private Sub BSCTimer_Tick(ByVal sender As Object, ByVal eventArgs As System.Time
     If gSendBSCinfoCount <= 0 Then ' time for a trigger
         gSendBSCinfoCount = gSendBSCinfo
         ' Send polling plugin infomration back to xap BSC request
-        s = "*.*.*:>"
         ' Nothing follows the colon except ">", so every known channel is reported.
-        BSCQuery(s)
+        BSCQuery("*.*.*:>")
     End If
     Exit Sub
 EH:
