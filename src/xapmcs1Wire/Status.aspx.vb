@@ -108,42 +108,40 @@ ErrorHandler:
         Const THIS_PROC As String = "Status FormatScreen "
         Const THIS_MODULE As String = "xapmcs1Wire"
 
-        Dim bFirst2 As Boolean
-        Dim blnChecked As Boolean
+        Dim bHasHubs As Boolean
+        Dim blnMatchesFilter As Boolean
         Dim fsStatus As New FastString
-        Dim fsZeroCals As New FastString
+        Dim fsHiddenRows As New FastString
         Dim y As Short
-        Dim iSigDigitsFromCache As Short
         Dim iHUB As Integer
         Dim x As Short
         Dim oRow As DataRow
         Dim sType As String
-        Dim sMakeName As String
-        Dim sCLientValue As String
+        Dim sLogo As String
+        Dim sChecked As String
         Dim sImageColor As String
-        Dim k As String
-        Dim sSortValue As String
+        Dim sFilter As String
+        Dim sFooterText As String
         Dim sKey As String
         Dim sName As String
         Dim oSerialHash As Generic.Dictionary(Of String, String)
         Dim sRowFilter As String
         Dim sSerial As String
         Dim sBGColor As String
-        Dim sView As String
+        Dim sTitle As String
         Dim sValidTypes As String
-        Dim sValue As String
         Dim oSensor As Sensor
         Dim oItem As KeyValuePair(Of String, AdapterInfo)
         Dim kvpSD As KeyValuePair(Of String, Sensor)
 
         '11:
-        bFirst2 = False
+        bHasHubs = False
         '+ 11 - 090907
         For Each oItem In AdapterDictionary
             '13:
             If oItem.Value.HubDictionary.Count > 0 Then
                 '14:
-                bFirst2 = True
+                bHasHubs = True
                 Exit For
             End If
         Next
@@ -226,7 +224,7 @@ ErrorHandler:
                             '870:
                             oRow.Item("ID") = oSensor.Index * 8 + y
                             '880:
-                            If bFirst2 Then
+                            If bHasHubs Then
                                 '890:
                                 oRow.Item("HUB") = iHUB
                             End If
@@ -255,10 +253,8 @@ ErrorHandler:
                                         '990:
                                         oRow.Item("Value") = oSensor.Display(y)
                                     Else
-                                        iSigDigitsFromCache = Significant_Digits(oSensor.FunctionType(y))
-                                        sValue = oSensor.Value(y)
                                         '1010:
-                                        oRow.Item("Value") = CStr(Math.Round(CDbl(sValue), iSigDigitsFromCache))
+                                        oRow.Item("Value") = CStr(Math.Round(CDbl(oSensor.Value(y)), Significant_Digits(oSensor.FunctionType(y))))
                                     End If
                                 Else
                                     '1040:
@@ -298,7 +294,7 @@ ErrorHandler:
         End If
 
         '20:
-        sSortValue = ""
+        sFooterText = ""
         fsg.Add("<html><head>")
         '30:
         fsg.Add("<SCRIPT LANGUAGE=""JavaScript"">")
@@ -325,20 +321,20 @@ ErrorHandler:
                 fsg.Add(BuildHSHeader(oRequest, .Value))
             Else
                 If gFooterTitle Then
-                    sView = ""
-                    sSortValue = .Value
+                    sTitle = ""
+                    sFooterText = .Value
                 Else
-                    sView = .Value
-                    sSortValue = ""
+                    sTitle = .Value
+                    sFooterText = ""
                 End If
                 If gExcludeBanner Then
-                    sMakeName = "NO_LOGO"
+                    sLogo = "NO_LOGO"
                 Else
-                    sMakeName = ""
+                    sLogo = ""
                 End If
                 '+ 4 - 072407
                 '220:
-                fsg.Add(hs.CustomHeader(oRequest, sView, "", gBackground, "x", gStyleSheet, LocalLinks, "", "", sMakeName, "", ""))
+                fsg.Add(hs.CustomHeader(oRequest, sTitle, "", gBackground, "x", gStyleSheet, LocalLinks, "", "", sLogo, "", ""))
                 '- 4 - 072407
             End If
             '240:
@@ -357,9 +353,9 @@ ErrorHandler:
         fsg.Add("<input type='hidden' name='clientvalue' value='yes'>")
         '300:
         fsg.Add("<input type='hidden' name='page' value='status'>")
-        k = Replace(GetIniSetting("ONEWIRE", "Filter", "", "xapmcs1Wire.ini"), """", "")
-        If (k = "") Then
-            k = " "
+        sFilter = Replace(GetIniSetting("ONEWIRE", "Filter", "", "xapmcs1Wire.ini"), """", "")
+        If (sFilter = "") Then
+            sFilter = " "
         End If
         '310:
         With fsg
@@ -367,7 +363,7 @@ ErrorHandler:
             .Add("<input type='submit' name='Refresh' value='Refresh'>")
             .Add("&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;")
             .Add("Filter On&nbsp;")
-            .Add(FilterPulldown(oRS, k))
+            .Add(FilterPulldown(oRS, sFilter))
             .Add("&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;")
             .Add("<input type='submit' name='Save' value='Save Setup Changes'>")
             .Add("</center><br>")
@@ -386,7 +382,7 @@ ErrorHandler:
         fsg.Add(hs.FormatCell("<input type='submit' name='ID' value='ID'>", "TABLEHEADER", 1, "Center"))
         'Coding to support Multiple HUB Adapters adjusted here
         '390:
-        If bFirst2 = True Then '+ 11 - 090907
+        If bHasHubs = True Then '+ 11 - 090907
             '400:
             fsg.Add(hs.FormatCell("<input type='submit' name='HUB' value='HUB'>", "TABLEHEADER", 1, "Center"))
         End If
@@ -443,76 +439,76 @@ ErrorHandler:
 
         '1340:
         For Each oSortedRow In oDataView
-            blnChecked = False
+            blnMatchesFilter = False
             '1350:
             sName = oSortedRow.Item("Key").ToString()
-            If (Trim(k) = "") Then
-                blnChecked = True
+            If (Trim(sFilter) = "") Then
+                blnMatchesFilter = True
             Else
-                If Left(k, 4) = "Type" Then
-                    blnChecked = (oSortedRow.Item("Type") = TypeLookupName(Mid(k, 6)))
+                If Left(sFilter, 4) = "Type" Then
+                    blnMatchesFilter = (oSortedRow.Item("Type") = TypeLookupName(Mid(sFilter, 6)))
                 Else
-                    If Left(k, 6) = "Branch" Then
-                        blnChecked = (oSortedRow.Item("HUB") = FromHex(Mid(k, 8)))
+                    If Left(sFilter, 6) = "Branch" Then
+                        blnMatchesFilter = (oSortedRow.Item("HUB") = FromHex(Mid(sFilter, 8)))
                     Else
-                        If k = "Accepted" Then
-                            blnChecked = (oSortedRow.Item("Accept") = 0)
+                        If sFilter = "Accepted" Then
+                            blnMatchesFilter = (oSortedRow.Item("Accept") = 0)
                         Else
-                            If (SensorDictionary.ContainsKey(k)) Then
-                                blnChecked = (oSortedRow.Item("Serial").ToString = k)
+                            If (SensorDictionary.ContainsKey(sFilter)) Then
+                                blnMatchesFilter = (oSortedRow.Item("Serial").ToString = sFilter)
                             End If
                         End If
                     End If
                 End If
             End If
-            If Not blnChecked Then
+            If Not blnMatchesFilter Then
                 '1041:
                 If oSortedRow.Item("Accept") = 0 Then
                     '1051:
-                    fsZeroCals.Add("<input type='hidden' name='Ignore" & sName & "' value='1'>")
+                    fsHiddenRows.Add("<input type='hidden' name='Ignore" & sName & "' value='1'>")
                 ElseIf oSortedRow.Item("Accept") = 2 Then
                     '1071:
-                    fsZeroCals.Add("<input type='hidden' name='Reject" & sName & "' value='1'>")
+                    fsHiddenRows.Add("<input type='hidden' name='Reject" & sName & "' value='1'>")
                 End If
-                fsZeroCals.Add("<input type='hidden' name='Key" & sName & "' value='" & oSortedRow.Item("Key").ToString & "'>")
-                fsZeroCals.Add("<input type='hidden' name='Serial" & sName & "' value='" & oSortedRow.Item("Serial").ToString & "'>")
-                fsZeroCals.Add("<input type='hidden' name='Name" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Name").ToString) & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Key" & sName & "' value='" & oSortedRow.Item("Key").ToString & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Serial" & sName & "' value='" & oSortedRow.Item("Serial").ToString & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Name" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Name").ToString) & "'>")
                 If ((oSortedRow.Item("channel") = 0) And (oSortedRow.Item("type") = 0) And (oSortedRow.Item("Resolution"))) Then
-                    fsZeroCals.Add("<input type='hidden' value='1' name='Resolution" & sName & "'>")
+                    fsHiddenRows.Add("<input type='hidden' value='1' name='Resolution" & sName & "'>")
                 End If
                 If oSortedRow.Item("Type") < 0 Then
                     sType = ""
                 Else
                     sType = DeviceTypeName(oSortedRow.Item("Type"))
                 End If
-                fsZeroCals.Add("<input type='hidden' name='Type" & sName & "' value='" & EncodeHtml(sType) & "'>")
-                fsZeroCals.Add("<input type='hidden' name='Cal" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Calibration").ToString) & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Type" & sName & "' value='" & EncodeHtml(sType) & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Cal" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Calibration").ToString) & "'>")
                 If oSortedRow.Item("Reverse") Then
-                    fsZeroCals.Add("<input type='hidden' value='1' name='Reverse" & sName & "'>")
+                    fsHiddenRows.Add("<input type='hidden' value='1' name='Reverse" & sName & "'>")
                 End If
-                fsZeroCals.Add("<input type='hidden' name='Poll" & sName & "' value='-" & oSortedRow.Item("Poll") & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Poll" & sName & "' value='-" & oSortedRow.Item("Poll") & "'>")
             Else
 
                 '1360:
                 If oSortedRow.Item("Accept") = 2 Then
                     '1370:
-                    sCLientValue = " checked "
+                    sChecked = " checked "
                 Else
                     '1390:
-                    sCLientValue = ""
+                    sChecked = ""
                 End If
                 '1410:
-                fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & sCLientValue & "name='Reject" & sName & "'>", sBGColor, 1, "Left"))
+                fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & sChecked & "name='Reject" & sName & "'>", sBGColor, 1, "Left"))
                 '1420:
                 If oSortedRow.Item("Accept") = 0 Then
                     '1430:
-                    sCLientValue = " checked "
+                    sChecked = " checked "
                 Else
                     '1450:
-                    sCLientValue = ""
+                    sChecked = ""
                 End If
                 '1470:
-                fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & sCLientValue & "name='Ignore" & sName & "'>", sBGColor, 1, "Left"))
+                fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & sChecked & "name='Ignore" & sName & "'>", sBGColor, 1, "Left"))
                 '1480:
                 If oSortedRow.Item("Present") Then
                     '1490:
@@ -533,7 +529,7 @@ ErrorHandler:
                 '1570:
                 fsg.Add(hs.FormatCell(ToLongHex(Val(oSortedRow.Item("ID"))), sBGColor, 1, "Left"))
                 '1580:
-                If bFirst2 Then
+                If bHasHubs Then
                     '1590:
                     If oSortedRow.Item("HUB") = 0 Then
                         '1600:
@@ -552,15 +548,15 @@ ErrorHandler:
                     '1680:
                     If oSortedRow.Item("Resolution") Then
                         '1690:
-                        sCLientValue = " checked "
+                        sChecked = " checked "
                     Else
                         '1710:
-                        sCLientValue = ""
+                        sChecked = ""
                     End If
                     '1730:
                     fsg.Add(hs.FormatCell(ControlPulldown("Type" & sName, oSortedRow.Item("Type"), oSortedRow.Item("ValidTypes").ToString) & _
                                          "&nbsp;<input type='checkbox' value='1' " & _
-                                         sCLientValue & _
+                                         sChecked & _
                                          "name='Resolution" & sName & "'>", sBGColor, 1, "Left"))
                 Else
                     '1750:
@@ -572,14 +568,14 @@ ErrorHandler:
                 '1780:
                 If oSortedRow.Item("Reverse") Then
                     '1790:
-                    sCLientValue = " checked "
+                    sChecked = " checked "
                 Else
                     '1810:
-                    sCLientValue = ""
+                    sChecked = ""
                 End If
                 '1830:
                 fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & _
-                                     sCLientValue & _
+                                     sChecked & _
                                      "name='Reverse" & sName & "'>", sBGColor, 1, "Left"))
                 sSerial = oSortedRow.Item("Serial").ToString
                 If (oSortedRow.Item("Type") = 3) Then
@@ -651,7 +647,7 @@ ErrorHandler:
         AddxAP(fsg)
         '2130:
         AddQuery(fsg)
-        fsg.Add(fsZeroCals.Value)
+        fsg.Add(fsHiddenRows.Value)
 
         '2140:
         fsg.Add("<IFRAME frameborder=0 scrolling='no' name='hiddenframe' cols='0' rows='0' width='0' height='0' size='0'>")
@@ -669,12 +665,12 @@ ErrorHandler:
         fsg.Add("</IFRAME>")
         '2210:
         fsg.Add("</tr></table></form></small></center></div>")
-        fsg.Add(hs.CustomFooter(sSortValue))
+        fsg.Add(hs.CustomFooter(sFooterText))
 
         '+ 6 - 082107
         '2220:
         oSerialHash = Nothing
-        fsZeroCals = Nothing
+        fsHiddenRows = Nothing
         '- 6 - 082107
 
 ExitHandler:
