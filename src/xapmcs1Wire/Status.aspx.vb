@@ -265,7 +265,7 @@ ErrorHandler:
                                 oRow.Item("Value") = ""
                             End If
                             '1090:
-                            oRow.Item("Control") = ((oSensor.FunctionType(y) = 12) Or (oSensor.FunctionType(y) = 13) Or (oSensor.FunctionType(y) = 28) Or (oSensor.FunctionType(y) = jThermocron))
+                            oRow.Item("Control") = ((oSensor.FunctionType(y) = jRelay) Or (oSensor.FunctionType(y) = jIndex) Or (oSensor.FunctionType(y) = jText) Or (oSensor.FunctionType(y) = jThermocron))
                             '1100:
                             oRow.Item("Changed") = oSensor.LastChange(y)
                             '1110:
@@ -473,7 +473,7 @@ ErrorHandler:
                 fsHiddenRows.Add("<input type='hidden' name='Key" & sName & "' value='" & oSortedRow.Item("Key").ToString & "'>")
                 fsHiddenRows.Add("<input type='hidden' name='Serial" & sName & "' value='" & oSortedRow.Item("Serial").ToString & "'>")
                 fsHiddenRows.Add("<input type='hidden' name='Name" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Name").ToString) & "'>")
-                If ((oSortedRow.Item("channel") = 0) And (oSortedRow.Item("type") = 0) And (oSortedRow.Item("Resolution"))) Then
+                If ((oSortedRow.Item("channel") = 0) And (oSortedRow.Item("type") = jTemperature) And (oSortedRow.Item("Resolution"))) Then
                     fsHiddenRows.Add("<input type='hidden' value='1' name='Resolution" & sName & "'>")
                 End If
                 If oSortedRow.Item("Type") < 0 Then
@@ -544,7 +544,7 @@ ErrorHandler:
                 '1660:
                 fsg.Add(hs.FormatCell("<input type='text' name='Name" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Name").ToString) & "' size='20'>", sBGColor, 1, "Left"))
                 '1670:
-                If (oSortedRow.Item("channel") = 0) And (oSortedRow.Item("type") = 0) Then
+                If (oSortedRow.Item("channel") = 0) And (oSortedRow.Item("type") = jTemperature) Then
                     '1680:
                     If oSortedRow.Item("Resolution") Then
                         '1690:
@@ -578,9 +578,9 @@ ErrorHandler:
                                      sChecked & _
                                      "name='Reverse" & sName & "'>", sBGColor, 1, "Left"))
                 sSerial = oSortedRow.Item("Serial").ToString
-                If (oSortedRow.Item("Type") = 3) Then
+                If (oSortedRow.Item("Type") = jWindGust) Then
                     fsg.Add(hs.FormatCell("<=15000", sBGColor, 1, "Left"))
-                ElseIf oSerialHash.ContainsKey(sSerial) Or (oSortedRow.Item("Type") = 33) Then
+                ElseIf oSerialHash.ContainsKey(sSerial) Or (oSortedRow.Item("Type") = jHubSwitch) Then
                     fsg.Add(hs.FormatCell("Slaved", sBGColor, 1, "Left"))
                     If oSortedRow.Item("Poll") > 0 Then
                         oSortedRow.Item("Poll") = -oSortedRow.Item("Poll")
@@ -596,7 +596,7 @@ ErrorHandler:
                 '1860:
                 If oSortedRow.Item("Control") Then
                     '1870:
-                    If oSortedRow.Item("Type") = 12 Then
+                    If oSortedRow.Item("Type") = jRelay Then
                         '1880:
                         fsg.Add(hs.FormatCell("&nbsp;&nbsp;<input type='button' onClick='ClearSubmit(this)' name='" & sName & "' value='ON'>" & _
                                              "&nbsp;&nbsp;&nbsp;<input type='button' onClick='ClearSubmit(this)' name='" & sName & "' value='OFF'>", sBGColor, 1, "Left"))
@@ -2030,9 +2030,9 @@ ErrorHandler:
                             '710:
                             If Val(sTypes(x)) <> oSortedRow.Item("type") Then
                                 '720:
-                                If x = 3 Then
+                                If x = IOX8Pin.LCD Then
                                     '730:
-                                    If Val(sTypes(x)) = 1 Or Val(sTypes(x)) = 13 Then
+                                    If Val(sTypes(x)) = jWindDirection Or Val(sTypes(x)) = jIndex Then
                                         '740:
                                         For iSubKey = 0 To 7
                                             '750:
@@ -2042,14 +2042,14 @@ ErrorHandler:
                                         sNewTypes(x) = sTypes(x)
                                         '780:
                                         blnNewType = True
-                                    ElseIf Val(sTypes(x)) = 28 Then
+                                    ElseIf Val(sTypes(x)) = jText Then
                                         '800:
                                         For iSubKey = 0 To 2
                                             '810:
-                                            sNewTypes(iSubKey) = 11
+                                            sNewTypes(iSubKey) = jSwitch
                                         Next
                                         '830:
-                                        sNewTypes(3) = 28
+                                        sNewTypes(IOX8Pin.LCD) = jText
                                         '840:
                                         For iSubKey = 4 To 7
                                             '850:
@@ -2057,25 +2057,25 @@ ErrorHandler:
                                         Next
                                         '870:
                                         blnNewType = True
-                                    ElseIf Val(sTypes(x)) = 11 Then
+                                    ElseIf Val(sTypes(x)) = jSwitch Then
                                         '890:
                                         For iSubKey = 0 To 3
                                             '900:
-                                            sNewTypes(iSubKey) = 11
+                                            sNewTypes(iSubKey) = jSwitch
                                             '910:
-                                            sNewTypes(iSubKey + 4) = 11
+                                            sNewTypes(iSubKey + 4) = jSwitch
                                         Next
                                         '930:
                                         blnNewType = True
                                     End If
                                 Else
                                     '960:
-                                    If Val(sTypes(x)) = 12 Then
+                                    If Val(sTypes(x)) = jRelay Then
                                         '970:
-                                        sNewTypes(x) = 12
-                                    ElseIf Val(sTypes(x)) = 11 Then
+                                        sNewTypes(x) = jRelay
+                                    ElseIf Val(sTypes(x)) = jSwitch Then
                                         '990:
-                                        sNewTypes(x) = 11
+                                        sNewTypes(x) = jSwitch
                                     End If
                                 End If
                             End If
@@ -2191,7 +2191,7 @@ ErrorHandler:
             '1560:
             ClientSensorQueue = New SensorQueue
             '1570:
-            ClientSensorQueue.RequestType = 3
+            ClientSensorQueue.RequestType = RequestType.Search
             '1580:
             Call GetSensorData(ClientSensorQueue)
             '1590:
@@ -2200,7 +2200,7 @@ ErrorHandler:
             '1610:
             ClientSensorQueue = New SensorQueue
             '1620:
-            ClientSensorQueue.RequestType = 4
+            ClientSensorQueue.RequestType = RequestType.Ports
             '1630:
             Call GetSensorData(ClientSensorQueue)
             '1640:
@@ -2232,7 +2232,7 @@ ErrorHandler:
                                 '1760:
                                 x = oSortedRow.Item("Channel")
                                 '1770:
-                                If oSortedRow.Item("type") = 12 Then
+                                If oSortedRow.Item("type") = jRelay Then
                                     '1780:
                                     blnChecked = (UCase(sActor) = "ON")
                                     '+ 8 - 091307
@@ -2240,12 +2240,12 @@ ErrorHandler:
                                     '- 8 - 091307
                                     '1790:
                                     Call Relay(oSortedRow.Item("serial"), x, blnChecked)
-                                ElseIf oSortedRow.Item("type") = 28 Then
+                                ElseIf oSortedRow.Item("type") = jText Then
                                     '1810:
                                     Call TextDisplay(oSortedRow.Item("serial"), x, sValue)
                                     '1820:
                                     .Value(x) = sValue
-                                ElseIf oSortedRow.Item("type") = 13 Then
+                                ElseIf oSortedRow.Item("type") = jIndex Then
                                     '1840:
                                     Call Resistor(oSortedRow.Item("serial"), x, Val(sValue))
                                     '1850:
@@ -2337,7 +2337,7 @@ ErrorHandler:
                     '70: 
                     For i = 0 To 7
                         '80: 
-                        If .FunctionType(i) = 28 Then
+                        If .FunctionType(i) = jText Then
                             '90: 
                             MessageDisplayCollection.Add(ToHex(.Index * 8 + i))
                         End If
