@@ -1847,12 +1847,12 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Const THIS_MODULE As String = "xapmcs1Wire"
         Dim blnNewType As Boolean
-        Dim blnFirst3 As Boolean
+        Dim blnFirstRow As Boolean
         Dim blnChecked As Boolean
         Dim x As Short
-        Dim iHubMax As Integer
+        Dim iPollMax As Integer
         Dim i As Short
-        Dim iHubMin As Integer
+        Dim iPollMin As Integer
         Dim ClientSensorQueue As SensorQueue
         Dim sKey As String
         Dim sDigits As String
@@ -1926,16 +1926,16 @@ ErrorHandler:
                     sReverses(x) = "0"
                 Next 'init each channel
 
-                blnFirst3 = True
-                iHubMax = 0
-                iHubMin = 0
+                blnFirstRow = True
+                iPollMax = 0
+                iPollMin = 0
                 sKey = ""
                 For Each oSortedRow In oDataView
-                    If blnFirst3 Then
+                    If blnFirstRow Then
                         '181:
                         sKey = oSortedRow.Item("Serial")
                     End If
-                    blnFirst3 = False
+                    blnFirstRow = False
                     '280:
                     sSerial = oSortedRow.Item("Serial")
                     '290:
@@ -1962,13 +1962,13 @@ ErrorHandler:
                         '- 6 - 082107
                         '400:
                         hs.SaveINISetting("DEVCIES_REVERSEPOLARITY", sKey, Join(sReverses, ";"), "xapmcs1Wire.ini")
-                        If iHubMax = 0 Then
-                            iHubMax = -iHubMin
+                        If iPollMax = 0 Then
+                            iPollMax = -iPollMin
                         End If
                         '410:
-                        hs.SaveINISetting("DEVICES_POLL", sKey, CStr(iHubMax), "xapmcs1Wire.ini")
-                        iHubMax = 0
-                        iHubMin = 0
+                        hs.SaveINISetting("DEVICES_POLL", sKey, CStr(iPollMax), "xapmcs1Wire.ini")
+                        iPollMax = 0
+                        iPollMin = 0
                         '420:
                         sKey = sSerial
                         '430:
@@ -2098,11 +2098,11 @@ ErrorHandler:
                         sReverses(x) = oRequest.Form("Reverse" & sItemKey)
                         '1130:
                     End If
-                    If Val(sPoll) > iHubMax Then
-                        iHubMax = Val(sPoll)
+                    If Val(sPoll) > iPollMax Then
+                        iPollMax = Val(sPoll)
                     End If
-                    If Val(sPoll) < iHubMin Then
-                        iHubMin = Val(sPoll)
+                    If Val(sPoll) < iPollMin Then
+                        iPollMin = Val(sPoll)
                     End If
                     '1140:
                 Next
@@ -2120,11 +2120,11 @@ ErrorHandler:
                 End If
                 '1230:
                 hs.SaveINISetting("DEVICES_NAME", sKey, Replace(Join(sNames, ";"), "'", ""), "xapmcs1Wire.ini")
-                If iHubMax = 0 Then
-                    iHubMax = -iHubMin
+                If iPollMax = 0 Then
+                    iPollMax = -iPollMin
                 End If
                 '1240:
-                hs.SaveINISetting("DEVICES_POLL", sKey, CStr(iHubMax), "xapmcs1Wire.ini")
+                hs.SaveINISetting("DEVICES_POLL", sKey, CStr(iPollMax), "xapmcs1Wire.ini")
                 '1250:
                 hs.SaveINISetting("DEVICES_IGNORE", sKey, Join(sIgnores, ";"), "xapmcs1Wire.ini")
                 '+ 6 - 082107
