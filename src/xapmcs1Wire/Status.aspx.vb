@@ -2467,7 +2467,7 @@ ErrorHandler:
             Return oRow.Item(sField)
         End If
     End Function
-    Private Function FilterPulldown(ByRef ors2 As DataTable, ByRef sFilter As String) As String
+    Private Function FilterPulldown(ByRef oTable As DataTable, ByRef sFilter As String) As String
         '10:
         On Error GoTo ErrorHandler
         Dim fsBuild As New FastString
@@ -2483,11 +2483,11 @@ ErrorHandler:
         Dim sSerial As String
         Dim sType As String
         Dim kvp As KeyValuePair(Of String, String)
-        With ors2
+        With oTable
             If .Rows.Count > 0 Then
-                For Each oRow In ors2.Rows
+                For Each oRow In oTable.Rows
 
-                    If NotNull(oRow, "Hub", CInt(0)) <> 0 Then
+                    If NotNull(oRow, "Hub", 0) <> 0 Then
                         sBranch = "Branch " & ToLongHex(oRow.Item("HUB"))
                         If Not oSerialHash.ContainsKey(sBranch) Then oSerialHash.Add(sBranch, "")
                     End If
@@ -2495,7 +2495,7 @@ ErrorHandler:
                     If Not oSerialHash.ContainsKey(sSerial) And (Not gNoSerialFilter) Then
                         oSerialHash.Add(sSerial, "")
                     End If
-                    iType = NotNull(oRow, "Type", CInt(0))
+                    iType = NotNull(oRow, "Type", 0)
                     If iType >= 0 Then
                         sType = "Type " & DeviceTypeName(iType)
                         If Not oSerialHash.ContainsKey(sType) Then oSerialHash.Add(sType, "")
