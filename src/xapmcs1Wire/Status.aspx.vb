@@ -108,42 +108,40 @@ ErrorHandler:
         Const THIS_PROC As String = "Status FormatScreen "
         Const THIS_MODULE As String = "xapmcs1Wire"
 
-        Dim bFirst2 As Boolean
-        Dim blnChecked As Boolean
+        Dim bHasHubs As Boolean
+        Dim blnMatchesFilter As Boolean
         Dim fsStatus As New FastString
-        Dim fsZeroCals As New FastString
+        Dim fsHiddenRows As New FastString
         Dim y As Short
-        Dim iSigDigitsFromCache As Short
         Dim iHUB As Integer
         Dim x As Short
         Dim oRow As DataRow
         Dim sType As String
-        Dim sMakeName As String
-        Dim sCLientValue As String
+        Dim sLogo As String
+        Dim sChecked As String
         Dim sImageColor As String
-        Dim k As String
-        Dim sSortValue As String
+        Dim sFilter As String
+        Dim sFooterText As String
         Dim sKey As String
         Dim sName As String
         Dim oSerialHash As Generic.Dictionary(Of String, String)
         Dim sRowFilter As String
         Dim sSerial As String
         Dim sBGColor As String
-        Dim sView As String
+        Dim sTitle As String
         Dim sValidTypes As String
-        Dim sValue As String
         Dim oSensor As Sensor
         Dim oItem As KeyValuePair(Of String, AdapterInfo)
         Dim kvpSD As KeyValuePair(Of String, Sensor)
 
         '11:
-        bFirst2 = False
+        bHasHubs = False
         '+ 11 - 090907
         For Each oItem In AdapterDictionary
             '13:
             If oItem.Value.HubDictionary.Count > 0 Then
                 '14:
-                bFirst2 = True
+                bHasHubs = True
                 Exit For
             End If
         Next
@@ -226,7 +224,7 @@ ErrorHandler:
                             '870:
                             oRow.Item("ID") = oSensor.Index * 8 + y
                             '880:
-                            If bFirst2 Then
+                            If bHasHubs Then
                                 '890:
                                 oRow.Item("HUB") = iHUB
                             End If
@@ -255,10 +253,8 @@ ErrorHandler:
                                         '990:
                                         oRow.Item("Value") = oSensor.Display(y)
                                     Else
-                                        iSigDigitsFromCache = Significant_Digits(oSensor.FunctionType(y))
-                                        sValue = oSensor.Value(y)
                                         '1010:
-                                        oRow.Item("Value") = CStr(Math.Round(CDbl(sValue), iSigDigitsFromCache))
+                                        oRow.Item("Value") = CStr(Math.Round(CDbl(oSensor.Value(y)), Significant_Digits(oSensor.FunctionType(y))))
                                     End If
                                 Else
                                     '1040:
@@ -269,7 +265,7 @@ ErrorHandler:
                                 oRow.Item("Value") = ""
                             End If
                             '1090:
-                            oRow.Item("Control") = ((oSensor.FunctionType(y) = 12) Or (oSensor.FunctionType(y) = 13) Or (oSensor.FunctionType(y) = 28) Or (oSensor.FunctionType(y) = jThermocron))
+                            oRow.Item("Control") = ((oSensor.FunctionType(y) = jRelay) Or (oSensor.FunctionType(y) = jIndex) Or (oSensor.FunctionType(y) = jText) Or (oSensor.FunctionType(y) = jThermocron))
                             '1100:
                             oRow.Item("Changed") = oSensor.LastChange(y)
                             '1110:
@@ -298,7 +294,7 @@ ErrorHandler:
         End If
 
         '20:
-        sSortValue = ""
+        sFooterText = ""
         fsg.Add("<html><head>")
         '30:
         fsg.Add("<SCRIPT LANGUAGE=""JavaScript"">")
@@ -325,20 +321,20 @@ ErrorHandler:
                 fsg.Add(BuildHSHeader(oRequest, .Value))
             Else
                 If gFooterTitle Then
-                    sView = ""
-                    sSortValue = .Value
+                    sTitle = ""
+                    sFooterText = .Value
                 Else
-                    sView = .Value
-                    sSortValue = ""
+                    sTitle = .Value
+                    sFooterText = ""
                 End If
                 If gExcludeBanner Then
-                    sMakeName = "NO_LOGO"
+                    sLogo = "NO_LOGO"
                 Else
-                    sMakeName = ""
+                    sLogo = ""
                 End If
                 '+ 4 - 072407
                 '220:
-                fsg.Add(hs.CustomHeader(oRequest, sView, "", gBackground, "x", gStyleSheet, LocalLinks, "", "", sMakeName, "", ""))
+                fsg.Add(hs.CustomHeader(oRequest, sTitle, "", gBackground, "x", gStyleSheet, LocalLinks, "", "", sLogo, "", ""))
                 '- 4 - 072407
             End If
             '240:
@@ -357,9 +353,9 @@ ErrorHandler:
         fsg.Add("<input type='hidden' name='clientvalue' value='yes'>")
         '300:
         fsg.Add("<input type='hidden' name='page' value='status'>")
-        k = Replace(GetIniSetting("ONEWIRE", "Filter", "", "xapmcs1Wire.ini"), """", "")
-        If (k = "") Then
-            k = " "
+        sFilter = Replace(GetIniSetting("ONEWIRE", "Filter", "", "xapmcs1Wire.ini"), """", "")
+        If (sFilter = "") Then
+            sFilter = " "
         End If
         '310:
         With fsg
@@ -367,7 +363,7 @@ ErrorHandler:
             .Add("<input type='submit' name='Refresh' value='Refresh'>")
             .Add("&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;")
             .Add("Filter On&nbsp;")
-            .Add(FilterPulldown(oRS, k))
+            .Add(FilterPulldown(oRS, sFilter))
             .Add("&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;")
             .Add("<input type='submit' name='Save' value='Save Setup Changes'>")
             .Add("</center><br>")
@@ -386,7 +382,7 @@ ErrorHandler:
         fsg.Add(hs.FormatCell("<input type='submit' name='ID' value='ID'>", "TABLEHEADER", 1, "Center"))
         'Coding to support Multiple HUB Adapters adjusted here
         '390:
-        If bFirst2 = True Then '+ 11 - 090907
+        If bHasHubs = True Then '+ 11 - 090907
             '400:
             fsg.Add(hs.FormatCell("<input type='submit' name='HUB' value='HUB'>", "TABLEHEADER", 1, "Center"))
         End If
@@ -443,76 +439,76 @@ ErrorHandler:
 
         '1340:
         For Each oSortedRow In oDataView
-            blnChecked = False
+            blnMatchesFilter = False
             '1350:
             sName = oSortedRow.Item("Key").ToString()
-            If (Trim(k) = "") Then
-                blnChecked = True
+            If (Trim(sFilter) = "") Then
+                blnMatchesFilter = True
             Else
-                If Left(k, 4) = "Type" Then
-                    blnChecked = (oSortedRow.Item("Type") = TypeLookupName(Mid(k, 6)))
+                If Left(sFilter, 4) = "Type" Then
+                    blnMatchesFilter = (oSortedRow.Item("Type") = TypeLookupName(Mid(sFilter, 6)))
                 Else
-                    If Left(k, 6) = "Branch" Then
-                        blnChecked = (oSortedRow.Item("HUB") = FromHex(Mid(k, 8)))
+                    If Left(sFilter, 6) = "Branch" Then
+                        blnMatchesFilter = (oSortedRow.Item("HUB") = FromHex(Mid(sFilter, 8)))
                     Else
-                        If k = "Accepted" Then
-                            blnChecked = (oSortedRow.Item("Accept") = 0)
+                        If sFilter = "Accepted" Then
+                            blnMatchesFilter = (oSortedRow.Item("Accept") = 0)
                         Else
-                            If (SensorDictionary.ContainsKey(k)) Then
-                                blnChecked = (oSortedRow.Item("Serial").ToString = k)
+                            If (SensorDictionary.ContainsKey(sFilter)) Then
+                                blnMatchesFilter = (oSortedRow.Item("Serial").ToString = sFilter)
                             End If
                         End If
                     End If
                 End If
             End If
-            If Not blnChecked Then
+            If Not blnMatchesFilter Then
                 '1041:
                 If oSortedRow.Item("Accept") = 0 Then
                     '1051:
-                    fsZeroCals.Add("<input type='hidden' name='Ignore" & sName & "' value='1'>")
+                    fsHiddenRows.Add("<input type='hidden' name='Ignore" & sName & "' value='1'>")
                 ElseIf oSortedRow.Item("Accept") = 2 Then
                     '1071:
-                    fsZeroCals.Add("<input type='hidden' name='Reject" & sName & "' value='1'>")
+                    fsHiddenRows.Add("<input type='hidden' name='Reject" & sName & "' value='1'>")
                 End If
-                fsZeroCals.Add("<input type='hidden' name='Key" & sName & "' value='" & oSortedRow.Item("Key").ToString & "'>")
-                fsZeroCals.Add("<input type='hidden' name='Serial" & sName & "' value='" & oSortedRow.Item("Serial").ToString & "'>")
-                fsZeroCals.Add("<input type='hidden' name='Name" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Name").ToString) & "'>")
-                If ((oSortedRow.Item("channel") = 0) And (oSortedRow.Item("type") = 0) And (oSortedRow.Item("Resolution"))) Then
-                    fsZeroCals.Add("<input type='hidden' value='1' name='Resolution" & sName & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Key" & sName & "' value='" & oSortedRow.Item("Key").ToString & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Serial" & sName & "' value='" & oSortedRow.Item("Serial").ToString & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Name" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Name").ToString) & "'>")
+                If ((oSortedRow.Item("channel") = 0) And (oSortedRow.Item("type") = jTemperature) And (oSortedRow.Item("Resolution"))) Then
+                    fsHiddenRows.Add("<input type='hidden' value='1' name='Resolution" & sName & "'>")
                 End If
                 If oSortedRow.Item("Type") < 0 Then
                     sType = ""
                 Else
                     sType = DeviceTypeName(oSortedRow.Item("Type"))
                 End If
-                fsZeroCals.Add("<input type='hidden' name='Type" & sName & "' value='" & EncodeHtml(sType) & "'>")
-                fsZeroCals.Add("<input type='hidden' name='Cal" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Calibration").ToString) & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Type" & sName & "' value='" & EncodeHtml(sType) & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Cal" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Calibration").ToString) & "'>")
                 If oSortedRow.Item("Reverse") Then
-                    fsZeroCals.Add("<input type='hidden' value='1' name='Reverse" & sName & "'>")
+                    fsHiddenRows.Add("<input type='hidden' value='1' name='Reverse" & sName & "'>")
                 End If
-                fsZeroCals.Add("<input type='hidden' name='Poll" & sName & "' value='-" & oSortedRow.Item("Poll") & "'>")
+                fsHiddenRows.Add("<input type='hidden' name='Poll" & sName & "' value='-" & oSortedRow.Item("Poll") & "'>")
             Else
 
                 '1360:
                 If oSortedRow.Item("Accept") = 2 Then
                     '1370:
-                    sCLientValue = " checked "
+                    sChecked = " checked "
                 Else
                     '1390:
-                    sCLientValue = ""
+                    sChecked = ""
                 End If
                 '1410:
-                fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & sCLientValue & "name='Reject" & sName & "'>", sBGColor, 1, "Left"))
+                fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & sChecked & "name='Reject" & sName & "'>", sBGColor, 1, "Left"))
                 '1420:
                 If oSortedRow.Item("Accept") = 0 Then
                     '1430:
-                    sCLientValue = " checked "
+                    sChecked = " checked "
                 Else
                     '1450:
-                    sCLientValue = ""
+                    sChecked = ""
                 End If
                 '1470:
-                fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & sCLientValue & "name='Ignore" & sName & "'>", sBGColor, 1, "Left"))
+                fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & sChecked & "name='Ignore" & sName & "'>", sBGColor, 1, "Left"))
                 '1480:
                 If oSortedRow.Item("Present") Then
                     '1490:
@@ -533,7 +529,7 @@ ErrorHandler:
                 '1570:
                 fsg.Add(hs.FormatCell(ToLongHex(Val(oSortedRow.Item("ID"))), sBGColor, 1, "Left"))
                 '1580:
-                If bFirst2 Then
+                If bHasHubs Then
                     '1590:
                     If oSortedRow.Item("HUB") = 0 Then
                         '1600:
@@ -548,19 +544,19 @@ ErrorHandler:
                 '1660:
                 fsg.Add(hs.FormatCell("<input type='text' name='Name" & sName & "' value='" & EncodeHtml(oSortedRow.Item("Name").ToString) & "' size='20'>", sBGColor, 1, "Left"))
                 '1670:
-                If (oSortedRow.Item("channel") = 0) And (oSortedRow.Item("type") = 0) Then
+                If (oSortedRow.Item("channel") = 0) And (oSortedRow.Item("type") = jTemperature) Then
                     '1680:
                     If oSortedRow.Item("Resolution") Then
                         '1690:
-                        sCLientValue = " checked "
+                        sChecked = " checked "
                     Else
                         '1710:
-                        sCLientValue = ""
+                        sChecked = ""
                     End If
                     '1730:
                     fsg.Add(hs.FormatCell(ControlPulldown("Type" & sName, oSortedRow.Item("Type"), oSortedRow.Item("ValidTypes").ToString) & _
                                          "&nbsp;<input type='checkbox' value='1' " & _
-                                         sCLientValue & _
+                                         sChecked & _
                                          "name='Resolution" & sName & "'>", sBGColor, 1, "Left"))
                 Else
                     '1750:
@@ -572,19 +568,19 @@ ErrorHandler:
                 '1780:
                 If oSortedRow.Item("Reverse") Then
                     '1790:
-                    sCLientValue = " checked "
+                    sChecked = " checked "
                 Else
                     '1810:
-                    sCLientValue = ""
+                    sChecked = ""
                 End If
                 '1830:
                 fsg.Add(hs.FormatCell("<input type='checkbox' value='1' " & _
-                                     sCLientValue & _
+                                     sChecked & _
                                      "name='Reverse" & sName & "'>", sBGColor, 1, "Left"))
                 sSerial = oSortedRow.Item("Serial").ToString
-                If (oSortedRow.Item("Type") = 3) Then
+                If (oSortedRow.Item("Type") = jWindGust) Then
                     fsg.Add(hs.FormatCell("<=15000", sBGColor, 1, "Left"))
-                ElseIf oSerialHash.ContainsKey(sSerial) Or (oSortedRow.Item("Type") = 33) Then
+                ElseIf oSerialHash.ContainsKey(sSerial) Or (oSortedRow.Item("Type") = jHubSwitch) Then
                     fsg.Add(hs.FormatCell("Slaved", sBGColor, 1, "Left"))
                     If oSortedRow.Item("Poll") > 0 Then
                         oSortedRow.Item("Poll") = -oSortedRow.Item("Poll")
@@ -600,7 +596,7 @@ ErrorHandler:
                 '1860:
                 If oSortedRow.Item("Control") Then
                     '1870:
-                    If oSortedRow.Item("Type") = 12 Then
+                    If oSortedRow.Item("Type") = jRelay Then
                         '1880:
                         fsg.Add(hs.FormatCell("&nbsp;&nbsp;<input type='button' onClick='ClearSubmit(this)' name='" & sName & "' value='ON'>" & _
                                              "&nbsp;&nbsp;&nbsp;<input type='button' onClick='ClearSubmit(this)' name='" & sName & "' value='OFF'>", sBGColor, 1, "Left"))
@@ -651,7 +647,7 @@ ErrorHandler:
         AddxAP(fsg)
         '2130:
         AddQuery(fsg)
-        fsg.Add(fsZeroCals.Value)
+        fsg.Add(fsHiddenRows.Value)
 
         '2140:
         fsg.Add("<IFRAME frameborder=0 scrolling='no' name='hiddenframe' cols='0' rows='0' width='0' height='0' size='0'>")
@@ -669,12 +665,12 @@ ErrorHandler:
         fsg.Add("</IFRAME>")
         '2210:
         fsg.Add("</tr></table></form></small></center></div>")
-        fsg.Add(hs.CustomFooter(sSortValue))
+        fsg.Add(hs.CustomFooter(sFooterText))
 
         '+ 6 - 082107
         '2220:
         oSerialHash = Nothing
-        fsZeroCals = Nothing
+        fsHiddenRows = Nothing
         '- 6 - 082107
 
 ExitHandler:
@@ -1851,12 +1847,12 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Const THIS_MODULE As String = "xapmcs1Wire"
         Dim blnNewType As Boolean
-        Dim blnFirst3 As Boolean
+        Dim blnFirstRow As Boolean
         Dim blnChecked As Boolean
         Dim x As Short
-        Dim iHubMax As Integer
+        Dim iPollMax As Integer
         Dim i As Short
-        Dim iHubMin As Integer
+        Dim iPollMin As Integer
         Dim ClientSensorQueue As SensorQueue
         Dim sKey As String
         Dim sDigits As String
@@ -1930,16 +1926,16 @@ ErrorHandler:
                     sReverses(x) = "0"
                 Next 'init each channel
 
-                blnFirst3 = True
-                iHubMax = 0
-                iHubMin = 0
+                blnFirstRow = True
+                iPollMax = 0
+                iPollMin = 0
                 sKey = ""
                 For Each oSortedRow In oDataView
-                    If blnFirst3 Then
+                    If blnFirstRow Then
                         '181:
                         sKey = oSortedRow.Item("Serial")
                     End If
-                    blnFirst3 = False
+                    blnFirstRow = False
                     '280:
                     sSerial = oSortedRow.Item("Serial")
                     '290:
@@ -1966,13 +1962,13 @@ ErrorHandler:
                         '- 6 - 082107
                         '400:
                         hs.SaveINISetting("DEVCIES_REVERSEPOLARITY", sKey, Join(sReverses, ";"), "xapmcs1Wire.ini")
-                        If iHubMax = 0 Then
-                            iHubMax = -iHubMin
+                        If iPollMax = 0 Then
+                            iPollMax = -iPollMin
                         End If
                         '410:
-                        hs.SaveINISetting("DEVICES_POLL", sKey, CStr(iHubMax), "xapmcs1Wire.ini")
-                        iHubMax = 0
-                        iHubMin = 0
+                        hs.SaveINISetting("DEVICES_POLL", sKey, CStr(iPollMax), "xapmcs1Wire.ini")
+                        iPollMax = 0
+                        iPollMin = 0
                         '420:
                         sKey = sSerial
                         '430:
@@ -2034,9 +2030,9 @@ ErrorHandler:
                             '710:
                             If Val(sTypes(x)) <> oSortedRow.Item("type") Then
                                 '720:
-                                If x = 3 Then
+                                If x = IOX8Pin.LCD Then
                                     '730:
-                                    If Val(sTypes(x)) = 1 Or Val(sTypes(x)) = 13 Then
+                                    If Val(sTypes(x)) = jWindDirection Or Val(sTypes(x)) = jIndex Then
                                         '740:
                                         For iSubKey = 0 To 7
                                             '750:
@@ -2046,14 +2042,14 @@ ErrorHandler:
                                         sNewTypes(x) = sTypes(x)
                                         '780:
                                         blnNewType = True
-                                    ElseIf Val(sTypes(x)) = 28 Then
+                                    ElseIf Val(sTypes(x)) = jText Then
                                         '800:
                                         For iSubKey = 0 To 2
                                             '810:
-                                            sNewTypes(iSubKey) = 11
+                                            sNewTypes(iSubKey) = jSwitch
                                         Next
                                         '830:
-                                        sNewTypes(3) = 28
+                                        sNewTypes(IOX8Pin.LCD) = jText
                                         '840:
                                         For iSubKey = 4 To 7
                                             '850:
@@ -2061,25 +2057,25 @@ ErrorHandler:
                                         Next
                                         '870:
                                         blnNewType = True
-                                    ElseIf Val(sTypes(x)) = 11 Then
+                                    ElseIf Val(sTypes(x)) = jSwitch Then
                                         '890:
                                         For iSubKey = 0 To 3
                                             '900:
-                                            sNewTypes(iSubKey) = 11
+                                            sNewTypes(iSubKey) = jSwitch
                                             '910:
-                                            sNewTypes(iSubKey + 4) = 11
+                                            sNewTypes(iSubKey + 4) = jSwitch
                                         Next
                                         '930:
                                         blnNewType = True
                                     End If
                                 Else
                                     '960:
-                                    If Val(sTypes(x)) = 12 Then
+                                    If Val(sTypes(x)) = jRelay Then
                                         '970:
-                                        sNewTypes(x) = 12
-                                    ElseIf Val(sTypes(x)) = 11 Then
+                                        sNewTypes(x) = jRelay
+                                    ElseIf Val(sTypes(x)) = jSwitch Then
                                         '990:
-                                        sNewTypes(x) = 11
+                                        sNewTypes(x) = jSwitch
                                     End If
                                 End If
                             End If
@@ -2102,11 +2098,11 @@ ErrorHandler:
                         sReverses(x) = oRequest.Form("Reverse" & sItemKey)
                         '1130:
                     End If
-                    If Val(sPoll) > iHubMax Then
-                        iHubMax = Val(sPoll)
+                    If Val(sPoll) > iPollMax Then
+                        iPollMax = Val(sPoll)
                     End If
-                    If Val(sPoll) < iHubMin Then
-                        iHubMin = Val(sPoll)
+                    If Val(sPoll) < iPollMin Then
+                        iPollMin = Val(sPoll)
                     End If
                     '1140:
                 Next
@@ -2124,11 +2120,11 @@ ErrorHandler:
                 End If
                 '1230:
                 hs.SaveINISetting("DEVICES_NAME", sKey, Replace(Join(sNames, ";"), "'", ""), "xapmcs1Wire.ini")
-                If iHubMax = 0 Then
-                    iHubMax = -iHubMin
+                If iPollMax = 0 Then
+                    iPollMax = -iPollMin
                 End If
                 '1240:
-                hs.SaveINISetting("DEVICES_POLL", sKey, CStr(iHubMax), "xapmcs1Wire.ini")
+                hs.SaveINISetting("DEVICES_POLL", sKey, CStr(iPollMax), "xapmcs1Wire.ini")
                 '1250:
                 hs.SaveINISetting("DEVICES_IGNORE", sKey, Join(sIgnores, ";"), "xapmcs1Wire.ini")
                 '+ 6 - 082107
@@ -2195,7 +2191,7 @@ ErrorHandler:
             '1560:
             ClientSensorQueue = New SensorQueue
             '1570:
-            ClientSensorQueue.RequestType = 3
+            ClientSensorQueue.RequestType = RequestType.Search
             '1580:
             Call GetSensorData(ClientSensorQueue)
             '1590:
@@ -2204,7 +2200,7 @@ ErrorHandler:
             '1610:
             ClientSensorQueue = New SensorQueue
             '1620:
-            ClientSensorQueue.RequestType = 4
+            ClientSensorQueue.RequestType = RequestType.Ports
             '1630:
             Call GetSensorData(ClientSensorQueue)
             '1640:
@@ -2236,7 +2232,7 @@ ErrorHandler:
                                 '1760:
                                 x = oSortedRow.Item("Channel")
                                 '1770:
-                                If oSortedRow.Item("type") = 12 Then
+                                If oSortedRow.Item("type") = jRelay Then
                                     '1780:
                                     blnChecked = (UCase(sActor) = "ON")
                                     '+ 8 - 091307
@@ -2244,12 +2240,12 @@ ErrorHandler:
                                     '- 8 - 091307
                                     '1790:
                                     Call Relay(oSortedRow.Item("serial"), x, blnChecked)
-                                ElseIf oSortedRow.Item("type") = 28 Then
+                                ElseIf oSortedRow.Item("type") = jText Then
                                     '1810:
                                     Call TextDisplay(oSortedRow.Item("serial"), x, sValue)
                                     '1820:
                                     .Value(x) = sValue
-                                ElseIf oSortedRow.Item("type") = 13 Then
+                                ElseIf oSortedRow.Item("type") = jIndex Then
                                     '1840:
                                     Call Resistor(oSortedRow.Item("serial"), x, Val(sValue))
                                     '1850:
@@ -2341,7 +2337,7 @@ ErrorHandler:
                     '70: 
                     For i = 0 To 7
                         '80: 
-                        If .FunctionType(i) = 28 Then
+                        If .FunctionType(i) = jText Then
                             '90: 
                             MessageDisplayCollection.Add(ToHex(.Index * 8 + i))
                         End If
@@ -2471,7 +2467,7 @@ ErrorHandler:
             Return oRow.Item(sField)
         End If
     End Function
-    Private Function FilterPulldown(ByRef ors2 As DataTable, ByRef sFilter As String) As String
+    Private Function FilterPulldown(ByRef oTable As DataTable, ByRef sFilter As String) As String
         '10:
         On Error GoTo ErrorHandler
         Dim fsBuild As New FastString
@@ -2487,11 +2483,11 @@ ErrorHandler:
         Dim sSerial As String
         Dim sType As String
         Dim kvp As KeyValuePair(Of String, String)
-        With ors2
+        With oTable
             If .Rows.Count > 0 Then
-                For Each oRow In ors2.Rows
+                For Each oRow In oTable.Rows
 
-                    If NotNull(oRow, "Hub", CInt(0)) <> 0 Then
+                    If NotNull(oRow, "Hub", 0) <> 0 Then
                         sBranch = "Branch " & ToLongHex(oRow.Item("HUB"))
                         If Not oSerialHash.ContainsKey(sBranch) Then oSerialHash.Add(sBranch, "")
                     End If
@@ -2499,7 +2495,7 @@ ErrorHandler:
                     If Not oSerialHash.ContainsKey(sSerial) And (Not gNoSerialFilter) Then
                         oSerialHash.Add(sSerial, "")
                     End If
-                    iType = NotNull(oRow, "Type", CInt(0))
+                    iType = NotNull(oRow, "Type", 0)
                     If iType >= 0 Then
                         sType = "Type " & DeviceTypeName(iType)
                         If Not oSerialHash.ContainsKey(sType) Then oSerialHash.Add(sType, "")
