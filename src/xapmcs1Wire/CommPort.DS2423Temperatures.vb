@@ -116,7 +116,7 @@ Partial Module CommPort
                     ' With no usable prior time (first pass, clock going back, or a gap of a day
                     ' or more), the baseline is reset to the current count. That makes this pass
                     ' yield 0.
-                    If nInterval <= 0 Or nInterval >= OndDayOfSeconds Then nInterval = 15 : .Value(3) = Counters(0)
+                    If nInterval <= 0 Or nInterval >= SecondsPerDay Then nInterval = 15 : .Value(3) = Counters(0)
                     ' The count rate times 1.2265 gives mph. For example, 100 counts in 15 s with
                     ' calibration 1 gives 8.18 mph, which rounds to 8. With MetricWind=1 it is
                     ' 3.66 m/s, which rounds to 4.
@@ -141,7 +141,7 @@ Partial Module CommPort
                         StatusASP.ShowTime("Wind Speed Counter=" & Counters(0) & ", Prior Counter=" & .Value(2) & ", Interval=" & nInterval & " seconds, " & "Calibration=" & nWindCalibration & ", Gust Max=" & .Value(1))
                         ' Without a valid prior time, the fallback interval is the poll period in
                         ' seconds.
-                        If nInterval <= 0 Or nInterval >= OndDayOfSeconds Then nInterval = CInt(.Poll / 1000) : .Value(2) = Counters(0)
+                        If nInterval <= 0 Or nInterval >= SecondsPerDay Then nInterval = CInt(.Poll / 1000) : .Value(2) = Counters(0)
                         nItem = (Counters(0) - Val(.Value(2))) * 1.2265 / nInterval * nWindCalibration
                         If nItem < 0 Then nItem = 0
                         .Value(2) = Counters(0) & ""

@@ -12,7 +12,7 @@ Partial Module CommPort
     Private WithEvents MonitorTimer As System.Timers.Timer
 
 #End Region
-    Private Const OndDayOfSeconds As Integer = 86400
+    Private Const SecondsPerDay As Integer = 86400
     ''' <summary>
     ''' Field order and 32-bit sizes must match the Win32 RECT (left, top, right, bottom), because
     ''' GetWindowRect fills this structure by reference.
@@ -47,29 +47,28 @@ Partial Module CommPort
         Dim rectParent As RECT
         GetWindowRect(oEchoWindow.Handle.ToInt32, rectParent)
 
-        Dim ParentHeightInTwips As Integer
-        ' GetWindowRect reports pixels, so this holds the outer window height in pixels despite
-        ' its name.
-        ParentHeightInTwips = rectParent.Bottom - rectParent.Top
+        Dim ParentHeightInPixels As Integer
+        ' GetWindowRect reports pixels, so this holds the outer window height in pixels.
+        ParentHeightInPixels = rectParent.Bottom - rectParent.Top
 
         Dim iEffectiveHeight As Integer 'Number of lines that can be displayed on the screen.  Used with iDeltaLines
         With oEchoWindow
             ' Converting to twips and dividing by TwipsPerPixelY gives pixels again: the window is
             ' kept at least 5 pixels taller than the top of CommData.
-            If ParentHeightInTwips < VB6.PixelsToTwipsY(.CommData.Top) / VB6.TwipsPerPixelY() + 5 Then
-                ParentHeightInTwips = VB6.PixelsToTwipsY(.CommData.Top) / VB6.TwipsPerPixelY() + 5
-                .Height = VB6.TwipsToPixelsY(ParentHeightInTwips * VB6.TwipsPerPixelY())
+            If ParentHeightInPixels < VB6.PixelsToTwipsY(.CommData.Top) / VB6.TwipsPerPixelY() + 5 Then
+                ParentHeightInPixels = VB6.PixelsToTwipsY(.CommData.Top) / VB6.TwipsPerPixelY() + 5
+                .Height = VB6.TwipsToPixelsY(ParentHeightInPixels * VB6.TwipsPerPixelY())
             End If
-            Dim ParentWidthInTwips As Integer
-            ParentWidthInTwips = rectParent.Right_Renamed - rectParent.Left_Renamed
+            Dim ParentWidthInPixels As Integer
+            ParentWidthInPixels = rectParent.Right_Renamed - rectParent.Left_Renamed
             ' The window is kept wide enough to show the Freeze control in full, plus 5 pixels.
-            If ParentWidthInTwips < (VB6.PixelsToTwipsX(.Freeze.Left) + VB6.PixelsToTwipsX(.Freeze.Width)) / VB6.TwipsPerPixelX() Then
-                ParentWidthInTwips = (VB6.PixelsToTwipsX(.Freeze.Left) + VB6.PixelsToTwipsX(.Freeze.Width)) / VB6.TwipsPerPixelX() + 5
-                .Width = VB6.TwipsToPixelsX(ParentWidthInTwips * VB6.TwipsPerPixelX())
+            If ParentWidthInPixels < (VB6.PixelsToTwipsX(.Freeze.Left) + VB6.PixelsToTwipsX(.Freeze.Width)) / VB6.TwipsPerPixelX() Then
+                ParentWidthInPixels = (VB6.PixelsToTwipsX(.Freeze.Left) + VB6.PixelsToTwipsX(.Freeze.Width)) / VB6.TwipsPerPixelX() + 5
+                .Width = VB6.TwipsToPixelsX(ParentWidthInPixels * VB6.TwipsPerPixelX())
             End If
             ' CommData fills the window, leaving 400 twips below and 300 twips on the right.
-            .CommData.Height = VB6.TwipsToPixelsY(ParentHeightInTwips * VB6.TwipsPerPixelY() - VB6.PixelsToTwipsY(.CommData.Top) - 400)
-            .CommData.Width = VB6.TwipsToPixelsX(ParentWidthInTwips * VB6.TwipsPerPixelX() - VB6.PixelsToTwipsX(.CommData.Left) - 300)
+            .CommData.Height = VB6.TwipsToPixelsY(ParentHeightInPixels * VB6.TwipsPerPixelY() - VB6.PixelsToTwipsY(.CommData.Top) - 400)
+            .CommData.Width = VB6.TwipsToPixelsX(ParentWidthInPixels * VB6.TwipsPerPixelX() - VB6.PixelsToTwipsX(.CommData.Left) - 300)
 
             ' Visible line count, rounded on assignment to Integer; for example a 4730-twip box
             ' gives (4730 - 870) / 193 = 20 lines.
