@@ -12,7 +12,7 @@ Partial Module CommPort
 10:     On Error GoTo ComputeWatercountVB_Error
 
 20:
-        Dim lString, SlotThresh() As String
+        Dim lString, lFields() As String
         ' Stored fields after splitting on ";": 2 is the wrap count, 3 is the last smoothed rate,
         ' 4 is the day of month, 5 is the previous reading, 6 is when it was taken, 7 is the count
         ' at the start of the day and 8 is a user offset. Field 1 is always written empty.
@@ -29,24 +29,24 @@ Partial Module CommPort
 30:
         Dim lScale As Double
         Dim lOffset As Double
-        Dim lYear As Double
+        Dim lWraps As Double
         Dim lSuffix As String
         Dim lRate As Double
-        Dim lRateText, lTag As String
+        Dim lRateText, lDay As String
         lSerialNumber = oSensor.serialNumber
-40:     If sensorType = 4 Then
+40:     If sensorType = HubDS2423CounterType.eRain Then
 50:         lProperty = "rain_history"
 60:
-        ElseIf sensorType = 10 Then
+        ElseIf sensorType = HubDS2423CounterType.eLightning Then
 70:         lProperty = "lightning_history"
 80:
-        ElseIf sensorType = 31 Then
+        ElseIf sensorType = HubDS2423CounterType.eWatt Then
 90:         lProperty = "watt_history"
 100:
-        ElseIf sensorType = 15 Then
+        ElseIf sensorType = HubDS2423CounterType.eUser0 Then
 110:        lProperty = "user0_history"
 120:
-        ElseIf sensorType = 17 Then
+        ElseIf sensorType = HubDS2423CounterType.eUser2 Then
 130:        lProperty = "user2_history"
 140:
         Else
@@ -72,20 +72,20 @@ Partial Module CommPort
         End If
 320:    lInput = CStr(CDbl(AbsoluteCount) And 2147483647)
 330:    lString = Replace(hs.GetIniSetting("ONEWIRE", lProperty, ";0;0;0;;;;0", "xapmcs1Wire.ini"), Chr(34), "")
-340:    SlotThresh = Split(lString, ";")
+340:    lFields = Split(lString, ";")
         ' Pads the stored record to eight fields, so a short or empty record can still be indexed
         ' and rejoined without an error.
-        ReDim Preserve SlotThresh(7)
+        ReDim Preserve lFields(7)
 380:    lPrior = hs.StringItem(lString, 7, ";")
 390:    If (IsNumeric(lInput)) Then
 400:        lAccumulator = lInput
 410:        If Not IsNumeric(lPrior) Then
                 ' With no start-of-day count stored, the current reading becomes the baseline, so
                 ' the first daily total is 0.
-                SlotThresh(6) = lInput
+                lFields(6) = lInput
 420:            lPrior = lInput
 
-                lString = Join(SlotThresh, ";")
+                lString = Join(lFields, ";")
 490:
             End If
 500:        lLast = lPrior
@@ -97,14 +97,14 @@ Partial Module CommPort
 550:
             End If
 
-560:        lTag = hs.StringItem(lString, 4, ";")
-570:        If (lTag <> CStr(Microsoft.VisualBasic.Day(Now))) Then
-580:            lTag = CStr(Microsoft.VisualBasic.Day(Now))
+560:        lDay = hs.StringItem(lString, 4, ";")
+570:        If (lDay <> CStr(Microsoft.VisualBasic.Day(Now))) Then
+580:            lDay = CStr(Microsoft.VisualBasic.Day(Now))
                 ' A new day of month resets the baseline to the current reading. The daily total
                 ' above was already taken against the old baseline, so it only restarts on the
                 ' next sample.
-                SlotThresh(6) = lInput
-                lString = Join(SlotThresh, ";")
+                lFields(6) = lInput
+                lString = Join(lFields, ";")
 630:
             End If
 640:        lPrevious = hs.StringItem(lString, 5, ";")
@@ -119,14 +119,14 @@ Partial Module CommPort
                 ' reading below the previous one is taken as a 31-bit rollover and adds one to the
                 ' wrap count, so the total becomes wraps * 2147483648 + count.
                 lPrior = lInput
-690:            lYear = Val(hs.StringItem(lString, 2, ";"))
+690:            lWraps = Val(hs.StringItem(lString, 2, ";"))
 700:            If (lAccumulator < lPrevious) Then
-710:                lYear = lYear + 1
+710:                lWraps = lWraps + 1
 720:
                 End If
 730:
             Else
-740:            lYear = 0
+740:            lWraps = 0
 750:
             End If
 760:        If (Not IsDate(hs.StringItem(lString, 6, ";"))) Then
@@ -158,25 +158,25 @@ Partial Module CommPort
 940:            lRain = ((lAccumulator - CDbl(lPrevious)) / lInterval) * 60 * 60
 950:
             End If
-960:        If (sensorType = 4) Then
+960:        If (sensorType = HubDS2423CounterType.eRain) Then
 970:            lRain = lRain * 24
                 ' Exponential smoothing, where the weight applies to the previous rate. With
                 ' weight 0.8, an old rate of 10 and a new rate of 20, the result is 12. A reading
                 ' that went backwards gives a negative rate, which is clamped to 0 below.
                 lRain = lAnalog * nRainfallWeight + (1 - nRainfallWeight) * lRain
 990:
-            ElseIf (sensorType = 31) Then
+            ElseIf (sensorType = HubDS2423CounterType.eWatt) Then
 
                 lRain = lAnalog * nWattageWeight + (1 - nWattageWeight) * lRain
 991:
-            ElseIf (sensorType = 29) Then
+            ElseIf (sensorType = HubDS2423CounterType.eGallon) Then
 
                 lRain = lAnalog * nWaterFlowWeight + (1 - nWaterFlowWeight) * lRain
 992:
-            ElseIf (sensorType = 15) Then
+            ElseIf (sensorType = HubDS2423CounterType.eUser0) Then
                 lRain = lAnalog * nUser0Weight + (1 - nUser0Weight) * lRain
 993:
-            ElseIf (sensorType = 17) Then
+            ElseIf (sensorType = HubDS2423CounterType.eUser2) Then
                 lRain = lAnalog * nUser2Weight + (1 - nUser2Weight) * lRain
 1000:
 1010:
@@ -196,63 +196,63 @@ Partial Module CommPort
             ' 1.
             lOffset = Val(hs.StringItem(lString, 8, ";"))
 
-1070:       lString = ";" & CStr(lYear) & ";" & CStr(lRain) & ";" & lTag & ";" & lInput & ";" & CStr(Now) & ";" & hs.StringItem(lString, 7, ";") & ";" & CStr(lOffset)
+1070:       lString = ";" & CStr(lWraps) & ";" & CStr(lRain) & ";" & lDay & ";" & lInput & ";" & CStr(Now) & ";" & hs.StringItem(lString, 7, ";") & ";" & CStr(lOffset)
 
 1080:       hs.SaveINISetting("ONEWIRE", lProperty, lString, "xapmcs1Wire.ini")
-1090:       If (sensorType = 4) Then
+1090:       If (sensorType = HubDS2423CounterType.eRain) Then
 1100:           If (MetricRain) Then
-1110:               lPrior = CStr(Math.Round((lYear * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 0.254, 2)) * nRainfallCalibration * lScale + lOffset
+1110:               lPrior = CStr(Math.Round((lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 0.254, 2)) * nRainfallCalibration * lScale + lOffset
 1120:               lRate = lRain * 0.254
 1130:
                 Else
-1140:               lPrior = CStr(Math.Round((lYear * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 0.01, 2)) * nRainfallCalibration * lScale + lOffset
+1140:               lPrior = CStr(Math.Round((lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 0.01, 2)) * nRainfallCalibration * lScale + lOffset
 1150:               lRate = lRain * 0.01
 1160:
                 End If
 1170:           lRate = lRate * nRainfallCalibration * lScale
 1180:
-            ElseIf (sensorType = 29) Then
+            ElseIf (sensorType = HubDS2423CounterType.eGallon) Then
 1190:           If (MetricRain) Then
-1200:               lPrior = CStr(Math.Round((lYear * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 3.78541 * nWaterFlowCalibration, 2)) * lScale + lOffset
+1200:               lPrior = CStr(Math.Round((lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 3.78541 * nWaterFlowCalibration, 2)) * lScale + lOffset
 1210:               lRate = lRain * 4.544
 1220:
                 Else
-1230:               lPrior = CStr(Math.Round((lYear * 2147483648.0# + CDbl(MakeNumber(lPrior))) * nWaterFlowCalibration, 2)) * lScale + lOffset
+1230:               lPrior = CStr(Math.Round((lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior))) * nWaterFlowCalibration, 2)) * lScale + lOffset
 1240:               lRate = lRain
 1250:
                 End If
 1260:           lRate = lRate * nWaterFlowCalibration * lScale
 1270:
-            ElseIf (sensorType = 15) Then
+            ElseIf (sensorType = HubDS2423CounterType.eUser0) Then
 1280:           If (MetricRain) Then
-1290:               lPrior = CStr(Math.Round((lYear * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 4.544 * nUser0Calibration, 2)) * lScale + lOffset
+1290:               lPrior = CStr(Math.Round((lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 4.544 * nUser0Calibration, 2)) * lScale + lOffset
 1300:               lRate = lRain * 4.544
 1310:
                 Else
-1320:               lPrior = CStr(Math.Round((lYear * 2147483648.0# + CDbl(MakeNumber(lPrior))) * nUser0Calibration, 2)) * lScale + lOffset
+1320:               lPrior = CStr(Math.Round((lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior))) * nUser0Calibration, 2)) * lScale + lOffset
 1330:               lRate = lRain
 1340:
                 End If
 1350:           lRate = lRate * nUser0Calibration * lScale
 1360:
-            ElseIf (sensorType = 17) Then
+            ElseIf (sensorType = HubDS2423CounterType.eUser2) Then
 1370:           If (MetricRain) Then
-1380:               lPrior = CStr(Math.Round((lYear * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 4.544 * nUser2Calibration, 2)) * lScale + lOffset
+1380:               lPrior = CStr(Math.Round((lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior))) * 4.544 * nUser2Calibration, 2)) * lScale + lOffset
 1390:               lRate = lRain * 4.544
 1400:
                 Else
-1410:               lPrior = CStr(Math.Round((lYear * 2147483648.0# + CDbl(MakeNumber(lPrior))) * nUser2Calibration, 2)) * lScale + lOffset
+1410:               lPrior = CStr(Math.Round((lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior))) * nUser2Calibration, 2)) * lScale + lOffset
 1420:               lRate = lRain
 1430:
                 End If
 1440:           lRate = lRate * nUser2Calibration * lScale
 1450:
-            ElseIf (sensorType = 31) Then
-1460:           lPrior = CStr(Math.Round((lYear * 2147483648.0# + CDbl(MakeNumber(lPrior))) * nWattageCalibration, 2)) * lScale + lOffset
+            ElseIf (sensorType = HubDS2423CounterType.eWatt) Then
+1460:           lPrior = CStr(Math.Round((lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior))) * nWattageCalibration, 2)) * lScale + lOffset
 1470:           lRate = lRain * nWattageCalibration * lScale
 1480:
-            ElseIf (sensorType = 10) Then
-1490:           lPrior = CStr(Math.Round(lYear * 2147483648.0# + CDbl(MakeNumber(lPrior)), 2)) * lScale + lOffset
+            ElseIf (sensorType = HubDS2423CounterType.eLightning) Then
+1490:           lPrior = CStr(Math.Round(lWraps * 2147483648.0# + CDbl(MakeNumber(lPrior)), 2)) * lScale + lOffset
 1500:           lRate = lRain * lScale
 1510:
             End If
