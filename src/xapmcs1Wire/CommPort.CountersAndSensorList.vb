@@ -448,7 +448,7 @@ ComputeGallonVB_Error:
         Dim failure As Boolean = False
 30:
         Dim OWC As com.dalsemi.onewire.container.OneWireContainer
-        Dim OWC20 As com.dalsemi.onewire.container.OneWireContainer2C
+        Dim OWC2C As com.dalsemi.onewire.container.OneWireContainer2C
         Dim sMessage As String
         Dim lResponse As String
 
@@ -469,9 +469,9 @@ ComputeGallonVB_Error:
 
 
 120:        OWC = Adapter.getDeviceContainer(address)
-130:        OWC20 = OWC
+130:        OWC2C = OWC
 240:        .OWC = OWC
-250:        .present = (OWC20.isPresent)
+250:        .present = (OWC2C.isPresent)
 
             ' A wiper read error marks the sensor absent and appends the reason to sFeedback. The
             ' value is only reformatted when it changes, and it is written at slot Index * 8.
@@ -479,7 +479,7 @@ ComputeGallonVB_Error:
 140:            If (lSensor.FunctionType(0) = 13) Then
 
 150:                On Error Resume Next
-160:                lResponse = CStr(OWC20.getWiperPosition())
+160:                lResponse = CStr(OWC2C.getWiperPosition())
 170:                If (Err.Number <> 0) Then
 180:                    .present = False
 190:                    sFeedback = sFeedback & " " & address & " Not Present / " & Err.Description
@@ -506,7 +506,7 @@ ComputeGallonVB_Error:
 NextOne:
 340:    lSensor = Nothing
 350:    OWC = Nothing
-        OWC20 = Nothing
+        OWC2C = Nothing
 
 360:    DS2890 = failure
 
