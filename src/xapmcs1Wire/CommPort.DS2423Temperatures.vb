@@ -9,7 +9,7 @@ Partial Module CommPort
         Dim ReportWind As Boolean
         Dim ReportError As Boolean
         Dim ccIndex As Short
-        Dim ccPrior As Short
+        Dim ccItem As Short
         Dim nInterval As Integer
         Dim nItem As Single
         Dim oSensor As Sensor
@@ -102,8 +102,8 @@ Partial Module CommPort
                     End If
                 End If
             End If
-            For ccPrior = 0 To UBound(ccCounters)
-                ccIndex = ccCounters(ccPrior)
+            For ccItem = 0 To UBound(ccCounters)
+                ccIndex = ccCounters(ccItem)
                 StatusASP.ShowTime(" DS2423 " & .serialNumber & " " & ccIndex & ", Type=" & .FunctionType(ccIndex))
                 If .FunctionType(ccIndex) = 2 Then ' wind speed or gustmax
                     gWindSensorPresent = True
@@ -185,7 +185,7 @@ Partial Module CommPort
                     strValue = Counters(ccIndex)
                     Call ComputeUser2Count(strValue, oSensor, .Poll / 1000, (.Index * 8) + ccIndex, sPort)
                 End If
-            Next ccPrior
+            Next ccItem
             ' When counters 0 and 2 share a type, their sum is also reported on slot 4. For
             ' example, 120 and 30 give "150".
             If .FunctionType(0) = .FunctionType(2) Then
@@ -225,15 +225,15 @@ DS2423Error:
     Function DS18B20(ByRef Adapter As com.dalsemi.onewire.adapter.DSPortAdapter, ByRef address As String, ByRef sPort As String) As Boolean
         On Error GoTo DS18B20Error
 
-        Dim ReportTemp As Boolean = False
+        Dim ReportError As Boolean = False
         Dim Alarm As Boolean
         Dim setting As Single
         Dim oSensor As Sensor
-        Dim oWochronTemp As com.dalsemi.onewire.container.OneWireContainer
+        Dim oOWC As com.dalsemi.onewire.container.OneWireContainer
         Dim oDS18B20 As com.dalsemi.onewire.container.OneWireContainer28
         Dim sError As String
         Dim state As SByte()
-        Dim setting_Renamed As Single
+        Dim nTemperature As Single
 
         If Not SensorDictionary.ContainsKey(address) Then
             AddSensor(Adapter.getDeviceContainer(address), address, 0, sPort)
@@ -250,16 +250,16 @@ DS2423Error:
         End With
 
 
-        oWochronTemp = Adapter.getDeviceContainer(address)
-        oDS18B20 = oWochronTemp
-        oSensor.OWC = oWochronTemp
+        oOWC = Adapter.getDeviceContainer(address)
+        oDS18B20 = oOWC
+        oSensor.OWC = oOWC
         oSensor.Present = oDS18B20.isPresent
         If Not oSensor.Present Then GoTo ExitDS18B20
         state = oDS18B20.readDevice
         If Err.Number Then
             oSensor.Present = False
             sFeedback = sFeedback & " " & address & " Not Present / " & Err.Description
-            ReportTemp = True
+            ReportError = True
             Err.Clear()
             GoTo ExitDS18B20
         End If
@@ -283,36 +283,36 @@ DS2423Error:
 
             ' The conversion must run before getTemperature, which reads the result from state.
             oDS18B20.doTemperatureConvert(state)
-            setting_Renamed = CSng(oDS18B20.getTemperature(state))
+            nTemperature = CSng(oDS18B20.getTemperature(state))
 
-            ' A conversion error is logged and sets ReportTemp, but the reading is still
+            ' A conversion error is logged and sets ReportError, but the reading is still
             ' processed.
             If Err.Number Then
                 sError = Err.Description & " at " & Erl()
                 FormatError(address, sError)
                 StatusASP.ShowTime(" DS18B20(1): ")
-                ReportTemp = True
+                ReportError = True
             End If
             On Error GoTo DS18B20Error
 
-            sFeedback = sFeedback & " Temperature=" & setting_Renamed
+            sFeedback = sFeedback & " Temperature=" & nTemperature
             ' 85 °C is the DS18B20 power-on value, so a reading of exactly 85 is skipped. The
             ' check is made in Celsius, before any conversion. As an example of the conversion, 20
             ' °C becomes 68 °F.
-            If setting_Renamed <> 85 Then
+            If nTemperature <> 85 Then
                 If Not MetricTemp Then
-                    setting_Renamed = CSng(setting_Renamed * 1.8 + 32)
+                    nTemperature = CSng(nTemperature * 1.8 + 32)
                 End If
 
                 ' Calibration is applied after the unit conversion, so it works on the displayed
                 ' unit.
-                setting_Renamed = CSng(Calibrate(address, setting_Renamed & "", 0))
+                nTemperature = CSng(Calibrate(address, nTemperature & "", 0))
 
                 ' The limit depends on the current switch state, which gives hysteresis.
                 setting = TemperatureSwitchLimit(oSensor)
 
                 With oSensor
-                    Alarm = (setting_Renamed > setting)
+                    Alarm = (nTemperature > setting)
                     If .ReversePolarity(1) Then Alarm = Not Alarm
                     ' The switch is reported on a change of state, or on the first reading after
                     ' the device was added.
@@ -328,8 +328,8 @@ DS2423Error:
                     End If
                     .Port = sPort
                     ' The value is compared as text and reported only when it changes.
-                    If .Value(0) <> setting_Renamed & "" Then
-                        .Value(0) = setting_Renamed & ""
+                    If .Value(0) <> nTemperature & "" Then
+                        .Value(0) = nTemperature & ""
                         Call FormatAnalog(oSensor, 0, (.Index * 8), "")
                     End If
                 End With
@@ -338,10 +338,10 @@ DS2423Error:
 
 ExitDS18B20:
         oSensor = Nothing
-        oWochronTemp = Nothing
+        oOWC = Nothing
         oDS18B20 = Nothing
         state = Nothing
-        DS18B20 = ReportTemp
+        DS18B20 = ReportError
         Exit Function
 
 DS18B20Error:
@@ -392,15 +392,15 @@ TempSwitchError:
     Function DS1920(ByRef Adapter As com.dalsemi.onewire.adapter.DSPortAdapter, ByRef address As String, ByRef sPort As String) As Boolean
         On Error GoTo DS1920Error
 
-        Dim ReportTemp As Boolean = False
+        Dim ReportError As Boolean = False
         Dim Alarm As Boolean
         Dim setting As Single
         Dim oSensor As Sensor
-        Dim oWochronTemp As com.dalsemi.onewire.container.OneWireContainer
+        Dim oOWC As com.dalsemi.onewire.container.OneWireContainer
         Dim oDS1920 As com.dalsemi.onewire.container.OneWireContainer10
         Dim sError As String
         Dim state As SByte()
-        Dim setting_Renamed As Single
+        Dim nTemperature As Single
 
         If Not SensorDictionary.ContainsKey(address) Then
             AddSensor(Adapter.getDeviceContainer(address), address, 0, sPort)
@@ -415,16 +415,16 @@ TempSwitchError:
         End With
 
 
-        oWochronTemp = Adapter.getDeviceContainer(address)
-        oDS1920 = oWochronTemp
-        oSensor.OWC = oWochronTemp
+        oOWC = Adapter.getDeviceContainer(address)
+        oDS1920 = oOWC
+        oSensor.OWC = oOWC
         oSensor.Present = oDS1920.isPresent
         If Not oSensor.Present Then GoTo ExitDS1920
         state = oDS1920.readDevice
         If Err.Number Then
             oSensor.Present = False
             sFeedback = sFeedback & " " & address & " Not Present / " & Err.Description
-            ReportTemp = True
+            ReportError = True
             Err.Clear()
             GoTo ExitDS1920
         End If
@@ -438,28 +438,28 @@ TempSwitchError:
                 oDS1920.setTemperatureResolution(0.1, state)
             End If
             oDS1920.doTemperatureConvert(state)
-            setting_Renamed = CSng(oDS1920.getTemperature(state))
+            nTemperature = CSng(oDS1920.getTemperature(state))
 
             If Err.Number Then
                 sError = Err.Description & " at " & Erl()
                 FormatError(address, sError)
                 StatusASP.ShowTime(" DS1920(1): ")
-                ReportTemp = True
+                ReportError = True
             End If
             On Error GoTo DS1920Error
 
-            sFeedback = sFeedback & " Temperature=" & setting_Renamed
-            If setting_Renamed <> 85 Then
+            sFeedback = sFeedback & " Temperature=" & nTemperature
+            If nTemperature <> 85 Then
                 If Not MetricTemp Then
-                    setting_Renamed = CSng(setting_Renamed * 1.8 + 32)
+                    nTemperature = CSng(nTemperature * 1.8 + 32)
                 End If
 
-                setting_Renamed = CSng(Calibrate(address, setting_Renamed & "", 0))
+                nTemperature = CSng(Calibrate(address, nTemperature & "", 0))
 
                 setting = TemperatureSwitchLimit(oSensor)
 
                 With oSensor
-                    Alarm = (setting_Renamed > setting)
+                    Alarm = (nTemperature > setting)
                     If .ReversePolarity(1) Then Alarm = Not Alarm
                     If Alarm <> .IsOn(1) Or .NewDevice(1) Then
                         .NewDevice(1) = False
@@ -472,8 +472,8 @@ TempSwitchError:
                         Call FormatDiscrete(oSensor, 1, .Index * 8 + 1, "1")
                     End If
                     .Port = sPort
-                    If .Value(0) <> setting_Renamed & "" Then
-                        .Value(0) = setting_Renamed & ""
+                    If .Value(0) <> nTemperature & "" Then
+                        .Value(0) = nTemperature & ""
                         Call FormatAnalog(oSensor, 0, (.Index * 8), "")
                     End If
                 End With
@@ -482,10 +482,10 @@ TempSwitchError:
 
 ExitDS1920:
         oSensor = Nothing
-        oWochronTemp = Nothing
+        oOWC = Nothing
         oDS1920 = Nothing
         state = Nothing
-        DS1920 = ReportTemp
+        DS1920 = ReportError
         Exit Function
 
 DS1920Error:
@@ -493,7 +493,7 @@ DS1920Error:
         FormatError(address, sError)
         StatusASP.ShowTime(" DS1920(2): ")
         ' Unlike DS2423, any unexpected error here makes the function return True.
-        ReportTemp = True
+        ReportError = True
         Resume ExitDS1920
 
 
