@@ -23,11 +23,9 @@ Partial Module CommPort
         Dim sError As String
         Dim state() As SByte
         Dim sValue As Single
-        Dim OWD As OneWireContainer
         'If the unit doesn't exist, add it
         If Not SensorDictionary.ContainsKey(address) Then
-            OWD = Adapter.getDeviceContainer(address)
-            AddSensor(OWD, address, 0, sPort)
+            AddSensor(Adapter.getDeviceContainer(address), address, 0, sPort)
             ' The new entry is registered with function type 0 on channel 0, then channel 1 is
             ' forced to 11. Either value makes the temperature branch below run.
             SensorDictionary(address).FunctionType(1) = 11 'TMEX is always Input
@@ -146,12 +144,10 @@ DS1822err:
         Dim sError As String
         Dim state() As SByte
         Dim sValue As String
-        Dim OWD As OneWireContainer
 
         'If the unit doesn't exist, add it
         If Not SensorDictionary.ContainsKey(address) Then
-            OWD = Adapter.getDeviceContainer(address)
-            AddSensor(OWD, address, 11, sPort) 'TMEX is always Input
+            AddSensor(Adapter.getDeviceContainer(address), address, 11, sPort) 'TMEX is always Input
         End If
         'Get the sensor
         oSensor = SensorDictionary(address)
@@ -236,7 +232,7 @@ DS2405err:
         Dim bFeedbackError As Boolean = False
 
         Dim bActivity As Boolean
-        Dim bLastActivity As Boolean
+        Dim bPriorState As Boolean
         Dim bState As Boolean
         Dim oSensor As Sensor
         Dim oOWC As OneWireContainer
@@ -245,11 +241,9 @@ DS2405err:
         Dim state() As SByte
         Dim sValue As String
         Dim sLastValue As String
-        Dim OWD As OneWireContainer
         'If the unit doesn't exist, add it
         If Not SensorDictionary.ContainsKey(address) Then
-            OWD = Adapter.getDeviceContainer(address)
-            AddSensor(OWD, address, 11, sPort)
+            AddSensor(Adapter.getDeviceContainer(address), address, 11, sPort)
             SensorDictionary(address).FunctionType(1) = 11 'TMEX is always Input
         End If
         'Get the sensor
@@ -315,9 +309,9 @@ DS2405err:
                 ' value from before the pulse. The comparison uses the level after polarity
                 ' reversal.
                 If bActivity And .FunctionType(iChannel) = FunctionType.Read Then
-                    bLastActivity = .IsOn(iChannel)
+                    bPriorState = .IsOn(iChannel)
                     sLastValue = .Value(iChannel)
-                    If bState = bLastActivity Then 'Trigger switch to opposite state
+                    If bState = bPriorState Then 'Trigger switch to opposite state
                         If bState Then
                             .Value(iChannel) = "0"
                         Else
@@ -327,7 +321,7 @@ DS2405err:
                         ' Channel numbers are Index * 8 + iChannel. Example: Index 2, channel 1
                         ' gives 17.
                         FormatDiscrete(oSensor, iChannel, CShort(.Index * 8 + iChannel), CStr(iChannel))
-                        .IsOn(iChannel) = bLastActivity
+                        .IsOn(iChannel) = bPriorState
                         .Value(iChannel) = sLastValue
                     End If
                 End If
@@ -367,7 +361,7 @@ DS2406err:
         On Error GoTo DS2413err
         Dim bFeedbackError As Boolean = False
         Dim bActivity As Boolean
-        Dim bLastActivity As Boolean
+        Dim bPriorState As Boolean
         Dim bState As Boolean
         Dim oSensor As Sensor
         Dim oOWC As OneWireContainer
@@ -376,11 +370,9 @@ DS2406err:
         Dim state() As SByte
         Dim sValue As String
         Dim sLastValue As String
-        Dim OWD As OneWireContainer
         'If the unit doesn't exist, add it
         If Not SensorDictionary.ContainsKey(address) Then
-            OWD = Adapter.getDeviceContainer(address)
-            AddSensor(OWD, address, 11, sPort)
+            AddSensor(Adapter.getDeviceContainer(address), address, 11, sPort)
             SensorDictionary(address).FunctionType(1) = 11 'TMEX is always Input
         End If
         'Get the sensor
@@ -438,9 +430,9 @@ DS2406err:
                 ' Same pulse handling as the DS2406: a latched toggle is reported once as the
                 ' opposite state, then the tracked value is restored.
                 If bActivity And .FunctionType(iChannel) = FunctionType.Read Then
-                    bLastActivity = .IsOn(iChannel) 'DS2413 goes from 0 to 1 when occured even though state may be 1
+                    bPriorState = .IsOn(iChannel) 'DS2413 goes from 0 to 1 when occured even though state may be 1
                     sLastValue = .Value(iChannel)
-                    If bState = bLastActivity Then 'Trigger switch to opposite state
+                    If bState = bPriorState Then 'Trigger switch to opposite state
                         If bState Then
                             .Value(iChannel) = "0"
                         Else
@@ -448,7 +440,7 @@ DS2406err:
                         End If
                         .IsOn(iChannel) = (.Value(iChannel) = "1")
                         FormatDiscrete(oSensor, iChannel, CShort(.Index * 8 + iChannel), CStr(iChannel))
-                        .IsOn(iChannel) = bLastActivity
+                        .IsOn(iChannel) = bPriorState
                         .Value(iChannel) = sLastValue
                     End If
                 End If
@@ -542,7 +534,7 @@ DS2408err:
 
 
         Dim bActivity As Boolean
-        Dim bLastActivity As Boolean
+        Dim bPriorState As Boolean
         Dim bState As Boolean
         Dim iChannel As Short
         Dim oTMEX As com.dalsemi.onewire.container.OneWireContainer29
@@ -610,9 +602,9 @@ DS2408err:
                     bState = Not bState
                 End If
                 If bActivity And .FunctionType(iChannel) = FunctionType.Read Then
-                    bLastActivity = .IsOn(iChannel) 'DS2413 Activity = 0 to 1 even if state ends as 1
+                    bPriorState = .IsOn(iChannel) 'DS2413 Activity = 0 to 1 even if state ends as 1
                     sLastValue = .Value(iChannel)
-                    If bState = bLastActivity Then
+                    If bState = bPriorState Then
                         If bState Then
                             .Value(iChannel) = "0"
                         Else
@@ -622,7 +614,7 @@ DS2408err:
                         ' The hardware pin is used only for reading. Reports and stored values are
                         ' keyed by the logical channel.
                         FormatDiscrete(oSensor, iChannel, CShort(.Index * 8 + iChannel), CStr(iChannel))
-                        .IsOn(iChannel) = bLastActivity
+                        .IsOn(iChannel) = bPriorState
                         .Value(iChannel) = sLastValue
                     End If
                 End If
