@@ -12,19 +12,19 @@ Partial Module CommPort
         Dim objPort As DSPortAdapter
         Dim sDeviceList() As String
         Dim sHubArray() As String
-        Dim bCreateNewQueue As Boolean
+        Dim bQueueEmpty As Boolean
         Dim bDoOnce As Boolean
         Dim bSkipSensor As Boolean
         Dim sPortAddress As String
         Dim iHubIndex As Short
         Dim iHubLoopCount As Short
         Dim iInnerLoop As Integer
-        Dim iFamilyLoop As Integer
+        Dim iHubChannels As Integer
         Dim bNoHubDevice As Boolean
-        Dim ByteCount As Short
+        Dim iHubAttempts As Short
         Dim bDoNow As Boolean
         Dim iCount As Short
-        Dim SelectedHubIndex As Short
+        Dim iRequestType As Short
         Dim oSensorQueue As SensorQueue
         Dim sFamilyCode As String
         Dim sSerialNumber As String
@@ -36,16 +36,16 @@ Partial Module CommPort
         StatusASP.ShowTime("ProcessSensorQueue Synclock QueueSize=" & sensorQueueCollection.Count & ", OutputQueueSize=" & OutputQueue.Count & ", SensorBusy=" & gGetSensorBusy)
 
         SyncLock (sensorQueueCollection)
-            bCreateNewQueue = (sensorQueueCollection.Count = 0)
+            bQueueEmpty = (sensorQueueCollection.Count = 0)
         End SyncLock
         ' With no sensor requests pending, queued outputs are sent straight away. This happens
         ' without hub selection and before the busy flag is set, so this path never needs to clear
         ' it.
-        If bCreateNewQueue Then
+        If bQueueEmpty Then
             SyncLock (OutputQueue)
-                bCreateNewQueue = (OutputQueue.Count = 0)
+                bQueueEmpty = (OutputQueue.Count = 0)
             End SyncLock
-            If bCreateNewQueue Then GoTo PROC_EXIT
+            If bQueueEmpty Then GoTo PROC_EXIT
             Do While OutputQueue.Count > 0
                 SyncLock (OutputQueue)
                     If OutputQueue.Count = 0 Then Exit Do
@@ -85,13 +85,13 @@ Partial Module CommPort
             End With
             bNoHubDevice = False
             bDoOnce = True
-            ByteCount = 0
+            iHubAttempts = 0
             bBranchOpened = (gHubChannel = 0)
-            ' ByteCount counts hub advances since the last handled device and is reset whenever
+            ' iHubAttempts counts hub advances since the last handled device and is reset whenever
             ' one is handled. With hubs present, a pass ends after more than TotalHubBranches
             ' advances without a match. With no hubs this limit is ignored and the loop ends once
             ' a full pass handles nothing.
-            Do While bDoOnce And sDeviceList IsNot Nothing And (ByteCount <= iCount Or iHubLoopCount = 0)
+            Do While bDoOnce And sDeviceList IsNot Nothing And (iHubAttempts <= iCount Or iHubLoopCount = 0)
                 bDoOnce = False
                 ' Walk downward, so the swap-and-shrink below only moves an entry that has already
                 ' been visited.
@@ -125,14 +125,14 @@ Partial Module CommPort
 
                     If oSensorQueue Is Nothing Then Continue For
 
-                    SelectedHubIndex = oSensorQueue.RequestType
+                    iRequestType = oSensorQueue.RequestType
                     If iHubLoopCount = 0 Then
                         ' If we have no hubs we don't need bother at all about selecting or deselecting hubs
                         bDoNow = True
                     Else
                         ' Request types 0 (sensor read) and 1 (output) depend on the hub branch.
                         ' Port search (3) and polling (4) do not.
-                        If (SelectedHubIndex = 0) Or (SelectedHubIndex = 1) Then
+                        If (iRequestType = 0) Or (iRequestType = 1) Then
                             ' Find out which hub this device sits on
                             With oSensorQueue.Sensor
                                 ' This stays set for the device being handled and is cleared once
@@ -152,7 +152,7 @@ Partial Module CommPort
                         End If
                     End If
 
-                    StatusASP.ShowTime("ProcessSensorQueue DoSensor=" & CStr(bDoNow) & ", DirectionType=" & SelectedHubIndex & ", Synclock SensorQueuCollection")
+                    StatusASP.ShowTime("ProcessSensorQueue DoSensor=" & CStr(bDoNow) & ", DirectionType=" & iRequestType & ", Synclock SensorQueuCollection")
                     If bDoNow Then
 
                         ' Overwrite the handled slot with the last entry so the array can shrink
@@ -175,11 +175,11 @@ Partial Module CommPort
 
                         StatusASP.ShowTime("End Synclock Sensor " & iInnerLoop)
                         bDoOnce = True
-                        ByteCount = 0
+                        iHubAttempts = 0
 
-                        SelectedHubIndex = oSensorQueue.RequestType
+                        iRequestType = oSensorQueue.RequestType
 
-                        If SelectedHubIndex = 0 Then
+                        If iRequestType = 0 Then
 
                             ' Do a sensor here
                             sPortAddress = oSensorQueue.Sensor.Port
@@ -231,19 +231,19 @@ Partial Module CommPort
                                     objPort.endExclusive()
                                 End If
                             End If
-                        ElseIf SelectedHubIndex = 3 Then
+                        ElseIf iRequestType = 3 Then
                             ' we need to search the comm ports for DSports
                             StatusASP.ShowTime("ProcessSensorQueue Search Ports=" & UBound(DSPortArray))
                             For iPort = 0 To UBound(DSPortArray)
                                 GetDS9097Data(DSPortArray(iPort))
                             Next
-                        ElseIf SelectedHubIndex = 1 Then
+                        ElseIf iRequestType = 1 Then
                             ' An Output Command
                             With oSensorQueue
                                 Call OneWireOutput(.Sensor, .Value, .Channel, 1)
                             End With
                             oAdapterKeyValue.Value.DateLastUsed = Now
-                        ElseIf SelectedHubIndex = 4 Then
+                        ElseIf iRequestType = 4 Then
                             PollPorts()
                         End If
 
@@ -259,20 +259,20 @@ Partial Module CommPort
 
                     ' Now find the device on which we will find this device
 
-                    ' Increase the byte count
-                    ByteCount = ByteCount + 1
+                    ' Increase the hub attempt count
+                    iHubAttempts = iHubAttempts + 1
                     bDoOnce = True
 
                     ' The channel count follows the same EF rule as HubBranches.
                     If Right$(sHubArray(iHubIndex), 2) = "EF" Then
-                        iFamilyLoop = 4
+                        iHubChannels = 4
                     Else
-                        iFamilyLoop = 2
+                        iHubChannels = 2
                     End If
 
                     ' Here we actually change the index
 
-                    gHubChannel = (gHubChannel + 1) Mod iFamilyLoop
+                    gHubChannel = (gHubChannel + 1) Mod iHubChannels
                     ' Increment the hubLoop counter only when we've cycled through all the channels
                     If (gHubChannel = 0) And bBranchOpened Then iHubIndex = (iHubIndex + 1) Mod iHubLoopCount
 
@@ -282,7 +282,7 @@ Partial Module CommPort
                         gHubDevice = sHubArray(iHubIndex)
                     End If
 
-                    StatusASP.ShowTime("ProcessSensorQueue(3) FindHubAttempts=" & ByteCount & ", SelectedHub=" & gHubDevice & " " & gHubChannel)
+                    StatusASP.ShowTime("ProcessSensorQueue(3) FindHubAttempts=" & iHubAttempts & ", SelectedHub=" & gHubDevice & " " & gHubChannel)
 
 EndInnerLoop:
                     ' At this stage, hopefully we either read the sensor, or we found the hub required
@@ -332,7 +332,7 @@ PROC_EXIT:
         Exit Sub
 
 PROC_ERR:
-        hsWritelog("xapmcs1Wire", "ProcessSensorQueue iHubIndex=" & iHubIndex & ", gHubChannel=" & gHubChannel & ", iSensor=" & iInnerLoop & ", iAttemptsToFindHub=" & ByteCount)
+        hsWritelog("xapmcs1Wire", "ProcessSensorQueue iHubIndex=" & iHubIndex & ", gHubChannel=" & gHubChannel & ", iSensor=" & iInnerLoop & ", iAttemptsToFindHub=" & iHubAttempts)
 
         If bBusySet Then gGetSensorBusy = False
         ' Releases the adapter if an error struck while it was held, so later reads are not
