@@ -132,7 +132,7 @@ Partial Module CommPort
                     Else
                         ' Request types 0 (sensor read) and 1 (output) depend on the hub branch.
                         ' Port search (3) and polling (4) do not.
-                        If (iRequestType = 0) Or (iRequestType = 1) Then
+                        If (iRequestType = REQUEST_INPUT) Or (iRequestType = REQUEST_OUTPUT) Then
                             ' Find out which hub this device sits on
                             With oSensorQueue.Sensor
                                 ' This stays set for the device being handled and is cleared once
@@ -179,7 +179,7 @@ Partial Module CommPort
 
                         iRequestType = oSensorQueue.RequestType
 
-                        If iRequestType = 0 Then
+                        If iRequestType = REQUEST_INPUT Then
 
                             ' Do a sensor here
                             sPortAddress = oSensorQueue.Sensor.Port
@@ -231,19 +231,19 @@ Partial Module CommPort
                                     objPort.endExclusive()
                                 End If
                             End If
-                        ElseIf iRequestType = 3 Then
+                        ElseIf iRequestType = REQUEST_SEARCH Then
                             ' we need to search the comm ports for DSports
                             StatusASP.ShowTime("ProcessSensorQueue Search Ports=" & UBound(DSPortArray))
                             For iPort = 0 To UBound(DSPortArray)
                                 GetDS9097Data(DSPortArray(iPort))
                             Next
-                        ElseIf iRequestType = 1 Then
+                        ElseIf iRequestType = REQUEST_OUTPUT Then
                             ' An Output Command
                             With oSensorQueue
                                 Call OneWireOutput(.Sensor, .Value, .Channel, 1)
                             End With
                             oAdapterKeyValue.Value.DateLastUsed = Now
-                        ElseIf iRequestType = 4 Then
+                        ElseIf iRequestType = REQUEST_PORTS Then
                             PollPorts()
                         End If
 
@@ -312,7 +312,7 @@ EndInnerLoop:
                                     hsWritelog("xapmcs1Wire", "Device " & oSensorQueue.Sensor.serialNumber & " has invalid hub reference of " & oSensorQueue.Sensor.HubDevice & _
                                         ", channel " & CStr(oSensorQueue.Sensor.HubChannel))
                                 End If
-                            ElseIf oSensorQueue.RequestType = 1 Then
+                            ElseIf oSensorQueue.RequestType = REQUEST_OUTPUT Then
                                 With oSensorQueue
                                     Call OneWireOutput(.Sensor, .Value, .Channel, 1)
                                 End With
