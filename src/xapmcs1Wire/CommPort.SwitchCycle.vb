@@ -42,13 +42,13 @@ CatchAll:
         Dim AdapterObject As com.dalsemi.onewire.adapter.DSPortAdapter
         Dim sLastKnownAddress As String
         Dim arrHub() As String
-        Dim HubFound As Boolean
-        Dim i3 As Short
+        Dim bBranchFailed As Boolean
+        Dim iChannel As Short
         Dim oSensor As Sensor
         Dim deviceExists As Boolean
         Dim DeviceFound As Boolean
         Dim oKVP As KeyValuePair(Of String, Sensor)
-        Dim MaxDevice, CntrDevice, deviceidx, HubIdx As Integer
+        Dim MaxDevice, iChannelCount, deviceidx, iFirstChannel As Integer
         Dim HubCount As Short
         Dim oSE As System.Collections.Generic.Dictionary(Of String, Sensor).Enumerator
         '
@@ -87,10 +87,10 @@ CatchAll:
                     ' is one outer pass per hub.
                     If HubCount = 0 Then
                         MaxDevice = 0
-                        CntrDevice = 0
+                        iChannelCount = 0
                     Else
                         MaxDevice = HubCount - 1
-                        CntrDevice = 2
+                        iChannelCount = 2
                     End If
 
                     ' The outer loop indexes ArrHub from 0 to HubCount - 1, so it must hold at
@@ -98,41 +98,41 @@ CatchAll:
                     arrHub = .ArrHub
                 End With
 
-                HubIdx = -1
+                iFirstChannel = -1
                 For deviceidx = 0 To MaxDevice
                     ' AndAlso keeps arrHub from being indexed when there are no hubs. With no hubs
-                    ' CntrDevice stays 0, so the inner loop runs the trunk pass (-1) alone.
-                    If CntrDevice > 0 AndAlso Right(arrHub(deviceidx), 2) = "EF" Then
-                        CntrDevice = 4
-                    ElseIf CntrDevice > 0 Then
-                        CntrDevice = 2
+                    ' iChannelCount stays 0, so the inner loop runs the trunk pass (-1) alone.
+                    If iChannelCount > 0 AndAlso Right(arrHub(deviceidx), 2) = "EF" Then
+                        iChannelCount = 4
+                    ElseIf iChannelCount > 0 Then
+                        iChannelCount = 2
                     End If
-                    ' VB evaluates the loop bounds once on entry, so setting HubIdx inside the
+                    ' VB evaluates the loop bounds once on entry, so setting iFirstChannel inside the
                     ' loop does not change this range. For a hub address ending in "EF", channels
                     ' -1 to 3 give five passes; for other hubs, -1 to 1 give three.
-                    For i3 = HubIdx To CntrDevice - 1
-                        gHubChannel = i3
-                        If HubIdx = -1 Then
+                    For iChannel = iFirstChannel To iChannelCount - 1
+                        gHubChannel = iChannel
+                        If iFirstChannel = -1 Then
                             ' first iteration not on hub
                             gHubDevice = ""
-                            HubFound = False
-                            HubIdx = 0
+                            bBranchFailed = False
+                            iFirstChannel = 0
                         Else
                             ' process hub branch
                             gHubDevice = arrHub(deviceidx)
                         End If
 
                         ' A nonzero Short counts as True here. With no hubs, SelectHubBranch is
-                        ' never called and HubFound is never set True, so every pass searches.
+                        ' never called and bBranchFailed is never set True, so every pass searches.
                         If HubCount Then
                             ' must put devices on hub channel in alarming state to show up on search
                             '     SearchROM command
-                            HubFound = Not SelectHubBranch(sPort, gHubDevice, gHubChannel)
+                            bBranchFailed = Not SelectHubBranch(sPort, gHubDevice, gHubChannel)
                         End If
 
-                        ' HubFound is True only when SelectHubBranch returned False, so a True
+                        ' bBranchFailed is True only when SelectHubBranch returned False, so a True
                         ' value means this pass skips every search and the reconcile step.
-                        If HubFound = False Then
+                        If bBranchFailed = False Then
                             ' skip this hub branch entirely if cannot find hub
                             '-----------------------
                             ' Poll DS2406s first because they require special handling in 1-Wire API
