@@ -161,9 +161,7 @@ CatchAll:
                                         ' error for a missing key. On Error then sends that error
                                         ' to the handler and the rest of the poll is abandoned.
                                         If SensorDictionary.ContainsKey(sLastKnownAddress) = False Then
-                                            Dim oOWC As OneWireContainer = AdapterObject.getDeviceContainer(sLastKnownAddress)
-                                            Dim cE As Short = 11
-                                            AddSensor(oOWC, sLastKnownAddress, cE, sPort)
+                                            AddSensor(AdapterObject.getDeviceContainer(sLastKnownAddress), sLastKnownAddress, FunctionType.Read, sPort)
                                         End If
                                         With SensorDictionary.Item(sLastKnownAddress)
                                             .Present = True
