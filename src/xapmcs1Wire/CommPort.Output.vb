@@ -22,19 +22,19 @@ Partial Module CommPort
     Public Sub OneWireOutput(ByRef oSensor As Sensor, ByRef Value As Object, ByRef iChannel As Short, ByRef iRetry As Short)
         Dim thisAdapter As DSPortAdapter
         Dim DeviceID As String
-        Dim pChanged As Boolean
-        Dim match As Boolean
+        Dim bLatchOn As Boolean
+        Dim bHasLCD As Boolean
         Dim bFailed As Boolean
-        Dim sResponse As Boolean
+        Dim bSameState As Boolean
         Dim sDeviceType As String
         Dim ReturnValue As Object
-        Dim Levels, NumberOfChannels As Short
-        Dim DS2406Byte As Byte
+        Dim Levels, HubCount As Short
+        Dim DS2408Byte As Byte
         Dim iChan, iMask, jMask As Short
         Dim iBitMask() As Short
         Dim OWC As OneWireContainer
-        Dim ibutton As OneWireContainer05
-        Dim lowbank As OneWireContainer12
+        Dim oDS2405 As OneWireContainer05
+        Dim oDS2406 As OneWireContainer12
         Dim wiper As OneWireContainer2C
         Dim dualA As OneWireContainer3A
         Dim eMessage As String
@@ -59,7 +59,7 @@ Partial Module CommPort
                 ' fails, the device write is skipped but the exclusive lock is still released.
                 If Not thisAdapter Is Nothing Then
 70:                 If thisAdapter.beginExclusive(True) Then
-80:                     NumberOfChannels = AdapterDictionary(aAdapterID).HubDictionary.Count
+80:                     HubCount = AdapterDictionary(aAdapterID).HubDictionary.Count
 
 90:                     If .HubDevice = "" Then
 100:                        gHubChannel = -1
@@ -70,7 +70,7 @@ Partial Module CommPort
 150:                    End If
 
 160:                    bFailed = False
-170:                    If NumberOfChannels Then
+170:                    If HubCount Then
 180:                        bFailed = Not SelectHubBranch(aAdapterID, gHubDevice, gHubChannel)
 190:                    End If
 
@@ -125,8 +125,8 @@ Partial Module CommPort
                                                 ' driven off. With all eight channels as outputs,
                                                 ' channel 0 set on and the rest off, iMask ends as
                                                 ' &H01.
-                                                pChanged = CBool((Value And Not .ReversePolarity(iChan)) Or (Not Value And .ReversePolarity(iChan)))
-480:                                            If Not pChanged Then
+                                                bLatchOn = CBool((Value And Not .ReversePolarity(iChan)) Or (Not Value And .ReversePolarity(iChan)))
+480:                                            If Not bLatchOn Then
 490:                                                iMask = iMask And iBitMask(iChan)
 500:                                            End If
 510:                                        End If
@@ -135,9 +135,9 @@ Partial Module CommPort
 540:                                    End If
 550:                                Next iChan
 
-560:                                match = (.FunctionType(3) = 28)
+560:                                bHasLCD = (.FunctionType(3) = 28)
 
-570:                                If (iChannel = 3 And match = True) Then
+570:                                If (iChannel = 3 And bHasLCD = True) Then
 580:                                    Call SendDS2408String(thisAdapter, DeviceID, CStr(Value), iMask)
 590:                                Else
 232:                                    Call ShowTime("OneWireOutput Channel" & iChannel & ", value " & Value & ", iMask=" & ToHex(iMask) & ", jMask=" & ToHex(jMask))
@@ -146,8 +146,8 @@ Partial Module CommPort
                                         ' Success needs ((readback Xor iMask) And jMask) = 0.
                                         ' Sending &H01 and reading back &H01 passes, while reading
                                         ' &H03 with jMask &HFF fails.
-                                        DS2406Byte = SetDS2408(thisAdapter, DeviceID, CByte(iMask Or (jMask Xor &HFF)), match)
-600:                                    If ((DS2406Byte Xor iMask) And jMask) = 0 Then
+                                        DS2408Byte = SetDS2408(thisAdapter, DeviceID, CByte(iMask Or (jMask Xor &HFF)), bHasLCD)
+600:                                    If ((DS2408Byte Xor iMask) And jMask) = 0 Then
 610:                                        .IsOn(iChannel) = Value
 
 731:                                        If Value Then
@@ -157,7 +157,7 @@ Partial Module CommPort
 771:                                        End If
 233:                                        Call ShowTime("OneWireOutput Status = " & .IsOn(iChannel))
                                         Else
-231:                                        Call ShowTime("OneWireOutput Byte sent " & ToHex(CShort(iMask Or (jMask Xor &HFF))) & ", iMask=" & ToHex(iMask) & ", jMask=" & ToHex(jMask) & " does not match byte received " & ToHex(DS2406Byte))
+231:                                        Call ShowTime("OneWireOutput Byte sent " & ToHex(CShort(iMask Or (jMask Xor &HFF))) & ", iMask=" & ToHex(iMask) & ", jMask=" & ToHex(jMask) & " does not match byte received " & ToHex(DS2408Byte))
 620:                                    End If
 630:                                End If
 640:                            Case "2C"
@@ -202,13 +202,13 @@ Partial Module CommPort
 910:                                On Error GoTo ErrorHandler
 920:                            Case "05"
                                     OWC = thisAdapter.getDeviceContainer(DeviceID)
-                                    ibutton = OWC
+                                    oDS2405 = OWC
 
 1020:                               .OWC = OWC
 
-1030:                               .Present = ibutton.isPresent()
+1030:                               .Present = oDS2405.isPresent()
                                     If .Present Then
-950:                                    ReturnValue = ibutton.readDevice()
+950:                                    ReturnValue = oDS2405.readDevice()
 
 960:                                    If (Err.Number <> 0) Then
 970:                                        .Present = False
@@ -219,9 +219,9 @@ Partial Module CommPort
 1010:                                   End If
                                         ' For this family the polarity always comes from channel
                                         ' 0, whatever iChannel is.
-                                        pChanged = CBool((Value And Not .ReversePolarity(0)) Or (Not Value And .ReversePolarity(0)))
-1040:                                   ibutton.setLatchState(iChannel, pChanged, False, ReturnValue)
-1050:                                   ibutton.writeDevice(ReturnValue)
+                                        bLatchOn = CBool((Value And Not .ReversePolarity(0)) Or (Not Value And .ReversePolarity(0)))
+1040:                                   oDS2405.setLatchState(iChannel, bLatchOn, False, ReturnValue)
+1050:                                   oDS2405.writeDevice(ReturnValue)
 1060:                                   ReturnValue = Nothing
 1070:                                   OWC = Nothing
 
@@ -232,22 +232,22 @@ Partial Module CommPort
 1140:                                   End If
 1150:                                   On Error GoTo ErrorHandler
 1160:                                   On Error GoTo ErrorHandler
-1170:                                   sResponse = CBool(.IsOn(iChannel) = Value)
+1170:                                   bSameState = CBool(.IsOn(iChannel) = Value)
 1190:                                   DS2405(thisAdapter, DeviceID, aAdapterID)
 
-1230:                                   If .IsOn(iChannel) <> pChanged Then
+1230:                                   If .IsOn(iChannel) <> bLatchOn Then
 1240:                                       If DS9097Queue <> "" Then
 1250:                                           DS9097Queue = DS9097Queue & Chr(0)
 1260:                                       End If
 1270:                                       DS9097Queue = DS9097Queue & DeviceID & _
                                                 "," & Value & "," & iChannel & "," & (iRetry + 1)
 1280:                                   Else
-                                            ' sResponse compares the stored state with Value
+                                            ' bSameState compares the stored state with Value
                                             ' before DS2405 is called. The xAP event goes out only
                                             ' when that comparison held and the confirmation check
                                             ' passed. This family sends no channel suffix in the
                                             ' source address.
-                                            If sResponse = True Then
+                                            If bSameState = True Then
 1300:                                           eMessage = ""
 
 1340:                                           hs.SendXap("", "xAPBSC.event", "output.state", xAPModule.IncludeContent(oSensor, iChannel, False), _
@@ -277,9 +277,9 @@ Partial Module CommPort
                                         thisAdapter.endExclusive()
 1002:                                       GoTo Exit1
 1012:                                   End If
-                                        pChanged = CBool((Value And Not .ReversePolarity(iChannel)) Or (Not Value And .ReversePolarity(iChannel)))
-                                        Call ShowTime("DS2413 Output Value=" & pChanged & ", Channel=" & iChannel)
-1042:                                   dualA.setLatchState(iChannel, pChanged, False, ReturnValue)
+                                        bLatchOn = CBool((Value And Not .ReversePolarity(iChannel)) Or (Not Value And .ReversePolarity(iChannel)))
+                                        Call ShowTime("DS2413 Output Value=" & bLatchOn & ", Channel=" & iChannel)
+1042:                                   dualA.setLatchState(iChannel, bLatchOn, False, ReturnValue)
 1052:                                   dualA.writeDevice(ReturnValue)
 1062:                                   ReturnValue = Nothing
 1072:                                   OWC = Nothing
@@ -291,14 +291,14 @@ Partial Module CommPort
 1142:                                   End If
 1152:                                   On Error GoTo ErrorHandler
 1162:                                   On Error GoTo ErrorHandler
-1172:                                   sResponse = CBool(.IsOn(iChannel) = Value)
+1172:                                   bSameState = CBool(.IsOn(iChannel) = Value)
 1212:                                   DS2413(thisAdapter, DeviceID, aAdapterID, iChannel)
                                         ' If the confirmed state differs from the level sent, a
                                         ' retry is queued. Entries in DS9097Queue are separated by
                                         ' Chr(0) and read "DeviceID,Value,iChannel,retry". A
                                         ' second attempt for channel 1 to on ends in ",True,1,2".
-                                        Call ShowTime("DS2413 Output Confirm=" & pChanged & ", Channel=" & iChannel & ", isOn=" & .IsOn(iChannel))
-1232:                                   If .IsOn(iChannel) <> pChanged Then
+                                        Call ShowTime("DS2413 Output Confirm=" & bLatchOn & ", Channel=" & iChannel & ", isOn=" & .IsOn(iChannel))
+1232:                                   If .IsOn(iChannel) <> bLatchOn Then
 1242:                                       If DS9097Queue <> "" Then
 1252:                                           DS9097Queue = DS9097Queue & Chr(0)
 1262:                                       End If
@@ -308,7 +308,7 @@ Partial Module CommPort
                                             ' eMessage adds ".iChannel" to the source address. The
                                             ' uID is Index * 8 + iChannel, so index 3, channel 1
                                             ' gives 25 in hex.
-                                            If sResponse = True Then
+                                            If bSameState = True Then
 1322:                                           eMessage = "." & iChannel
 
 1342:                                           hs.SendXap("", "xAPBSC.event", "output.state", xAPModule.IncludeContent(oSensor, iChannel, False), _
@@ -321,13 +321,13 @@ Partial Module CommPort
                                 ' OneWireContainer12.
                                 Case Else
                                     OWC = thisAdapter.getDeviceContainer(DeviceID)
-                                    lowbank = OWC
+                                    oDS2406 = OWC
 
 1021:                               .OWC = OWC
 
-1031:                               .Present = lowbank.isPresent()
+1031:                               .Present = oDS2406.isPresent()
                                     If .Present Then
-951:                                    ReturnValue = lowbank.readDevice()
+951:                                    ReturnValue = oDS2406.readDevice()
 
 961:                                    If (Err.Number <> 0) Then
 971:                                        .Present = False
@@ -337,9 +337,9 @@ Partial Module CommPort
 1001:                                       GoTo Exit1
 1011:                                   End If
                                         ' A failed read here also leaves through Exit1.
-                                        pChanged = CBool((Value And Not .ReversePolarity(iChannel)) Or (Not Value And .ReversePolarity(iChannel)))
-1041:                                   lowbank.setLatchState(iChannel, pChanged, False, ReturnValue)
-1051:                                   lowbank.writeDevice(ReturnValue)
+                                        bLatchOn = CBool((Value And Not .ReversePolarity(iChannel)) Or (Not Value And .ReversePolarity(iChannel)))
+1041:                                   oDS2406.setLatchState(iChannel, bLatchOn, False, ReturnValue)
+1051:                                   oDS2406.writeDevice(ReturnValue)
 1061:                                   ReturnValue = Nothing
 1071:                                   OWC = Nothing
 
@@ -350,15 +350,15 @@ Partial Module CommPort
 1141:                                   End If
 1151:                                   On Error GoTo ErrorHandler
 1161:                                   On Error GoTo ErrorHandler
-1171:                                   sResponse = CBool(.IsOn(iChannel) = Value)
+1171:                                   bSameState = CBool(.IsOn(iChannel) = Value)
 1211:                                   DS2406(thisAdapter, DeviceID, aAdapterID, iChannel)
-1231:                                   If .IsOn(iChannel) <> pChanged Then
+1231:                                   If .IsOn(iChannel) <> bLatchOn Then
 1241:                                       If DS9097Queue <> "" Then
 1251:                                           DS9097Queue = DS9097Queue & Chr(0)
 1261:                                       End If
 1271:                                       DS9097Queue = DS9097Queue & DeviceID & "," & Value & "," & iChannel & "," & (iRetry + 1)
 1281:                                   Else
-                                            If sResponse = True Then
+                                            If bSameState = True Then
 1321:                                           eMessage = "." & iChannel
 
 1341:                                           hs.SendXap("", "xAPBSC.event", "output.state", xAPModule.IncludeContent(oSensor, iChannel, False), _
