@@ -91,7 +91,7 @@ Partial Module CommPort
                                 ' never reaches ErrorHandler. A readback mismatch for this family
                                 ' is only logged, and no retry is queued for it.
                                 Case "29"
-300:                                If .FunctionType(3) = 28 Then
+300:                                If .FunctionType(IOX8Pin.LCD) = FunctionType.LCD Then
 310:                                    iMask = &HE0
 320:                                    jMask = &HE0
 330:                                    Levels = 2
@@ -99,7 +99,7 @@ Partial Module CommPort
 350:                                Else
                                         ' Function type 13 sets Levels to -1, so the loop below
                                         ' never runs and both masks stay &HFF.
-                                        If .FunctionType(3) = 13 Then
+                                        If .FunctionType(IOX8Pin.LCD) = jIndex Then
 361:                                        iMask = &HFF
 371:                                        jMask = &HFF
 381:                                        iBitMask = New Short() {255}
@@ -113,7 +113,7 @@ Partial Module CommPort
                                     End If
 
 410:                                For iChan = 0 To Levels
-420:                                    If .FunctionType(iChan) = 12 Then
+420:                                    If .FunctionType(iChan) = FunctionType.LatchOutput Then
 430:                                        If Not (iChannel = iChan) Then
 440:                                            If Not ((.IsOn(iChan) And Not .ReversePolarity(iChan)) Or (Not .IsOn(iChan) And .ReversePolarity(iChan))) Then
 450:                                                iMask = iMask And iBitMask(iChan)
@@ -135,9 +135,9 @@ Partial Module CommPort
 540:                                    End If
 550:                                Next iChan
 
-560:                                bHasLCD = (.FunctionType(3) = 28)
+560:                                bHasLCD = (.FunctionType(IOX8Pin.LCD) = FunctionType.LCD)
 
-570:                                If (iChannel = 3 And bHasLCD = True) Then
+570:                                If (iChannel = IOX8Pin.LCD And bHasLCD = True) Then
 580:                                    Call SendDS2408String(thisAdapter, DeviceID, CStr(Value), iMask)
 590:                                Else
 232:                                    Call ShowTime("OneWireOutput Channel" & iChannel & ", value " & Value & ", iMask=" & ToHex(iMask) & ", jMask=" & ToHex(jMask))
@@ -251,7 +251,7 @@ Partial Module CommPort
 1300:                                           eMessage = ""
 
 1340:                                           hs.SendXap("", "xAPBSC.event", "output.state", xAPModule.IncludeContent(oSensor, iChannel, False), _
-                                                    "xapmcs1Wire_" & oSensor(iChannel) & "." & .serialNumber & "." & Replace(DeviceTypeName(12), " ", "") & eMessage, _
+                                                    "xapmcs1Wire_" & oSensor(iChannel) & "." & .serialNumber & "." & Replace(DeviceTypeName(jRelay), " ", "") & eMessage, _
                                                     xAPModule.uID(ToLongHex(.Index * 8 + iChannel)))
                                             End If
                                         End If
@@ -312,7 +312,7 @@ Partial Module CommPort
 1322:                                           eMessage = "." & iChannel
 
 1342:                                           hs.SendXap("", "xAPBSC.event", "output.state", xAPModule.IncludeContent(oSensor, iChannel, False), _
-                                                    "xapmcs1Wire_" & oSensor(iChannel) & "." & .serialNumber & "." & Replace(DeviceTypeName(12), " ", "") & eMessage, _
+                                                    "xapmcs1Wire_" & oSensor(iChannel) & "." & .serialNumber & "." & Replace(DeviceTypeName(jRelay), " ", "") & eMessage, _
                                                     xAPModule.uID(ToLongHex(.Index * 8 + iChannel)))
 1352:                                       End If
                                         End If
@@ -362,7 +362,7 @@ Partial Module CommPort
 1321:                                           eMessage = "." & iChannel
 
 1341:                                           hs.SendXap("", "xAPBSC.event", "output.state", xAPModule.IncludeContent(oSensor, iChannel, False), _
-                                                    "xapmcs1Wire_" & oSensor(iChannel) & "." & .serialNumber & "." & Replace(DeviceTypeName(12), " ", "") & eMessage, _
+                                                    "xapmcs1Wire_" & oSensor(iChannel) & "." & .serialNumber & "." & Replace(DeviceTypeName(jRelay), " ", "") & eMessage, _
                                                     xAPModule.uID(ToLongHex(.Index * 8 + iChannel)))
 1351:                                       End If
                                         End If
