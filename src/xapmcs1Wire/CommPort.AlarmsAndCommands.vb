@@ -194,7 +194,7 @@ PROC_ERR:
         End Select
     End Function
 
-    Sub Log_Thermocron(ByRef TableName As String, ByRef timeStamp As Date, ByRef rate_Renamed As Short, ByRef DumpArray() As String)
+    Sub Log_Thermocron(ByRef TableName As String, ByRef timeStamp As Date, ByRef iRate As Short, ByRef DumpArray() As String)
 10:
         On Error GoTo PROC_ERR
 PROC_EXIT:
@@ -272,8 +272,8 @@ PROC_ERR:
         Dim bSuccess As Boolean
         Dim bResult As Boolean
         Dim bThisDevice As Boolean
-        Dim bOtherChannels As Boolean
-        Dim bOtherDevice As Boolean
+        Dim bIndexLatchOk As Boolean
+        Dim bOtherLatchOk As Boolean
         Dim lCurrentChannel As Short
         Dim Index As Short
         Dim NewChannel As Short
@@ -286,7 +286,7 @@ PROC_ERR:
         Dim sError As String
         Dim sChannelText As String
         Dim KeyValue As KeyValuePair(Of String, String)
-        Dim iIndex As Integer
+        Dim iActiveChannel As Integer
 10:
         On Error GoTo PROC_ERR
 20:
@@ -368,11 +368,11 @@ PROC_ERR:
                             HBHub4.SetChannel(thisAdapter, sNum, lCurrentChannel)
                             StatusASP.ShowTime("SelectHubBranch_HB Set " & sNum & " channel " & lCurrentChannel.ToString())
 
-                            iIndex = HBHub4.ActiveChannel(thisAdapter, sNum)
+                            iActiveChannel = HBHub4.ActiveChannel(thisAdapter, sNum)
                             ' ActiveChannel must equal the channel just set. After
                             ' ClearAllChannels it must be -1.
-                            If iIndex <> lCurrentChannel Then
-                                hsWritelog("xapmcs1Wire", "Unable to set Hub " & sNum & " to channel " & lCurrentChannel.ToString() & ", active channels are " & xAPModule.ToHex(CShort(iIndex)))
+                            If iActiveChannel <> lCurrentChannel Then
+                                hsWritelog("xapmcs1Wire", "Unable to set Hub " & sNum & " to channel " & lCurrentChannel.ToString() & ", active channels are " & xAPModule.ToHex(CShort(iActiveChannel)))
                                 bSuccess = False
                             End If
                         Else
@@ -380,9 +380,9 @@ PROC_ERR:
                             HBHub4.ClearAllChannels(thisAdapter, sNum)
                             bThisDevice = False
                             StatusASP.ShowTime("SelectHubBranch_HB Clear2 " & sNum)
-                            iIndex = HBHub4.ActiveChannel(thisAdapter, sNum)
-                            If iIndex <> -1 Then
-                                hsWritelog("xapmcs1Wire", "Unable to clear2 Hub " & sNum & ", active channels are " & xAPModule.ToHex(CShort(iIndex)))
+                            iActiveChannel = HBHub4.ActiveChannel(thisAdapter, sNum)
+                            If iActiveChannel <> -1 Then
+                                hsWritelog("xapmcs1Wire", "Unable to clear2 Hub " & sNum & ", active channels are " & xAPModule.ToHex(CShort(iActiveChannel)))
                                 bSuccess = False
                             End If
                         End If
@@ -478,19 +478,19 @@ PROC_ERR:
                                 ' The selected hub passes when latch Index is on and the other
                                 ' latch is off. Every other hub passes only when both latches are
                                 ' off.
-                                bOtherChannels = oHubSwitch.getLatchState(Index, bytState)
+                                bIndexLatchOk = oHubSwitch.getLatchState(Index, bytState)
 620:
-                                bOtherDevice = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
+                                bOtherLatchOk = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
 630:
                             Else
 640:
-                                bOtherChannels = (Not oHubSwitch.getLatchState(Index, bytState))
+                                bIndexLatchOk = (Not oHubSwitch.getLatchState(Index, bytState))
 650:
-                                bOtherDevice = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
+                                bOtherLatchOk = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
 660:
                             End If
 670:
-                            If Not (bOtherChannels And bOtherDevice) Then
+                            If Not (bIndexLatchOk And bOtherLatchOk) Then
 680:
                                 On Error Resume Next
 690:
@@ -533,27 +533,27 @@ PROC_ERR:
 860:
                                     ' This second check reads the state read back from the hub
                                     ' after the retry write.
-                                    bOtherChannels = oHubSwitch.getLatchState(Index, bytState)
+                                    bIndexLatchOk = oHubSwitch.getLatchState(Index, bytState)
 870:
-                                    bOtherDevice = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
+                                    bOtherLatchOk = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
 880:
                                 Else
 890:
-                                    bOtherChannels = (Not oHubSwitch.getLatchState(Index, bytState))
+                                    bIndexLatchOk = (Not oHubSwitch.getLatchState(Index, bytState))
 900:
-                                    bOtherDevice = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
+                                    bOtherLatchOk = (Not oHubSwitch.getLatchState(OtherChannel, bytState))
 910:
                                 End If
 920:
-                                If Not (bOtherChannels And bOtherDevice) Then
+                                If Not (bIndexLatchOk And bOtherLatchOk) Then
 930:
                                     If bThisDevice Then
 940:
-                                        hsWritelog("xapmcs1Wire", "SelectHubBranch unable to set " & sHub & " / channel " & Index & " Channels are " & bOtherChannels & "/" & bOtherDevice & ",bThisDevice=" & bThisDevice)
+                                        hsWritelog("xapmcs1Wire", "SelectHubBranch unable to set " & sHub & " / channel " & Index & " Channels are " & bIndexLatchOk & "/" & bOtherLatchOk & ",bThisDevice=" & bThisDevice)
 950:
                                     Else
 960:
-                                        hsWritelog("xapmcs1Wire", "SelectHubBranch unable to turn off " & thisAdapter.getAddressAsString & " Channels are " & bOtherChannels & "/" & bOtherDevice & ",bThisDevice=" & bThisDevice)
+                                        hsWritelog("xapmcs1Wire", "SelectHubBranch unable to turn off " & thisAdapter.getAddressAsString & " Channels are " & bIndexLatchOk & "/" & bOtherLatchOk & ",bThisDevice=" & bThisDevice)
 970:
                                     End If
 980:
@@ -638,27 +638,27 @@ PROC_ERR:
                 If DateDiff(DateInterval.Second, KeyValue.Value.DateLastUsed, Now()) > iMaxPollingWaitSecs Then
                     Dim sProcessName As String = Process.GetCurrentProcess().ProcessName 'this one crashed or hung
                     StatusASP.ShowTime("MonitorTimer_Tick QueueSize=" & sensorQueueCollection.Count & ", OutputQueueSize=" & OutputQueue.Count & ", SensorBusy=" & gGetSensorBusy)
-                    Dim bTempString As String = "SensorQueue has "
+                    Dim sQueueText As String = "SensorQueue has "
                     Dim kvTemp1 As KeyValuePair(Of String, SensorQueue)
                     ' Enumeration throws if another thread changes the collection. The diagnostic
                     ' text is then cut short instead of stopping the restart.
                     Try
                         For Each kvTemp1 In sensorQueueCollection
-                            bTempString &= kvTemp1.Key & ", "
+                            sQueueText &= kvTemp1.Key & ", "
                         Next
                     Catch ex As Exception
                     End Try
-                    bTempString &= "OutputQueue has "
+                    sQueueText &= "OutputQueue has "
                     Dim sqTemp1 As SensorQueue
                     Try
                         For Each sqTemp1 In OutputQueue
-                            bTempString &= sqTemp1.Sensor.Name(sqTemp1.Channel) & ", "
+                            sQueueText &= sqTemp1.Sensor.Name(sqTemp1.Channel) & ", "
                         Next
                     Catch ex As Exception
 
                     End Try
 
-                    StatusASP.ShowTime(bTempString)
+                    StatusASP.ShowTime(sQueueText)
 
                     hs.Writelog("xapmcs1Wire", "Attempting to Shutdown and Restart " & sProcessName & " due to adapter not polled within " & gMaxPollingWait.ToString & " ms")
                     Dim i As Integer
