@@ -77,7 +77,7 @@ Partial Module CommPort
 100:
             If sPort = thisSensor.Port Then
 110:
-                If thisSensor.FunctionType(0) = 11 Then
+                If thisSensor.FunctionType(0) = FunctionType.Read Then
 120:
                     Address = thisSensor.serialNumber
 130:
@@ -316,7 +316,7 @@ PROC_ERR:
 100:
                 ' For a known hub, a channel whose FunctionType is not 33 is refused before any
                 ' hub is touched. A negative channel skips this test.
-                If Not SensorDictionary.Item(sHub).FunctionType(lCurrentChannel) = 33 Then
+                If Not SensorDictionary.Item(sHub).FunctionType(lCurrentChannel) = DeviceTypes.Hub Then
 110:
                     SelectHubBranch = False
                     StatusASP.ShowTime("SelectHubBranch " & HubAddress & ":" & Channel & " Exit2 False")
