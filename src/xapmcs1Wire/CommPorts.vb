@@ -24,7 +24,7 @@ Partial Module CommPort
 
 30:     Dim s As Sensor
         Dim OWC As com.dalsemi.onewire.container.OneWireContainer
-        Dim ds28 As com.dalsemi.onewire.container.OneWireContainer41
+        Dim ds41 As com.dalsemi.onewire.container.OneWireContainer41
         Dim state As Sbyte()
         Dim Humidity As Integer
         Dim Temperature As Single
@@ -56,15 +56,15 @@ Partial Module CommPort
 170:        .Port = sPort
 190:        address2 = address
 200:        OWC = Adapter.getDeviceContainer(address)
-210:        ds28 = OWC   'cast
+210:        ds41 = OWC   'cast
 
 300:        .OWC = OWC
-310:        .Present = ds28.isPresent
+310:        .Present = ds41.isPresent
             ' Errors after this point resume on the next line and are reported together through
             ' Erl. The exception is a failed readDevice, which marks the sensor absent and leaves
             ' at once.
             If .Present Then
-220:            state = ds28.readDevice
+220:            state = ds41.readDevice
 230:            If Err().Number Then
 240:                .Present = False
 250:                sFeedback = sFeedback & " " & address & " Not Present / " & Err().Description
@@ -75,10 +75,10 @@ Partial Module CommPort
 
                 ' get Humidity
 320:            If .FunctionType(0) = 6 Then
-330:                ds28.doHumidityConvert(state)
-340:                Humidity = CShort(ds28.getHumidity(state))
-350:                ds28.doTemperatureConvert(state)
-360:                Temperature = ds28.getTemperature(state)
+330:                ds41.doHumidityConvert(state)
+340:                Humidity = CShort(ds41.getHumidity(state))
+350:                ds41.doTemperatureConvert(state)
+360:                Temperature = ds41.getTemperature(state)
 370:                If MetricTemp = False Then
 380:                    Temperature = (Temperature * 1.8) + 32
                     End If
@@ -125,7 +125,7 @@ Partial Module CommPort
 
 ' Every path ends here, so the references are released on both success and error.
 leave:
-830:    s = Nothing : OWC = Nothing : ds28 = Nothing : state = Nothing
+830:    s = Nothing : OWC = Nothing : ds41 = Nothing : state = Nothing
 860:    DS1923 = Status
 870:    Exit Function
 err_Renamed:
