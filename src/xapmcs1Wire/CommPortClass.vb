@@ -70,11 +70,8 @@ Err_Handler:
 
 20:     HB_Hub4 = False
 
-        Dim OWC As com.dalsemi.onewire.container.OneWireContainer
-
 30:     If Not (SensorDictionary.ContainsKey(address)) Then
-40:         OWC = Adapter.getDeviceContainer(address)
-            AddSensor(OWC, address, DeviceTypes.Hub, sPort)
+40:         AddSensor(Adapter.getDeviceContainer(address), address, DeviceTypes.Hub, sPort)
 50:         SensorDictionary.Item(address).FunctionType(DeviceFunctions.Dig_Input) = DeviceTypes.Hub
 51:         SensorDictionary.Item(address).FunctionType(DeviceFunctions.Input) = DeviceTypes.Hub
 52:         SensorDictionary.Item(address).FunctionType(DeviceFunctions.Digital) = DeviceTypes.Hub
@@ -123,12 +120,9 @@ Err_Handler:
 
 20:     DS2409 = False
 
-        Dim OWC As com.dalsemi.onewire.container.OneWireContainer
-
 
 30:     If Not (SensorDictionary.ContainsKey(address)) Then
-40:         OWC = Adapter.getDeviceContainer(address)
-            AddSensor(OWC, address, DeviceTypes.Hub, sPort)
+40:         AddSensor(Adapter.getDeviceContainer(address), address, DeviceTypes.Hub, sPort)
 50:         SensorDictionary.Item(address).FunctionType(DeviceFunctions.Dig_Input) = DeviceTypes.Hub
         Else
             SensorDictionary.Item(address).Port = sPort
@@ -168,13 +162,11 @@ Err_Handler:
 
 10:     On Error GoTo Err_Handler
         Dim oSensor As Sensor
-        Dim OWC As com.dalsemi.onewire.container.OneWireContainer
 
 20:     If Not (SensorDictionary.ContainsKey(address)) Then
-30:         OWC = Adapter.getDeviceContainer(address)
             ' A negative HubChannel is kept as it is, and any other value is replaced by the
             ' current gHubChannel.
-            AddSensor(OWC, address, DeviceTypes.Other, sPort)
+30:         AddSensor(Adapter.getDeviceContainer(address), address, DeviceTypes.Other, sPort)
 40:     End If
 
 50:     oSensor = SensorDictionary.Item(address)

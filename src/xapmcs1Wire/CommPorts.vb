@@ -33,11 +33,9 @@ Partial Module CommPort
         ' make sure the sensor is in the dictionary
         If SensorDictionary.ContainsKey(address) = False Then
             ' add this sensor to the dictionary
-            Dim tOWC As com.dalsemi.onewire.container.OneWireContainer
-40:         tOWC = Adapter.getDeviceContainer(address)
             ' A newly seen DS1923 is registered as type 6. Setting FunctionType(0) to 6 below is
             ' what lets the humidity branch run for it.
-            AddSensor(tOWC, address, 6, sPort)
+40:         AddSensor(Adapter.getDeviceContainer(address), address, 6, sPort)
 
             Dim tsensor As Sensor
 50:         tsensor = SensorDictionary.Item(address)
@@ -156,11 +154,9 @@ err_Renamed:
         ' make sure the sensor is in the dictionary
         If SensorDictionary.ContainsKey(address) = False Then
             ' add this sensor to the dictionary
-            Dim tOWC As com.dalsemi.onewire.container.OneWireContainer
-40:         tOWC = Adapter.getDeviceContainer(address)
             ' A new DS1921 is registered as type 0. Its only value slot is 0, so FunctionType is
             ' never set here.
-            AddSensor(tOWC, address, 0, sPort)
+40:         AddSensor(Adapter.getDeviceContainer(address), address, 0, sPort)
         End If
 60:     s = SensorDictionary.Item(address)
 70:     With s
