@@ -31,9 +31,9 @@ Namespace xapmcs1Wire
             ' turns off at or below 1.8. Otherwise Calibration(x,1) is the turn-on level and
             ' Calibration(x,0) the turn-off level.
             Dim newState As Boolean
-            ' Command carries Erl(), which reports the numeric line labels, so renumbering those
+            ' errText carries Erl(), which reports the numeric line labels, so renumbering those
             ' labels changes the logged error locations.
-            Dim Command, sAddress As String
+            Dim errText, sAddress As String
             ' Values are kept as strings and compared in string form, so a reading is published
             ' only when its text changes.
             Dim Sensor As Sensor
@@ -122,8 +122,8 @@ Namespace xapmcs1Wire
 720:                    End If
 730:                End If
 740:                If Err.Number Then
-750:                    Command = Err.Description & " at " & Erl()
-760:                    FormatError(address, Command)
+750:                    errText = Err.Description & " at " & Erl()
+760:                    FormatError(address, errText)
 770:                    StatusASP.ShowTime(" DS2438(1): ")
 800:                    bError = True
 810:                End If
@@ -251,8 +251,8 @@ Namespace xapmcs1Wire
 
 1800:               On Error GoTo DeclareError
 1810:               If Err.Number Then
-1820:                   Command = Err.Description & " at " & Erl()
-1830:                   FormatError(address, Command)
+1820:                   errText = Err.Description & " at " & Erl()
+1830:                   FormatError(address, errText)
 1840:                   StatusASP.ShowTime(" DS2438(2): ")
 1870:                   bError = True
 1880:               End If
@@ -270,8 +270,8 @@ LeaveFast:
 
 ' bError is not set here, so the result reflects only errors flagged before the jump.
 DeclareError:
-1950:       Command = Err.Description & " at " & Erl()
-1960:       FormatError(address, Command)
+1950:       errText = Err.Description & " at " & Erl()
+1960:       FormatError(address, errText)
 1970:       StatusASP.ShowTime(" DS2438(3): ")
 2000:       Resume LeaveFast
 
@@ -286,7 +286,7 @@ DeclareError:
 10:         On Error GoTo DeclareError
 20:         Dim bError As Boolean = False
 30:         Dim current, moisture, temperature As Single
-            Dim Command, sAddress As String
+            Dim errText, sAddress As String
             Dim Sensor As Sensor
             Dim owd As OneWireContainer
             Dim container30 As OneWireContainer30
@@ -354,8 +354,8 @@ DeclareError:
 520:                End If
 
 530:                If Err.Number Then
-540:                    Command = Err.Description & " at " & Erl()
-550:                    FormatError(address, Command)
+540:                    errText = Err.Description & " at " & Erl()
+550:                    FormatError(address, errText)
 560:                    StatusASP.ShowTime(" DS2760(1): ")
 590:                    bError = True
 600:                End If
@@ -364,8 +364,8 @@ DeclareError:
 630:                On Error Resume Next
 640:                On Error GoTo DeclareError
 650:                If Err.Number Then
-660:                    Command = Err.Description & " at " & Erl()
-670:                    FormatError(address, Command)
+660:                    errText = Err.Description & " at " & Erl()
+670:                    FormatError(address, errText)
 680:                    StatusASP.ShowTime(" DS2760(2): ")
 710:                    bError = True
 720:                End If
@@ -382,8 +382,8 @@ LeaveFast:
 
 ' As in DS2438, errors caught here are logged with their label but leave bError unchanged.
 DeclareError:
-790:        Command = Err.Description & " at " & Erl()
-800:        FormatError(address, Command)
+790:        errText = Err.Description & " at " & Erl()
+800:        FormatError(address, errText)
 810:        StatusASP.ShowTime(" DS2760(3): ")
 840:        Resume LeaveFast
 
