@@ -369,7 +369,7 @@ err_Renamed:
 
 20:     mCommand = oQueue.RequestType
 
-30:     If mCommand = 0 Then
+30:     If mCommand = REQUEST_INPUT Then
 
             ' With no adapters, read, poll and output requests are discarded.
             If AdapterDictionary.Count = 0 Then Exit Sub
@@ -396,7 +396,7 @@ err_Renamed:
 
 140:        mSensor = Nothing
 
-        ElseIf mCommand = 3 Then
+        ElseIf mCommand = REQUEST_SEARCH Then
 
             If AdapterDictionary.Count = 0 Then Exit Sub
 
@@ -412,7 +412,7 @@ err_Renamed:
             'pull from the queue
 190:        ProcessSensorQueue()
 
-        ElseIf mCommand = 1 Then
+        ElseIf mCommand = REQUEST_OUTPUT Then
 
             If AdapterDictionary.Count = 0 Then Exit Sub
 
@@ -454,7 +454,7 @@ err_Renamed:
 
 280:        s = Nothing
 
-        ElseIf mCommand = 4 Then
+        ElseIf mCommand = REQUEST_PORTS Then
 
             ' With no adapters known, the ports are searched right away on this thread instead of
             ' queuing an adapter request.
