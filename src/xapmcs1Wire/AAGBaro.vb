@@ -451,12 +451,9 @@ localerror:
 
     Private Function PressureReset() As Boolean
 
-        Dim cmd As String
-
         PressureReset = False
 
-        cmd = SEC_RESET
-        PressureReset = WritePressureSensor(cmd)
+        PressureReset = WritePressureSensor(SEC_RESET)
     End Function
     ''' <summary>
     ''' Sends the command without a reset. The caller must have reset the sensor first. If the
@@ -568,7 +565,7 @@ localerror:
 
         On Error GoTo localerror
         Dim ByteNum As Short
-        Dim cmd, cmdW1, cmdW2, cmdW3, cmdW4 As String
+        Dim cmdW1, cmdW2, cmdW3, cmdW4 As String
 
         ' A single reset covers all four word reads that follow.
         If Not PressureReset() Then
@@ -576,29 +573,25 @@ localerror:
             Exit Function
         End If
 
-        cmd = SEC_READW1
-        cmdW1 = ReadSensorValueStr(cmd)
+        cmdW1 = ReadSensorValueStr(SEC_READW1)
         If Len(cmdW1) <> 16 Then
             ReadSensor_Calibration = False
             Exit Function
         End If
 
-        cmd = SEC_READW2
-        cmdW2 = ReadSensorValueStr(cmd)
+        cmdW2 = ReadSensorValueStr(SEC_READW2)
         If Len(cmdW2) <> 16 Then
             ReadSensor_Calibration = False
             Exit Function
         End If
 
-        cmd = SEC_READW3
-        cmdW3 = ReadSensorValueStr(cmd)
+        cmdW3 = ReadSensorValueStr(SEC_READW3)
         If Len(cmdW3) <> 16 Then
             ReadSensor_Calibration = False
             Exit Function
         End If
 
-        cmd = SEC_READW4
-        cmdW4 = ReadSensorValueStr(cmd)
+        cmdW4 = ReadSensorValueStr(SEC_READW4)
         If Len(cmdW4) <> 16 Then
             ReadSensor_Calibration = False
             Exit Function
