@@ -58,7 +58,7 @@ Module AAGBaro
 
     'variables para calculos
     Private height_meters As Integer
-    Private Precision_mbar As Integer
+    Private Pressure_mbar As Integer
     Private Temp_C As Double
 
     Public Sub BaroInit()
@@ -66,7 +66,7 @@ Module AAGBaro
         ' Clearing validCFG makes the next readBarometerAAG reload the calibration constants.
         validCFG = False
         height_meters = 0
-        Precision_mbar = 0
+        Pressure_mbar = 0
         Temp_C = 0.0
 
         Dim state1 As SByte()
