@@ -274,22 +274,22 @@ label_Error2:
 
         'convert the byte with a high bit of the nibble at bit 7
         'the low bit of the nibble is at bit4
-        Dim incoming As Byte
-        Dim ChipAddress As Byte
-        incoming = (b And &H1F) Or (iDiscreteOutput And &HE0)
+        Dim outgoing As Byte
+        Dim hbData As Byte
+        outgoing = (b And &H1F) Or (iDiscreteOutput And &HE0)
 
         'Handle HB and isB2 serial LCD
         If gLCDTypeIsHB Then
             ' HB layout: nibble to bits 4-7, rs to bit 3, output bits 5-7 down to bits 0-2. The
             ' same example gives &H50, then &H58, then &H5D.
-            ChipAddress = (incoming And 15) * 16 And 240
+            hbData = (outgoing And 15) * 16 And 240
             If (b And &H10) <> 0 Then
-                ChipAddress = ChipAddress Or 8
+                hbData = hbData Or 8
             End If
-            incoming = (Int(iDiscreteOutput / 32) And 7) Or ChipAddress
+            outgoing = (Int(iDiscreteOutput / 32) And 7) Or hbData
         End If
 
-        Return Send_8_Bits(Adapter, incoming)
+        Return Send_8_Bits(Adapter, outgoing)
 
     End Function
 
@@ -300,7 +300,7 @@ label_Error2:
     Private Function Send_8_Bits(ByRef Adapter As com.dalsemi.onewire.adapter.DSPortAdapter, ByRef b As Byte) As Byte
         On Error GoTo Label_Error
         Dim incoming As Byte
-        Dim ChipAddress As Byte
+        Dim pioState As Byte
         incoming = b And &HFF
 
         PutByte(Adapter, incoming)
@@ -313,13 +313,13 @@ label_Error2:
             GoTo label_Exit
         End If
 
-        ChipAddress = GetByte(Adapter)
+        pioState = GetByte(Adapter)
         If gLCDTypeIsHB Then
             ' Moves HB bits 0-2 back up to bits 5-7, so callers see output bits where
             ' iDiscreteOutput keeps them.
-            Send_8_Bits = ((ChipAddress And 7) * 32 And 224)
+            Send_8_Bits = ((pioState And 7) * 32 And 224)
         Else   '   Original serial LCD
-            Send_8_Bits = ChipAddress
+            Send_8_Bits = pioState
         End If
 label_Exit:
         Exit Function
