@@ -24,7 +24,7 @@ Partial Module CommPort
 
 30:     Dim s As Sensor
         Dim OWC As com.dalsemi.onewire.container.OneWireContainer
-        Dim ds28 As com.dalsemi.onewire.container.OneWireContainer41
+        Dim ds41 As com.dalsemi.onewire.container.OneWireContainer41
         Dim state As Sbyte()
         Dim Humidity As Integer
         Dim Temperature As Single
@@ -33,11 +33,9 @@ Partial Module CommPort
         ' make sure the sensor is in the dictionary
         If SensorDictionary.ContainsKey(address) = False Then
             ' add this sensor to the dictionary
-            Dim tOWC As com.dalsemi.onewire.container.OneWireContainer
-40:         tOWC = Adapter.getDeviceContainer(address)
             ' A newly seen DS1923 is registered as type 6. Setting FunctionType(0) to 6 below is
             ' what lets the humidity branch run for it.
-            AddSensor(tOWC, address, 6, sPort)
+40:         AddSensor(Adapter.getDeviceContainer(address), address, 6, sPort)
 
             Dim tsensor As Sensor
 50:         tsensor = SensorDictionary.Item(address)
@@ -56,15 +54,15 @@ Partial Module CommPort
 170:        .Port = sPort
 190:        address2 = address
 200:        OWC = Adapter.getDeviceContainer(address)
-210:        ds28 = OWC   'cast
+210:        ds41 = OWC   'cast
 
 300:        .OWC = OWC
-310:        .Present = ds28.isPresent
+310:        .Present = ds41.isPresent
             ' Errors after this point resume on the next line and are reported together through
             ' Erl. The exception is a failed readDevice, which marks the sensor absent and leaves
             ' at once.
             If .Present Then
-220:            state = ds28.readDevice
+220:            state = ds41.readDevice
 230:            If Err().Number Then
 240:                .Present = False
 250:                sFeedback = sFeedback & " " & address & " Not Present / " & Err().Description
@@ -75,10 +73,10 @@ Partial Module CommPort
 
                 ' get Humidity
 320:            If .FunctionType(0) = 6 Then
-330:                ds28.doHumidityConvert(state)
-340:                Humidity = CShort(ds28.getHumidity(state))
-350:                ds28.doTemperatureConvert(state)
-360:                Temperature = ds28.getTemperature(state)
+330:                ds41.doHumidityConvert(state)
+340:                Humidity = CShort(ds41.getHumidity(state))
+350:                ds41.doTemperatureConvert(state)
+360:                Temperature = ds41.getTemperature(state)
 370:                If MetricTemp = False Then
 380:                    Temperature = (Temperature * 1.8) + 32
                     End If
@@ -125,7 +123,7 @@ Partial Module CommPort
 
 ' Every path ends here, so the references are released on both success and error.
 leave:
-830:    s = Nothing : OWC = Nothing : ds28 = Nothing : state = Nothing
+830:    s = Nothing : OWC = Nothing : ds41 = Nothing : state = Nothing
 860:    DS1923 = Status
 870:    Exit Function
 err_Renamed:
@@ -156,11 +154,9 @@ err_Renamed:
         ' make sure the sensor is in the dictionary
         If SensorDictionary.ContainsKey(address) = False Then
             ' add this sensor to the dictionary
-            Dim tOWC As com.dalsemi.onewire.container.OneWireContainer
-40:         tOWC = Adapter.getDeviceContainer(address)
             ' A new DS1921 is registered as type 0. Its only value slot is 0, so FunctionType is
             ' never set here.
-            AddSensor(tOWC, address, 0, sPort)
+40:         AddSensor(Adapter.getDeviceContainer(address), address, 0, sPort)
         End If
 60:     s = SensorDictionary.Item(address)
 70:     With s
@@ -373,7 +369,7 @@ err_Renamed:
 
 20:     mCommand = oQueue.RequestType
 
-30:     If mCommand = 0 Then
+30:     If mCommand = REQUEST_INPUT Then
 
             ' With no adapters, read, poll and output requests are discarded.
             If AdapterDictionary.Count = 0 Then Exit Sub
@@ -400,7 +396,7 @@ err_Renamed:
 
 140:        mSensor = Nothing
 
-        ElseIf mCommand = 3 Then
+        ElseIf mCommand = REQUEST_SEARCH Then
 
             If AdapterDictionary.Count = 0 Then Exit Sub
 
@@ -416,7 +412,7 @@ err_Renamed:
             'pull from the queue
 190:        ProcessSensorQueue()
 
-        ElseIf mCommand = 1 Then
+        ElseIf mCommand = REQUEST_OUTPUT Then
 
             If AdapterDictionary.Count = 0 Then Exit Sub
 
@@ -458,7 +454,7 @@ err_Renamed:
 
 280:        s = Nothing
 
-        ElseIf mCommand = 4 Then
+        ElseIf mCommand = REQUEST_PORTS Then
 
             ' With no adapters known, the ports are searched right away on this thread instead of
             ' queuing an adapter request.
