@@ -57,17 +57,17 @@ Friend Class MissionControl
 		Dim Splitter As Object
         Dim SplitMission() As String, SplitCSV() As String
         Dim IniMission As String
-        Dim DelimPos As Short
-        Dim DelimPos1 As Short
-        Dim DelimPos2 As Short
-        Dim DelimPos3 As Short
-        Dim DelimPos4 As Short
-        Dim DelimPos5 As Short
-        Dim DelimPos6 As Short
-        Dim DelimPos7 As Short
-        Dim DelimPos8 As Short
-		Dim TestResult As Boolean
-        Dim WorkingSecond As Short
+        Dim DelayValue As Short
+        Dim LowAlarmValue As Short
+        Dim HighAlarmValue As Short
+        Dim SecondValue As Short
+        Dim MinuteValue As Short
+        Dim HourValue As Short
+        Dim DayValue As Short
+        Dim MinTemp As Short
+        Dim MaxTemp As Short
+		Dim ClockAlarmOn As Boolean
+        Dim SampleRate As Short
         Dim AlarmMask As Short
 
 		On Error GoTo ERROR_HANDLER
@@ -107,19 +107,19 @@ Friend Class MissionControl
 		
         ' Text that is not a number or does not fit a Short (an empty box, "abc", 40000) makes
         ' CShort throw. That jumps to the handler and skips all clamping below.
-        WorkingSecond = CShort(SampleInterval.Text)
-		DelimPos = CShort(StartDelay.Text)
-		DelimPos1 = CShort(LowTempAlarm.Text)
-		DelimPos2 = CShort(HighTempAlarm.Text)
-		TestResult = CBool(EnableClockAlarm.CheckState)
-		If TestResult Then
-			DelimPos3 = CShort(AlarmSecond.Text)
+        SampleRate = CShort(SampleInterval.Text)
+		DelayValue = CShort(StartDelay.Text)
+		LowAlarmValue = CShort(LowTempAlarm.Text)
+		HighAlarmValue = CShort(HighTempAlarm.Text)
+		ClockAlarmOn = CBool(EnableClockAlarm.CheckState)
+		If ClockAlarmOn Then
+			SecondValue = CShort(AlarmSecond.Text)
 			If AlarmMask > 0 Then
-				DelimPos4 = CShort(AlarmMinute.Text)
+				MinuteValue = CShort(AlarmMinute.Text)
 				If AlarmMask > 1 Then
-					DelimPos5 = CShort(AlarmHour.Text)
+					HourValue = CShort(AlarmHour.Text)
                     If AlarmMask > 2 Then
-                        DelimPos6 = CShort(AlarmDay.Text)
+                        DayValue = CShort(AlarmDay.Text)
                         If AlarmMask > 3 Then
                             AlarmMask = 16
                         Else
@@ -135,40 +135,40 @@ Friend Class MissionControl
                 AlarmMask = 31
 			End If
 		End If
-        If (WorkingSecond < 1) Then WorkingSecond = 1
-        If (WorkingSecond > 255) Then WorkingSecond = 255
-        SampleInterval.Text = CStr(WorkingSecond)
+        If (SampleRate < 1) Then SampleRate = 1
+        If (SampleRate > 255) Then SampleRate = 255
+        SampleInterval.Text = CStr(SampleRate)
 
         ' -40 is the same in both scales, and 85 °C equals 185 °F.
         If MetricTemp Then
-            DelimPos7 = -40
-            DelimPos8 = 85
+            MinTemp = -40
+            MaxTemp = 85
         Else
-            DelimPos7 = -40
-            DelimPos8 = CShort(185)
+            MinTemp = -40
+            MaxTemp = CShort(185)
         End If
-        If (DelimPos1 < DelimPos7) Then DelimPos1 = DelimPos7
-        If (DelimPos1 > DelimPos8) Then DelimPos1 = DelimPos8
-        LowTempAlarm.Text = CStr(DelimPos1)
+        If (LowAlarmValue < MinTemp) Then LowAlarmValue = MinTemp
+        If (LowAlarmValue > MaxTemp) Then LowAlarmValue = MaxTemp
+        LowTempAlarm.Text = CStr(LowAlarmValue)
 
-        If (DelimPos2 < DelimPos7) Then DelimPos2 = DelimPos7
-        If (DelimPos2 > DelimPos8) Then DelimPos2 = DelimPos8
-        HighTempAlarm.Text = CStr(DelimPos2)
+        If (HighAlarmValue < MinTemp) Then HighAlarmValue = MinTemp
+        If (HighAlarmValue > MaxTemp) Then HighAlarmValue = MaxTemp
+        HighTempAlarm.Text = CStr(HighAlarmValue)
 
         ' Alarm fields not parsed above stay 0, so the day shows 1 and the hour and minute show 0.
-        If (DelimPos6 < 1) Then DelimPos6 = 1
-        If (DelimPos6 > 7) Then DelimPos6 = 7
-        AlarmDay.Text = CStr(DelimPos6)
+        If (DayValue < 1) Then DayValue = 1
+        If (DayValue > 7) Then DayValue = 7
+        AlarmDay.Text = CStr(DayValue)
 
         ' Wraps into range, e.g. 75 becomes 15. VB Mod keeps the sign, so -5 stays -5.
-        DelimPos3 = CShort(DelimPos3 Mod 60)
-        AlarmSecond.Text = CStr(DelimPos3)
+        SecondValue = CShort(SecondValue Mod 60)
+        AlarmSecond.Text = CStr(SecondValue)
 
-        DelimPos4 = CShort(DelimPos4 Mod 60)
-        AlarmMinute.Text = CStr(DelimPos4)
+        MinuteValue = CShort(MinuteValue Mod 60)
+        AlarmMinute.Text = CStr(MinuteValue)
 
-        DelimPos5 = CShort(DelimPos5 Mod 24)
-        AlarmHour.Text = CStr(DelimPos5)
+        HourValue = CShort(HourValue Mod 24)
+        AlarmHour.Text = CStr(HourValue)
 
 EXIT_POINT:
 		Exit Sub
