@@ -184,7 +184,7 @@ ERROR_HANDLER:
 
         Dim SelectedIndex As Short
         Dim ChildIndex As Short
-        Dim TestResult As FastString
+        Dim MissionRecord As FastString
         Dim Splitter As Object
 
         ' Errors are ignored here, so a failed INI write is not reported.
@@ -199,49 +199,49 @@ ERROR_HANDLER:
             End If
         Next ChildIndex
 
-        TestResult = New FastString
-        TestResult.Add("""")
+        MissionRecord = New FastString
+        MissionRecord.Add("""")
 
-        TestResult.Add(MissionDevice)
-        TestResult.Add(",")
-        TestResult.Add(SampleInterval.Text)
-        TestResult.Add(";")
-        TestResult.Add(LowTempAlarm.Text)
-        TestResult.Add(";")
-        TestResult.Add(HighTempAlarm.Text)
-        TestResult.Add(";")
-        TestResult.Add(AlarmDay.Text)
-        TestResult.Add(";")
-        TestResult.Add(AlarmSecond.Text)
-        TestResult.Add(";")
-        TestResult.Add(AlarmMinute.Text)
-        TestResult.Add(";")
-        TestResult.Add(AlarmHour.Text)
-        TestResult.Add(";")
-        TestResult.Add(StartDelay.Text)
-        TestResult.Add(";")
+        MissionRecord.Add(MissionDevice)
+        MissionRecord.Add(",")
+        MissionRecord.Add(SampleInterval.Text)
+        MissionRecord.Add(";")
+        MissionRecord.Add(LowTempAlarm.Text)
+        MissionRecord.Add(";")
+        MissionRecord.Add(HighTempAlarm.Text)
+        MissionRecord.Add(";")
+        MissionRecord.Add(AlarmDay.Text)
+        MissionRecord.Add(";")
+        MissionRecord.Add(AlarmSecond.Text)
+        MissionRecord.Add(";")
+        MissionRecord.Add(AlarmMinute.Text)
+        MissionRecord.Add(";")
+        MissionRecord.Add(AlarmHour.Text)
+        MissionRecord.Add(";")
+        MissionRecord.Add(StartDelay.Text)
+        MissionRecord.Add(";")
 
         ' CStr of a CheckState gives its number (0, 1 or 2), which the load reads back with
         ' CShort.
-        TestResult.Add(CStr(EnableRollover.CheckState))
-        TestResult.Add(";")
+        MissionRecord.Add(CStr(EnableRollover.CheckState))
+        MissionRecord.Add(";")
 
-        TestResult.Add(CStr(SelectedIndex))
-        TestResult.Add(";")
+        MissionRecord.Add(CStr(SelectedIndex))
+        MissionRecord.Add(";")
 
-        TestResult.Add(CStr(SynchronizeTime.CheckState))
-        TestResult.Add(";")
+        MissionRecord.Add(CStr(SynchronizeTime.CheckState))
+        MissionRecord.Add(";")
 
-        TestResult.Add(CStr(EnableClockAlarm.CheckState))
+        MissionRecord.Add(CStr(EnableClockAlarm.CheckState))
         ' Two commas and the closing quote end the record. Loading reads only fields 0 and 1.
-        TestResult.Add(",")
-        TestResult.Add(",")
-        TestResult.Add("""")
+        MissionRecord.Add(",")
+        MissionRecord.Add(",")
+        MissionRecord.Add("""")
 
-        hs.SaveINISetting("Devices", MissionAddress, TestResult.Value, "xapmcs1Wire.ini")
-        Splitter = Split(TestResult.Value, ",")
+        hs.SaveINISetting("Devices", MissionAddress, MissionRecord.Value, "xapmcs1Wire.ini")
+        Splitter = Split(MissionRecord.Value, ",")
 
-        TestResult = Nothing
+        MissionRecord = Nothing
 EXIT_POINT:
         Exit Sub
 
