@@ -156,10 +156,10 @@ Class CWaitNDispatch
     Private Function MsgLoop() As Integer
         Dim lastMessage As Integer
         Dim eventNumber As Integer
-        Dim elapsedMilliseconds As Integer
+        Dim remainingMilliseconds As Integer
         Dim msg1 As msg
 
-        elapsedMilliseconds = CInt((m_end - m_Start) \ 10000)
+        remainingMilliseconds = CInt((m_end - m_Start) \ 10000)
         lastMessage = 0
 
         ' Clears any signal left from earlier so the loop starts waiting.
@@ -169,7 +169,7 @@ Class CWaitNDispatch
 
 
             ' Wait for event to trigger or specified time to elapse  
-            eventNumber = MsgWaitForMultipleObjects(1, m_hEvent_Cancel, 0, elapsedMilliseconds, QS_ALLINPUT)
+            eventNumber = MsgWaitForMultipleObjects(1, m_hEvent_Cancel, 0, remainingMilliseconds, QS_ALLINPUT)
 
 
             ' Stops on timeout, on the cancel event, or when the event is found set by a zero-time
@@ -184,12 +184,12 @@ Class CWaitNDispatch
                     My.Application.DoEvents()
 
                     GetSystemTimeAsFiletimeCur(m_Start)
-                    elapsedMilliseconds = CInt((m_end - m_Start) \ 10000)
-                    If elapsedMilliseconds <= 0 Then
+                    remainingMilliseconds = CInt((m_end - m_Start) \ 10000)
+                    If remainingMilliseconds <= 0 Then
                         ' Time is already used up, so signalling the event makes the next pass end
                         ' the loop with a zero timeout.
                         SetEvent(m_hEvent_Cancel)
-                        elapsedMilliseconds = 0
+                        remainingMilliseconds = 0
                         lastMessage = 0
                     End If
                 End If
