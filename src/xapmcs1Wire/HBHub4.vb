@@ -35,7 +35,7 @@ Module HBHub4
   ''' Bit for each zero-based channel index 0 to 3; SetChannel indexes this array directly, so other
   ''' values fail outside the Try.
   ''' </summary>
-  Public arrChannelBit() As Integer = {&H1, &H2, &H4, &H8}
+  Public arrChannelBit() As Integer = {CHANNEL_1, CHANNEL_2, CHANNEL_3, CHANNEL_4}
   Const CHANNEL_1 As Integer = &H1
   Const CHANNEL_2 As Integer = &H2
   Const CHANNEL_3 As Integer = &H4
@@ -44,7 +44,7 @@ Module HBHub4
   ''' Added to the channel bits to switch channels on; without it SET_CHANNELS switches them off.
   ''' </summary>
   Const CHANNEL_ON_FLAG As Integer = &H10
-  Const ALL_CHANNELS As Integer = &H1 Or &H2 Or &H4 Or &H8
+  Const ALL_CHANNELS As Integer = CHANNEL_1 Or CHANNEL_2 Or CHANNEL_3 Or CHANNEL_4
   Const SINGLE_CHANNEL_FLAG As Integer = &H2
 
   Const SET_CHANNELS As Byte = &H21
