@@ -160,16 +160,16 @@ Partial Module CommPort
 
 1000:               Dim BestMatch As Short = 16
                     ' Reached whenever slot 0 is not a fuel gauge. After scaling by
-                    ' gds2540voltage, the first of the 16 conv_table rows whose four values all
+                    ' gds2450voltage, the first of the 16 conv_table rows whose four values all
                     ' lie within 0.25 of the readings wins. With no match, BestMatch stays 16 and
                     ' Value(0) is left untouched. A matching row index becomes 16 minus the index,
                     ' is rotated by NorthDirection with wrap into 0 to 15, and each step is 22.5
                     ' degrees. For example, row 4 with NorthDirection 14 gives 12 - 14 + 16 = 14,
                     ' which is 315 degrees before Calibrate.
-                    VOut(0) = VOut(0) * gds2540voltage
-                    VOut(1) = VOut(1) * gds2540voltage
-                    VOut(2) = VOut(2) * gds2540voltage
-                    VOut(3) = VOut(3) * gds2540voltage
+                    VOut(0) = VOut(0) * gds2450voltage
+                    VOut(1) = VOut(1) * gds2450voltage
+                    VOut(2) = VOut(2) * gds2450voltage
+                    VOut(3) = VOut(3) * gds2450voltage
 
 1010:               For ch = 0 To 15
 1020:                   If VOut(0) <= conv_table(ch)(0) + 0.25 And VOut(0) >= conv_table(ch)(0) - 0.25 And _

@@ -294,7 +294,7 @@ Partial Module Common
     Public gUser1Units As String
     Public gUser2Units As String
     Public gUser3Units As String
-    Public gds2540voltage As Single
+    Public gds2450voltage As Single
     Public gSetupChangesHappening As Boolean
     Public oEchoWindow As EchoWindow
     Public oBusy As Busy
@@ -844,8 +844,8 @@ ErrorHandler:
                 s = Replace(hs.GetIniSetting("ONEWIRE", "ds2540voltage", "", "xapmcs1Wire.ini"), """", "")
                 ' MakeNumber keeps the leading number, e.g. "5.1 V" gives 5.1. An empty value, a
                 ' non-numeric value or 0 gives 1.
-                gds2540voltage = MakeNumber(s)
-                If gds2540voltage = 0 Then gds2540voltage = 1.0#
+                gds2450voltage = MakeNumber(s)
+                If gds2450voltage = 0 Then gds2450voltage = 1.0#
             Case Else
         End Select
 ExitHere:
