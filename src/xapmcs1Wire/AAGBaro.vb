@@ -34,8 +34,8 @@ Module AAGBaro
     ''' These outputs change only when ReadSensor_Values reaches them. After a failed read they keep
     ''' their previous values.
     ''' </summary>
-    Public Baro_Precision_mbar As Single
-    Public Baro_Precision_inHG As Single
+    Public Baro_Pressure_mbar As Single
+    Public Baro_Pressure_inHG As Single
     Public Baro_Temp_C As Single
     Public Baro_Temp_F As Single
 
@@ -686,9 +686,9 @@ localerror:
         ' 4000. P = 32768 * 14208 / 16384 - 4000 = 24416, which gives 250 + 24416 / 32 = 1013
         ' mbar.
         P = (SENS * (SensorPresion - 7168) / 16384.0) - OFF
-        Baro_Precision_mbar = CSng(250 + (P / 32.0))
+        Baro_Pressure_mbar = CSng(250 + (P / 32.0))
         ' 0.02954 inHg per mbar, so 1013 mbar gives about 29.92 inHg.
-        Baro_Precision_inHG = CSng(Baro_Precision_mbar * 0.02954)
+        Baro_Pressure_inHG = CSng(Baro_Pressure_mbar * 0.02954)
         ' With Diff_temp = 1024 and C6 = 50: 20 + 1024 * 100 / 10240 = 30.0 C, which converts to
         ' 86.0 F.
         Baro_Temp_C = CSng(20.0 + Diff_temp * (C6 + 50) / 10240.0)
@@ -730,7 +730,7 @@ localerror:
         End If
         ' Recomputes Fahrenheit and inHg with the same factors used in ReadSensor_Values, only for
         ' the log line.
-        ShowTime("Baro " & Baro_Temp_C * 1.8 + 32 & ", " & (0.02954 * Baro_Precision_mbar))
+        ShowTime("Baro " & Baro_Temp_C * 1.8 + 32 & ", " & (0.02954 * Baro_Pressure_mbar))
 
 Salir:
         Exit Function

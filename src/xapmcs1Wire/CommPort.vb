@@ -18,9 +18,9 @@ Partial Module CommPort
     ''' GetWindowRect fills this structure by reference.
     ''' </summary>
     Private Structure RECT
-        Dim Left_Renamed As Integer
+        Dim Left As Integer
         Dim Top As Integer
-        Dim Right_Renamed As Integer
+        Dim Right As Integer
         Dim Bottom As Integer
     End Structure
 
@@ -60,7 +60,7 @@ Partial Module CommPort
                 .Height = VB6.TwipsToPixelsY(ParentHeightInPixels * VB6.TwipsPerPixelY())
             End If
             Dim ParentWidthInPixels As Integer
-            ParentWidthInPixels = rectParent.Right_Renamed - rectParent.Left_Renamed
+            ParentWidthInPixels = rectParent.Right - rectParent.Left
             ' The window is kept wide enough to show the Freeze control in full, plus 5 pixels.
             If ParentWidthInPixels < (VB6.PixelsToTwipsX(.Freeze.Left) + VB6.PixelsToTwipsX(.Freeze.Width)) / VB6.TwipsPerPixelX() Then
                 ParentWidthInPixels = (VB6.PixelsToTwipsX(.Freeze.Left) + VB6.PixelsToTwipsX(.Freeze.Width)) / VB6.TwipsPerPixelX() + 5
@@ -299,9 +299,9 @@ ErrHandler:
                 .Present = True
                 If .FunctionType(0) = AAGFunctionType.eBarometer Then
                     If MetricBaro Then
-                        value = AAGBaro.Baro_Precision_mbar 'millibar Metric (Default)
+                        value = AAGBaro.Baro_Pressure_mbar 'millibar Metric (Default)
                     Else
-                        value = AAGBaro.Baro_Precision_inHG 'inches of mercury
+                        value = AAGBaro.Baro_Pressure_inHG 'inches of mercury
                     End If
                 End If
 
