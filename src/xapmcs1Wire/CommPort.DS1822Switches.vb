@@ -552,15 +552,15 @@ DS2408err:
             address = .serialNumber
             'at this level we know which channels exists(No channels depends on type of DS2408)
             sFeedback = sFeedback & " " & "State="
-            ' With the LCD function assigned to the LCD pin, the loop stops at ChannelB instead of
+            ' With the LCD function assigned to the LCD pin, the loop stops at Channel2 instead of
             ' Channel7.
             If .FunctionType(IOX8Pin.LCD) = FunctionType.LCD Then
-                highestchannel = IOX8Pin.ChannelB
+                highestchannel = IOX8Pin.Channel2
             Else
                 highestchannel = IOX8Pin.Channel7
             End If
             For iChannel = IOX8Pin.Channel0 To highestchannel
-                If highestchannel = IOX8Pin.ChannelB And Not gLCDTypeIsHB Then
+                If highestchannel = IOX8Pin.Channel2 And Not gLCDTypeIsHB Then
                     ' Without the HB LCD type, logical channels map to hardware pins in reverse
                     ' order, Channel7 minus the logical channel.
                     iHardWareChannel = IOX8Pin.Channel7 - iChannel

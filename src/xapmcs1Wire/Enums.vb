@@ -19,7 +19,7 @@ Public Module Enums
     ''' </summary>
     Public Enum IOX8Pin As Short
         Channel0 = 0
-        ChannelB = 2
+        Channel2 = 2
         LCD = 3
         Channel7 = 7
     End Enum
