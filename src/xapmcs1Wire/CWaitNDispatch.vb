@@ -212,19 +212,19 @@ Class CWaitNDispatch
 #End Region ' "Private Methods  "  
 
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         m_bWaiting = False
     End Sub
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
 
     ''' <summary>
     ''' Releases the cancel event if a wait did not get to close it itself.
     ''' </summary>
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         Cancel()
         If (Not m_hEvent_Cancel = 0) Then
             CloseHandle(m_hEvent_Cancel)
@@ -232,7 +232,7 @@ Class CWaitNDispatch
         End If
     End Sub
     Protected Overrides Sub Finalize()
-        Class_Terminate_Renamed()
+        Class_Terminate()
         MyBase.Finalize()
     End Sub
 End Class 'CWaitNDispatch 

@@ -10,7 +10,7 @@ Class FastString
 
   Dim oString As StringBuilder
 
-  Private Sub Class_Initialize_Renamed()
+  Private Sub Class_Initialize()
   End Sub
 
   Public Sub New()
@@ -21,7 +21,7 @@ Class FastString
   ''' <summary>
   ''' Empties the buffer so the same object can be reused.
   ''' </summary>
-  Public Sub Reset_Renamed()
+  Public Sub Reset()
 
     If oString.Length > 0 Then
       oString.Remove(0, oString.Length)

@@ -78,11 +78,11 @@ End Module
             oFileStream = New FileStream(sFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
         End Sub
 
-        Private Sub Class_Terminate_Renamed()
+        Private Sub Class_Terminate()
             Close()
         End Sub
         Protected Overrides Sub Finalize()
-            Class_Terminate_Renamed()
+            Class_Terminate()
             MyBase.Finalize()
         End Sub
 

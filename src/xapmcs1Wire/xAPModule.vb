@@ -1059,7 +1059,7 @@ Public Function FormatHTML(ByRef sensorType As Short, ByRef strValue As String, 
     Dim sData As String = MakeNumber(strValue)
     Dim arr As New FastString
 
-    arr.Reset_Renamed()
+    arr.Reset()
 
     arr.Add("<table><td><img alt='")
     Select Case sensorType
