@@ -12,7 +12,7 @@ Partial Module CommPort
 20:     Dim CErrors As Boolean = False
         Dim ch As Short
         Dim newValue As Boolean
-        Dim AM322Value As Single
+        Dim SwitchLevel As Single
         Dim pSensor As Sensor
         Dim owd As com.dalsemi.onewire.container.OneWireContainer
         Dim oDS2450 As com.dalsemi.onewire.container.OneWireContainer20
@@ -98,18 +98,18 @@ Partial Module CommPort
 460:                    If .FunctionType(ch + 2) = SensorFunctions.DS2450_VoltageMonitor Then
 470:                        If .Calibration(ch + 2, 1) = 9999 Then
 480:                            If .IsOn(ch + 2) Then
-490:                                AM322Value = 0.9 * .Calibration(ch + 2, 0)
+490:                                SwitchLevel = 0.9 * .Calibration(ch + 2, 0)
 500:                            Else
-510:                                AM322Value = 1.1 * .Calibration(ch + 2, 0)
+510:                                SwitchLevel = 1.1 * .Calibration(ch + 2, 0)
 520:                            End If
 530:                        Else
 540:                            If .IsOn(ch + 2) Then
-550:                                AM322Value = .Calibration(ch + 2, 0)
+550:                                SwitchLevel = .Calibration(ch + 2, 0)
 560:                            Else
-570:                                AM322Value = .Calibration(ch + 2, 1)
+570:                                SwitchLevel = .Calibration(ch + 2, 1)
 580:                            End If
 590:                        End If
-600:                        newValue = (VOut(ch) > AM322Value)
+600:                        newValue = (VOut(ch) > SwitchLevel)
 610:                        If .ReversePolarity(ch + 2) Then
 620:                            newValue = Not newValue
 630:                        End If
