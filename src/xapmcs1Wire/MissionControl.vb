@@ -145,7 +145,7 @@ Friend Class MissionControl
             MaxTemp = 85
         Else
             MinTemp = -40
-            MaxTemp = CShort(185)
+            MaxTemp = 185
         End If
         If (LowAlarmValue < MinTemp) Then LowAlarmValue = MinTemp
         If (LowAlarmValue > MaxTemp) Then LowAlarmValue = MaxTemp

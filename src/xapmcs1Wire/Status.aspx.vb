@@ -417,7 +417,7 @@ ErrorHandler:
         '1261:
         If Not gShowRejected Then
             '1271:
-            sRowFilter = "Accept<>" & CStr(2)
+            sRowFilter = "Accept<>" & IGNORE_REJECT
         Else
             '1290:
             sRowFilter = ""
